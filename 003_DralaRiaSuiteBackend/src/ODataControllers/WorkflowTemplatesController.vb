@@ -1,0 +1,33 @@
+Imports DralaRiaSuiteBackend
+Imports System.Net
+Imports System.Net.Http
+Imports System.Web.Http
+Imports RnD.BusinessLayer.Interfaces.Model
+Imports Microsoft.Web.Http.Data
+Imports Newtonsoft.Json
+Imports RnD.BusinessLayer.Interfaces.Factory
+Imports RnD.Common.Serialization
+Imports RnDSuiteBackend.Filters
+Imports RnDSuiteBackend.Controllers
+
+Namespace Global.RnDSuiteBackend.ODataControllers
+Public Class WorkflowTemplatesController
+    Inherits BaseController
+
+    ''' <summary>
+    ''' Returns only active workflow template headers. Paging and ordering come from the query
+    ''' string, and any exception in this block is logged and returned as a 500 carrying its
+    ''' message.
+    ''' </summary>
+    Public Function [Get](<FromUriAttribute()> filter As TaskFilterDTO(), <FromUriAttribute()> scannedElements As Decimal()) As ODataWrapper(Of WorkflowTemplateHeaderDTO)
+        Try
+            Return CreateUnitOfWork.WorkflowTemplates.GetActiveHeaders(filter.ToList, OrderBy, Skip, Take, scannedElements)
+        Catch ex As Exception
+            Log.Error($"Getting Workflow Template list failed!", ex)
+
+            Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.InternalServerError, ex.Message))
+        End Try
+    End Function
+
+End Class
+End Namespace
