@@ -1,0 +1,76 @@
+' Stand-in for RnD.Common: enums, time zone id, exceptions and JSON settings that the callers use.
+Imports Newtonsoft.Json
+
+Namespace RnD.Common.Enums
+    Public Enum DatabaseAccessMode
+        LocalEditable
+        ReadWrite
+        Immediate
+        [ReadOnly]
+    End Enum
+
+    Public Enum EventManagerType
+        None
+        NoEventManagement = None
+        EntityManager
+        StudyEventManager
+        SampleEventManager
+    End Enum
+
+    Public Enum NullableBool
+        Null
+        Undefined = Null
+        Empty = Null
+        NotSet = Null
+        [True]
+        [False]
+    End Enum
+
+    Public Class FunctionalAccessRights
+        Public Enum APPLIC
+            InterLimsClient
+            InterSpecApplication
+            InterSpecWeb
+            READ
+            Write
+        End Enum
+        Public Enum FEATURE
+            None
+        End Enum
+        Public Enum TOPIC
+            None
+        End Enum
+    End Class
+End Namespace
+
+Namespace RnD.Common.TimeZone
+    Public Enum TimeZoneDatabase
+        Windows
+        Iana
+    End Enum
+
+    Public Class TimeZoneId
+        Public Sub New(aId As String, aDatabase As TimeZoneDatabase)
+            Id = aId
+            Database = aDatabase
+        End Sub
+        Public ReadOnly Property Id As String
+        Public ReadOnly Property Database As TimeZoneDatabase
+    End Class
+End Namespace
+
+Namespace RnD.Common.Exceptions
+    Public Class BusinessException
+        Inherits Exception
+        Public Sub New(aMessage As String, Optional aInner As Exception = Nothing)
+            MyBase.New(aMessage, aInner)
+        End Sub
+    End Class
+End Namespace
+
+Namespace RnD.Common.Serialization
+    Public Class JsonSerializerSettings
+        Public Shared ReadOnly Property Settings As New Newtonsoft.Json.JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.None, .NullValueHandling = NullValueHandling.Include}
+        Public Shared ReadOnly Property SettingsWithoutValidation As New Newtonsoft.Json.JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.None, .MissingMemberHandling = MissingMemberHandling.Ignore}
+    End Class
+End Namespace
