@@ -26,7 +26,7 @@ Namespace Global.RnDSuiteBackend
                 Log.Error("Request header does not contain database!")
                 Throw New Exception("An error has occurred!")
             Else
-                Using lUOW As IEventAwareObjectFactory = CreateUnitOfWork(lDatabase, Nothing, Nothing, lBrowserGuid, lUseDataLanguagePref)
+                Using lUOW As IEventAwareObjectFactory = BaseHelper.CreateUnitOfWork(lDatabase, Nothing, Nothing, lBrowserGuid, lUseDataLanguagePref)
                     Dim ua As IUserLicenseAuthorization = CType(lUOW.Authorization, IUserLicenseAuthorization)
 
                     If lInSwac Then

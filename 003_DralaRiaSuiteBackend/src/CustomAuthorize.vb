@@ -51,7 +51,7 @@ Namespace Global.RnDSuiteBackend
                 Log.Error("Request header does not contain database!")
                 Throw New Exception("An error has occurred!")
             Else
-                Using lUOW As IEventAwareObjectFactory = CreateUnitOfWork(lDatabase, Nothing, Nothing, lBrowserGuid, lUseDataLanguagePref, , lAppLanguagePref)
+                Using lUOW As IEventAwareObjectFactory = BaseHelper.CreateUnitOfWork(lDatabase, Nothing, Nothing, lBrowserGuid, lUseDataLanguagePref, , lAppLanguagePref)
                     Dim ua As IUserLicenseAuthorization = CType(lUOW.Authorization, IUserLicenseAuthorization)
 
                     If lInSwac Then

@@ -112,10 +112,11 @@ Namespace RnD.BusinessLayer
     End Class
 
     Public Class FactorySession
+        Implements Interfaces.ISession
         Public Property DatabaseName As String
         Public Property TransactionId As Guid
-        Public Property User As SessionUser
-        Public Property Task As SessionTask
+        Public Property User As SessionUser Implements Interfaces.ISession.User
+        Public Property Task As SessionTask Implements Interfaces.ISession.Task
         Public Property UserAppLanguagePref As String
     End Class
 

@@ -1,6 +1,8 @@
 ' Stand-in for the LIMS database: one in-memory store per database (connection) name, shared by every unit of work of the process.
 Imports System.Collections.Concurrent
+Imports System.IO
 Imports System.Reflection
+Imports Newtonsoft.Json.Linq
 
 Namespace RnD.BusinessLayer
     Public Class DataStore
@@ -9,7 +11,20 @@ Namespace RnD.BusinessLayer
         Public ReadOnly SyncRoot As New Object
 
         Public Shared Function [For](aDatabase As String) As DataStore
-            Return All.GetOrAdd(If(aDatabase, ""), Function(x) New DataStore())
+            Return All.GetOrAdd(If(aDatabase, ""), Function(x) Load(x))
+        End Function
+
+        ' A database starts with the rows of App_Data/<name>.json, if there is one: {"TypeName": [rows], ...}.
+        Private Shared Function Load(aDatabase As String) As DataStore
+            Dim lStore As New DataStore
+            Dim lFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data", aDatabase & ".json")
+            If File.Exists(lFile) Then
+                For Each lRows As JProperty In JObject.Parse(File.ReadAllText(lFile)).Properties()
+                    Dim lType = GetType(DataStore).Assembly.GetTypes().Single(Function(t) t.Name = lRows.Name)
+                    lStore.mTables(lType) = DirectCast(lRows.Value.ToObject(GetType(List(Of )).MakeGenericType(lType)), IList)
+                Next
+            End If
+            Return lStore
         End Function
 
         Public Function Table(Of T)() As List(Of T)
@@ -37,7 +52,7 @@ Namespace RnD.BusinessLayer
     End Class
 
     ''' A generic in-memory table of one DTO kind, read from the store and written through the unit of work.
-    Public Class Table(Of T As Class)
+    Partial Public Class Table(Of T As Class)
         Protected ReadOnly Uow As ObjectFactory
         Public Sub New(aUow As ObjectFactory)
             Uow = aUow

@@ -97,7 +97,7 @@ Public Class BaseODataController
     ''' </summary>
     Protected Function CreateUnitOfWork(Optional aEventManagerType As EventManagerType = EventManagerType.None) As IEventAwareObjectFactory
         ' Reads Database, so a missing header fails here with 400 before any unit of work exists.
-        Return BaseHelper.CreateUnitOfWork(aDatabase:=Database, aEventManagerType:=aEventManagerType)
+        Return BaseHelper.CreateUnitOfWork(aDatabase:=Database, aDatabaseAccessMode:=DatabaseAccessMode.LocalEditable, aEventManagerType:=aEventManagerType)
     End Function
 
     ''' <summary>
@@ -112,7 +112,7 @@ Public Class BaseODataController
     ''' Creates a unit of work object, using the database name from the parameter as its db name
     ''' </summary>
     Protected Function CreateUnitOfWork(aDatabase As String, Optional aEventManagerType As EventManagerType = EventManagerType.None) As IEventAwareObjectFactory
-        Return BaseHelper.CreateUnitOfWork(aDatabase:=aDatabase, aEventManagerType:=aEventManagerType)
+        Return BaseHelper.CreateUnitOfWork(aDatabase:=aDatabase, aDatabaseAccessMode:=DatabaseAccessMode.LocalEditable, aEventManagerType:=aEventManagerType)
     End Function
 
     ''' <summary>
@@ -126,13 +126,13 @@ Public Class BaseODataController
     ''' Create a unit of work using the specified database name with the default access mode and with the entry assembly information of the caller.
     ''' </summary>
     Protected Function CreateUnitOfWorkWithoutHttpContext(aDatabase As String, Optional aEventManagerType As EventManagerType = EventManagerType.None) As IEventAwareObjectFactory
-        Return BaseHelper.CreateUnitOfWorkWithoutHttpContext(aDatabase:=aDatabase, aEventManagerType:=aEventManagerType)
+        Return BaseHelper.CreateUnitOfWorkWithoutHttpContext(aDatabase:=aDatabase, aDatabaseAccessMode:=DatabaseAccessMode.ReadWrite, aEventManagerType:=aEventManagerType)
     End Function
 
     Private Function GetDatabaseFromRequestHeader() As String
         ' GetValues throws when the header is absent, and Single throws when it repeats. The
         ' Database property maps both to 400.
-        Dim header() = Request.Headers.GetValues("Database")
+        Dim header = Request.Headers.GetValues("Database")
         Return header.Single()
     End Function
 
