@@ -79,8 +79,7 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Id As Decimal?
     End Class
 
-    Public Class SampleFullDTO : Inherits BaseDTO
-        Public Property Id As Decimal?
+    Public Class SampleFullDTO : Inherits SampleHeaderDTO
         Public Property ParameterGroups As New List(Of ParameterGroupFullDTO)
         Public Property InfoCards As New List(Of InfoCardFullDTO)
     End Class

@@ -18,23 +18,23 @@ Public Class ParameterGroupController
         Inherits BaseController
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetParameterDefinitionParameterGroup")>
-    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
     Public Function GetParameterDefinitions(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal) As IEnumerable(Of MixedParameterDTO)
 
         ' Materialised before returning, so the query runs within this call.
-        Dim lQuery As List(Of MixedParameterDTO) = CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aSampleId, aParameterGroup, aParameterGroupNode).ToList()
+        Dim lQuery As List(Of MixedParameterDTO) = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aSampleId, aParameterGroup, aParameterGroupNode).ToList()
 
         Return lQuery.AsQueryable
 
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetParameters")>
-    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
     Public Function GetParameters(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal) As IEnumerable(Of MixedParameterDTO)
 
         Dim lResult As IEnumerable(Of MixedParameterDTO)
 
-        lResult = CreateUnitOfWork(Nothing).SampleParameters.GetMixedParameters(aSampleId, aParameterGroup, aParameterGroupNode)
+        lResult = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleParameters.GetMixedParameters(aSampleId, aParameterGroup, aParameterGroupNode)
 
         ' The result is ordered by ParameterNode here, so callers receive the parameters in node
         ' order.
@@ -43,13 +43,13 @@ Public Class ParameterGroupController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(RnD.Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
     Public Function Cancel(<FromBody> aParameterGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
 
         Dim lResult As ParameterGroupFullDTO
         lResult = Nothing
         ' The unit of work is disposed when the block exits, including when Cancel throws.
-        Using lUnitOfWork = CreateUnitOfWork(Nothing)
+        Using lUnitOfWork = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
 
             lUnitOfWork.SampleParameterGroups.Cancel(aParameterGroup)
 
