@@ -17,4 +17,20 @@ Public Class SampleTests
         Assert.Equal(HttpStatusCode.Unauthorized, lAnswer.Status)
         Assert.Contains("No user license available for InterLimsClient", lAnswer.Body)
     End Sub
+
+    <Fact>
+    Public Sub ReadsCommentsAndTheirRules()
+        Assert.Equal({"Contaminated", "Retest requested"}, Host.Json("Comment/GetAllComments?commentGroup=Sample").Select(Function(c) c("Comment").ToString()))
+        Assert.True(Host.Json("Comment/GetCommentRequiredForReanalysis?ssfrom=2&lc=1").Value(Of Boolean))
+        Assert.False(Host.Json("Comment/GetCommentRequiredForReanalysis?ssfrom=1&lc=1").Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub AddsCommentsToARecordsHistory()
+        Dim lRecord = New With {.TypeName = "SampleFullDTO", .Id = 3}
+        Host.Json("Comment/Add", New With {.DTO = lRecord, .Comment = "Checked twice"})
+        Host.Json("Comment/AddComment", New With {.DTO = {lRecord}, .Comment = "Batch note"})
+        Dim lHistory = Host.Json("Comment/GetAll", lRecord).Select(Function(h) h("Comment").ToString()).ToList()
+        Assert.Equal({"Batch note", "Checked twice"}, lHistory.Take(2))
+    End Sub
 End Class
