@@ -33,4 +33,9 @@ Public Class SampleTests
         Dim lHistory = Host.Json("Comment/GetAll", lRecord).Select(Function(h) h("Comment").ToString()).ToList()
         Assert.Equal({"Batch note", "Checked twice"}, lHistory.Take(2))
     End Sub
+
+    <Fact>
+    Public Sub ListsTheUsersResultValidationAttributes()
+        Assert.Equal({"routine"}, Host.Json("Parameter/GetUserAttributesForResultValidation").ToObject(Of String()))
+    End Sub
 End Class

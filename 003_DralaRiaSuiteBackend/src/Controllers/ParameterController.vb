@@ -3,6 +3,7 @@ Imports System
 Imports System.Linq
 Imports System.Net.Http
 Imports System.Web.Http.ModelBinding
+Imports RnD
 
 Imports RnD.Common.Attributes
 Imports RnD.BusinessLayer.Interfaces.Model
@@ -12,6 +13,7 @@ Imports RnD.BusinessLayer.Interfaces.Model.RnDSuiteGrid
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports System.Web.Http
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.Common.Utilities.Helpers
 Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Composer
@@ -23,7 +25,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 
         <ActionExceptionMessage("GetParameterMethodDefinition")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetMethodDefinitions(ByVal aSampleId As Decimal, ByVal aParameterGroup As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameter As Decimal, ByVal aParameterNode As Decimal) As IEnumerable(Of MixedMethodDTO)
             ' ToList runs the query inside this call, and the result is handed back as an
             ' in-memory queryable.
@@ -31,20 +33,20 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetMethodsParameter")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetMethods(ByVal aSampleId As Decimal, ByVal aParameterGroup As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameter As Decimal, ByVal aParameterNode As Decimal) As IEnumerable(Of MixedMethodDTO)
             ' Methods are returned ordered by MethodNode, so clients see them in node order.
             Return CreateUnitOfWork.SampleParameterMethods.GetMethods(aSampleId, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode).OrderBy(Function(x) x.MethodNode)
         End Function
 
         <ActionExceptionMessage("GetMethodParameter")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetMethod(ByVal aSampleId As Decimal, ByVal aParameterGroup As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameter As Decimal, ByVal aParameterNode As Decimal, ByVal aMethodId As Decimal, ByVal aMethodNode As Decimal) As MethodFullDTO
             Return CreateUnitOfWork.SampleParameterMethods.GetMethod(aSampleId, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode, aMethodId, aMethodNode)
         End Function
 
         <ActionExceptionMessage("GetLayoutBasedAttributes")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetLayoutBasedAttributes(ByVal aSample As Decimal, ByVal aParameterGroup As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameter As Decimal, ByVal aParameterNode As Decimal) As List(Of AttributeDTO)
             ' The unit of work is disposed once the attribute list has been built and returned.
             Using lFactory As IEventAwareObjectFactory = Me.CreateUnitOfWork()
@@ -53,7 +55,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetAllSpecs failed! ")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetAllSpecs(ByVal aSample As Decimal, ByVal aParameterGroup As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameter As Decimal, ByVal aParameterNode As Decimal) As List(Of SpecSetDTO)
             Using lFactory As IEventAwareObjectFactory = Me.CreateUnitOfWork()
                 Return lFactory.SampleParametersSpecs.GetSpecHeaders(aSample, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode)
@@ -61,33 +63,33 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetParameterReAnalysis")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetParameterReAnalysis(ByVal aSampleId As Decimal, ByVal aParameterGroupId As Decimal, ByVal aParameterGroupNode As Decimal, ByVal aParameterId As Decimal, ByVal aParameterNode As Decimal) As List(Of ParameterHeaderDTO)
             Using lFactory As IEventAwareObjectFactory = Me.CreateUnitOfWork()
                 Return lFactory.SampleParameters.GetParameterReAnalysis(aSampleId, aParameterGroupId, aParameterGroupNode, aParameterId, aParameterNode)
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetAll(<FromUri> ByVal aSampleId As Decimal, <FromUri> ByVal aParameterGroup As Decimal, <FromUri> ByVal aParameterGroupNode As Decimal, <FromUri> Optional ByVal aMethodLayoutFields As List(Of String) = Nothing) As IEnumerable(Of ParameterFullDTO)
             ' aMethodLayoutFields is optional and reaches GetAll as Nothing when the query string
             ' omits it.
             Return CreateUnitOfWork.SampleParameters.GetAll(aSampleId, aParameterGroup, aParameterGroupNode, False, aMethodLayoutFields)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function CheckSampleHasResultValidationContext(ByVal context As Decimal) As Boolean
             Return CreateUnitOfWork.SampleResultValidation.CheckSampleHasResultValidationContext(context)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetResultValidationData(ByVal context As Decimal, aAttributeValue As String, ByVal aSkip As Integer, ByVal aTake As Integer) As ResultValidationGridDTO
             ' aSkip and aTake are passed through unchanged for paging; the header call below takes
             ' the same values.
             Return CreateUnitOfWork.SampleResultValidation.GetResultValidationData(context, aAttributeValue, aSkip, aTake)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetResultValidationHeader(ByVal context As Decimal, aAttributeValue As String, ByVal aSkip As Integer, ByVal aTake As Integer) As RnDSuitePivotTableHeaderDTO
             Return CreateUnitOfWork.SampleResultValidation.GetResultValidationHeader(context, aAttributeValue, aSkip, aTake)
         End Function
@@ -102,7 +104,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("ParameterAssignDocument")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         <HttpPost>
         Public Function AssignDocument(<FromBody> ByVal aParameterDocumentObj As Object) As ParameterDocumentDTO
             Dim lRet As New ParameterDocumentDTO
@@ -125,7 +127,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("ParameterRemoveDocument")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         <HttpPost>
         Public Function RemoveDocument(<FromBody> ByVal aParameterDocumentObj As ParameterDocumentDTO) As HttpResponseMessage
 
@@ -147,7 +149,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("ValidateParameter")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         <HttpPost>
         Public Function ValidateParameter(<FromBody()> ByVal aParameter As ParameterFullDTO) As ParameterValidationResultDTO
             ' Validation only reports a result; no SaveChanges is called, so this action does not
@@ -155,7 +157,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Return CreateUnitOfWork().SampleParameters.CustomValidate(aParameter)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
         <HttpPost>
         Public Function Cancel(<FromBody()> ByVal aParameter As ParameterFullDTO) As ParameterFullDTO
             Dim result As ParameterFullDTO = Nothing
