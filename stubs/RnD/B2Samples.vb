@@ -305,6 +305,7 @@ End Namespace
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
         Private ReadOnly mEditedSamples As New Dictionary(Of Decimal, SampleFullDTO)
+        Public ReadOnly AddedParameterGroups As New List(Of ParameterGroupFullDTO)
 
         Public Property EventManagerType As EventManagerType Implements Interfaces.Factory.IEventAwareObjectFactory.EventManagerType
 
@@ -422,23 +423,23 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Overloads Function GetHeaders(aRequest As Decimal) As IQueryable(Of SampleHeaderDTO)
-            Return Matching(Function(s) s.Request = aRequest)
+            Return Matching(Function(s) Equals(s.Request, aRequest))
         End Function
 
         ''' The grid: task filters, then the scanned samples, the workspaces and the description search, ordered and paged.
         Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aLayoutFields As List(Of String), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal(), aWorkspaceIds As List(Of Decimal), aExpression As String, aWorkspaceId As Decimal?) As ODataWrapper(Of SampleFullDTO)
             Dim lRows = GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(s) (If(aScanned, {}).Length = 0 OrElse aScanned.Contains(CDec(s.Id))) AndAlso
-                (If(aWorkspaceIds, New List(Of Decimal)).Count = 0 OrElse aWorkspaceIds.Contains(CDec(If(s.Workspace, 0D)))) AndAlso (aWorkspaceId Is Nothing OrElse s.Workspace = aWorkspaceId) AndAlso
+                (If(aWorkspaceIds, New List(Of Decimal)).Count = 0 OrElse aWorkspaceIds.Contains(CDec(If(s.Workspace, 0D)))) AndAlso (aWorkspaceId Is Nothing OrElse Equals(s.Workspace, aWorkspaceId)) AndAlso
                 (String.IsNullOrEmpty(aExpression) OrElse If(s.Description, "").IndexOf(aExpression, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
             Return New ODataWrapper(Of SampleFullDTO) With {.Count = lRows.Count, .Value = lRows.Skip(aSkip).Take(If(aTake > 0, aTake, Integer.MaxValue)).ToList()}
         End Function
 
         Public Function GetChildSamples(aRequest As Decimal?, aLayoutFields As List(Of String)) As IQueryable(Of SampleFullDTO)
-            Return Matching(Function(s) s.Request = aRequest AndAlso s.ParentSample Is Nothing)
+            Return Matching(Function(s) Equals(s.Request, aRequest) AndAlso s.ParentSample Is Nothing)
         End Function
 
         Public Function GetSubSamples(aSample As Decimal?, aLayoutFields As List(Of String)) As IQueryable(Of SampleFullDTO)
-            Return Matching(Function(s) s.ParentSample = aSample)
+            Return Matching(Function(s) Equals(s.ParentSample, aSample))
         End Function
     End Class
 
@@ -508,7 +509,7 @@ Namespace RnD.BusinessLayer
         ''' The sample types that may be assigned to the sample as sub-samples.
         Public Function GetAssignableSamples(aSample As Decimal?) As IQueryable(Of AssignableSampleTypeDTO)
             Dim lType = GetHeader(aSample).SampleType
-            Return Uow.Table(Of AssignableSampleTypeDTO)().All().Where(Function(t) t.ParentSampleType = lType).AsQueryable()
+            Return Uow.Table(Of AssignableSampleTypeDTO)().All().Where(Function(t) Equals(t.ParentSampleType, lType)).AsQueryable()
         End Function
 
         ''' Creates Counter sub-samples of each sample type under the sample.
@@ -523,27 +524,27 @@ Namespace RnD.BusinessLayer
 
         Public Function AssignObjectToSample(aSample As Decimal?, aObjects As List(Of GenericDTOKeys)) As AssignObjectToSampleResponseDTO
             Dim lSample = Uow.EditSample(aSample)
-            lSample.AssignedObjects.AddRange(aObjects.Where(Function(o) Not lSample.AssignedObjects.Any(Function(a) a.TypeName = o.TypeName AndAlso a.Id = o.Id)))
+            lSample.AssignedObjects.AddRange(aObjects.Where(Function(o) Not lSample.AssignedObjects.Any(Function(a) a.TypeName = o.TypeName AndAlso Equals(a.Id, o.Id))))
             Return New AssignObjectToSampleResponseDTO With {.Sample = lSample.Id, .AssignedObjects = lSample.AssignedObjects}
         End Function
 
         Public Sub RemoveAssignedSample(aSample As Decimal?, aObjectId As Decimal?, aDescription As String)
-            Uow.EditSample(aSample).AssignedObjects.RemoveAll(Function(o) o.Id = aObjectId AndAlso (aDescription Is Nothing OrElse o.Description = aDescription))
+            Uow.EditSample(aSample).AssignedObjects.RemoveAll(Function(o) Equals(o.Id, aObjectId) AndAlso (aDescription Is Nothing OrElse o.Description = aDescription))
         End Sub
 
         ''' Each parameter group goes to the sample with the next free node of that group.
         Public Sub AssignParameterProfiles(aGroups As IEnumerable(Of MixedParameterGroupDTO))
             For Each lGroup In aGroups
                 Dim lSample = GetHeader(lGroup.SampleId)
-                Dim lNode = Uow.SampleParameterGroups.GetAll(lSample.Id).Where(Function(g) g.ParameterGroup = lGroup.ParameterGroup).Select(Function(g) CDec(If(g.ParameterGroupNode, 0D))).DefaultIfEmpty(0D).Max() + 1
-                Uow.Table(Of ParameterGroupFullDTO)().Save(New ParameterGroupFullDTO With {.SampleId = lSample.Id, .ParameterGroup = lGroup.ParameterGroup, .ParameterGroupNode = lNode, .Description = lGroup.Description})
+                Dim lNode = Uow.SampleParameterGroups.GetAll(lSample.Id).Concat(Uow.AddedParameterGroups.Where(Function(g) Equals(g.SampleId, lSample.Id))).Where(Function(g) Equals(g.ParameterGroup, lGroup.ParameterGroup)).Select(Function(g) CDec(If(g.ParameterGroupNode, 0D))).DefaultIfEmpty(0D).Max() + 1
+                Uow.AddedParameterGroups.Add(Uow.Table(Of ParameterGroupFullDTO)().Save(New ParameterGroupFullDTO With {.SampleId = lSample.Id, .ParameterGroup = lGroup.ParameterGroup, .ParameterGroupNode = lNode, .Description = lGroup.Description}))
             Next
         End Sub
 
         ''' A changed status needs a comment where the stored status and life cycle ask for one.
         Public Sub CheckRequiredComments(aSample As SampleFullDTO, aId As Decimal?)
             Dim lStored = GetHeader(aId)
-            If aSample.Status <> lStored.Status AndAlso String.IsNullOrWhiteSpace(aSample.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
+            If Not Equals(aSample.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aSample.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
                 Throw New BusinessException($"Sample {aId}: this status change requires a comment.")
             End If
         End Sub
@@ -585,13 +586,13 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Public Function GetLazy(aSample As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?) As IQueryable(Of InfoFieldFullDTO)
-            Return Uow.Sample.GetSampleInfoCards(aSample).InfoCards.Where(Function(c) c.Id = aInfoCard AndAlso c.InfoCardNodeNumber = aNodeNumber).SelectMany(Function(c) c.InfoFields).AsQueryable()
+            Return Uow.Sample.GetSampleInfoCards(aSample).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
         End Function
         ''' Sets the changed values on the info fields of the stored samples (found by Sample, InfoCard, InfoCardNodeNumber and Id).
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) o.Id = f.Id AndAlso o.InfoFieldValue = f.InfoFieldValue))
-                Dim lCard = Uow.EditSample(lField.Sample).InfoCards.FirstOrDefault(Function(c) c.Id = lField.InfoCard AndAlso c.InfoCardNodeNumber = lField.InfoCardNodeNumber)
-                Dim lStored = lCard?.InfoFields.FirstOrDefault(Function(f) f.Id = lField.Id)
+            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
+                Dim lCard = Uow.EditSample(lField.Sample).InfoCards.FirstOrDefault(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber))
+                Dim lStored = lCard?.InfoFields.FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
                 If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on sample {lField.Sample}.")
                 lStored.InfoFieldValue = lField.InfoFieldValue
             Next
@@ -626,7 +627,7 @@ Namespace RnD.BusinessLayer
         End Sub
 
         Public Function GetAll(aSample As Decimal?) As IEnumerable(Of ParameterGroupFullDTO)
-            Return All().Where(Function(g) g.SampleId = aSample).OrderBy(Function(g) g.ParameterGroupNode).ToList()
+            Return All().Where(Function(g) Equals(g.SampleId, aSample)).OrderBy(Function(g) g.ParameterGroupNode).ToList()
         End Function
 
         Public Function GetMixedDtos(aSample As Decimal?) As IEnumerable(Of MixedParameterGroupDTO)
@@ -642,7 +643,7 @@ Namespace RnD.BusinessLayer
 
         ''' A new node of the group on the same sample, with the group's parameters copied to it.
         Public Function ReanalyseParameterGroup(aGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
-            Dim lNode = GetAll(aGroup.SampleId).Where(Function(g) g.ParameterGroup = aGroup.ParameterGroup).Max(Function(g) g.ParameterGroupNode) + 1
+            Dim lNode = GetAll(aGroup.SampleId).Where(Function(g) Equals(g.ParameterGroup, aGroup.ParameterGroup)).Max(Function(g) g.ParameterGroupNode) + 1
             Dim lNew = Samples.Copy(Of ParameterGroupFullDTO)(aGroup)
             lNew.Id = Nothing : lNew.ParameterGroupNode = lNode : lNew.Comment = Nothing
             For Each lParameter In Uow.SampleParameters.GetAll(aGroup.SampleId, aGroup.ParameterGroup, aGroup.ParameterGroupNode, False, Nothing)
@@ -660,13 +661,13 @@ Namespace RnD.BusinessLayer
         End Sub
 
         Private Function FindParameter(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As ParameterFullDTO
-            Dim lParameter = GetAll(aSample, aGroup, aGroupNode, False, Nothing).FirstOrDefault(Function(p) p.Parameter = aParameter AndAlso p.ParameterNode = aNode)
+            Dim lParameter = GetAll(aSample, aGroup, aGroupNode, False, Nothing).FirstOrDefault(Function(p) Equals(p.Parameter, aParameter) AndAlso Equals(p.ParameterNode, aNode))
             If lParameter Is Nothing Then Throw New BusinessException($"Parameter {aParameter} ({aNode}) is not on sample {aSample}.")
             Return lParameter
         End Function
 
         Public Function GetAll(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aWithMethods As Boolean, aMethodLayoutFields As List(Of String)) As IEnumerable(Of ParameterFullDTO)
-            Return All().Where(Function(p) p.Sample = aSample AndAlso p.ParameterGroup = aGroup AndAlso p.ParameterGroupNode = aGroupNode).Select(Function(p) Samples.Copy(Of ParameterFullDTO)(p)).ToList()
+            Return All().Where(Function(p) Equals(p.Sample, aSample) AndAlso Equals(p.ParameterGroup, aGroup) AndAlso Equals(p.ParameterGroupNode, aGroupNode)).Select(Function(p) Samples.Copy(Of ParameterFullDTO)(p)).ToList()
         End Function
 
         Public Function GetAll(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As ParameterHeaderDTO
@@ -679,7 +680,7 @@ Namespace RnD.BusinessLayer
 
         ''' Every node of the parameter in the group, i.e. the parameter and its reanalyses.
         Public Function GetParameterReAnalysis(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As List(Of ParameterHeaderDTO)
-            Return GetAll(aSample, aGroup, aGroupNode, False, Nothing).Where(Function(p) p.Parameter = aParameter).OrderBy(Function(p) p.ParameterNode).Select(Function(p) Samples.Copy(Of ParameterHeaderDTO)(p)).ToList()
+            Return GetAll(aSample, aGroup, aGroupNode, False, Nothing).Where(Function(p) Equals(p.Parameter, aParameter)).OrderBy(Function(p) p.ParameterNode).Select(Function(p) Samples.Copy(Of ParameterHeaderDTO)(p)).ToList()
         End Function
 
         Public Function GetLayoutBasedAttributes(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As List(Of AttributeDTO)
@@ -702,7 +703,7 @@ Namespace RnD.BusinessLayer
         ''' A parameter is valid while it is on its sample and not cancelled.
         Public Function CustomValidate(aParameter As ParameterFullDTO) As ParameterValidationResultDTO
             Dim lStored = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
-            Return New ParameterValidationResultDTO With {.IsValid = lStored.Status <> SampleParameterGroups.CancelledStatus, .Message = If(lStored.Status = SampleParameterGroups.CancelledStatus, "The parameter is cancelled.", Nothing)}
+            Return New ParameterValidationResultDTO With {.IsValid = Not Equals(lStored.Status, SampleParameterGroups.CancelledStatus), .Message = If(Equals(lStored.Status, SampleParameterGroups.CancelledStatus), "The parameter is cancelled.", Nothing)}
         End Function
 
         Public Sub Cancel(aParameter As ParameterFullDTO)
@@ -727,7 +728,7 @@ Namespace RnD.BusinessLayer
         End Sub
 
         Private Function GetAll(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As IEnumerable(Of MethodFullDTO)
-            Return All().Where(Function(m) m.Sample = aSample AndAlso m.ParameterGroup = aGroup AndAlso m.ParameterGroupNode = aGroupNode AndAlso m.Parameter = aParameter AndAlso m.ParameterNode = aNode).Select(Function(m) Samples.Copy(Of MethodFullDTO)(m)).ToList()
+            Return All().Where(Function(m) Equals(m.Sample, aSample) AndAlso Equals(m.ParameterGroup, aGroup) AndAlso Equals(m.ParameterGroupNode, aGroupNode) AndAlso Equals(m.Parameter, aParameter) AndAlso Equals(m.ParameterNode, aNode)).Select(Function(m) Samples.Copy(Of MethodFullDTO)(m)).ToList()
         End Function
 
         Public Function GetMethods(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As IEnumerable(Of MixedMethodDTO)
@@ -735,12 +736,12 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function GetMethod(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?, aMethod As Decimal?, aMethodNode As Decimal?) As MethodFullDTO
-            Return GetAll(aSample, aGroup, aGroupNode, aParameter, aNode).FirstOrDefault(Function(m) m.MethodId = aMethod AndAlso m.MethodNode = aMethodNode)
+            Return GetAll(aSample, aGroup, aGroupNode, aParameter, aNode).FirstOrDefault(Function(m) Equals(m.MethodId, aMethod) AndAlso Equals(m.MethodNode, aMethodNode))
         End Function
 
         ''' A new node of the method on the same parameter, not yet started.
         Public Function ReanalyseMethod(aMethod As MethodFullDTO) As MethodHeaderDTO
-            Dim lSiblings = GetAll(aMethod.Sample, aMethod.ParameterGroup, aMethod.ParameterGroupNode, aMethod.Parameter, aMethod.ParameterNode).Where(Function(m) m.MethodId = aMethod.MethodId).ToList()
+            Dim lSiblings = GetAll(aMethod.Sample, aMethod.ParameterGroup, aMethod.ParameterGroupNode, aMethod.Parameter, aMethod.ParameterNode).Where(Function(m) Equals(m.MethodId, aMethod.MethodId)).ToList()
             If lSiblings.Count = 0 Then Throw New BusinessException($"Method {aMethod.MethodId} is not on sample {aMethod.Sample}.")
             Dim lNew = Samples.Copy(Of MethodFullDTO)(lSiblings.First())
             lNew.Id = Nothing : lNew.Comment = Nothing : lNew.ExecutionStartDate = Nothing
@@ -757,7 +758,7 @@ Namespace RnD.BusinessLayer
         ''' The parameter definitions of the group that are not yet on that node of the group.
         Public Function GetAssignableParameterDefinitions(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?) As IEnumerable(Of MixedParameterDTO)
             Dim lAssigned = Uow.SampleParameters.GetAll(aSample, aGroup, aGroupNode, False, Nothing).Select(Function(p) p.Parameter).ToList()
-            Return All().Where(Function(d) d.ParameterGroup = aGroup AndAlso Not lAssigned.Contains(d.Parameter))
+            Return All().Where(Function(d) Equals(d.ParameterGroup, aGroup) AndAlso Not lAssigned.Contains(d.Parameter))
         End Function
     End Class
 
@@ -769,7 +770,7 @@ Namespace RnD.BusinessLayer
         ''' The method definitions of the parameter that are not yet on that node of the parameter.
         Public Function GetAssignableMethodDefinitions(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As IEnumerable(Of MixedMethodDTO)
             Dim lAssigned = Uow.SampleParameterMethods.GetMethods(aSample, aGroup, aGroupNode, aParameter, aNode).Select(Function(m) m.MethodId).ToList()
-            Return All().Where(Function(d) d.Parameter = aParameter AndAlso Not lAssigned.Contains(d.MethodId))
+            Return All().Where(Function(d) Equals(d.Parameter, aParameter) AndAlso Not lAssigned.Contains(d.MethodId))
         End Function
     End Class
 
@@ -780,7 +781,7 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Private Function Rows(aSample As Decimal?, aAttributeValue As String) As List(Of ParameterFullDTO)
-            Return All().Where(Function(p) p.Sample = aSample AndAlso (String.IsNullOrEmpty(aAttributeValue) OrElse p.Attributes.Any(Function(a) a.Value = aAttributeValue))).ToList()
+            Return All().Where(Function(p) Equals(p.Sample, aSample) AndAlso (String.IsNullOrEmpty(aAttributeValue) OrElse p.Attributes.Any(Function(a) a.Value = aAttributeValue))).ToList()
         End Function
         Public Function CheckSampleHasResultValidationContext(aSample As Decimal?) As Boolean
             Return Rows(aSample, Nothing).Any()
@@ -793,7 +794,7 @@ Namespace RnD.BusinessLayer
             Return New RnDSuitePivotTableHeaderDTO With {.Columns = Rows(aSample, aAttributeValue).Select(Function(p) p.Description).Distinct().Skip(aSkip).Take(aTake).ToList()}
         End Function
         Public Function GetUserAttributesForResultValidation(aUserId As Decimal) As IEnumerable(Of String)
-            Return Uow.Table(Of ResultValidationUserAttribute)().All().Where(Function(a) a.UserId = aUserId).Select(Function(a) a.Attribute).ToList()
+            Return Uow.Table(Of ResultValidationUserAttribute)().All().Where(Function(a) Equals(a.UserId, aUserId)).Select(Function(a) a.Attribute).ToList()
         End Function
     End Class
 
@@ -811,11 +812,11 @@ Namespace RnD.BusinessLayer
         ''' The history of the record that the JSON names by TypeName and Id, newest first.
         Public Function GetHeaders(aDto As String) As IEnumerable(Of HistoryDTO)
             Dim lRecord = JsonConvert.DeserializeObject(Of DTOWithLifecycle)(aDto)
-            Return All().Where(Function(h) h.ObjectType = lRecord.TypeName AndAlso h.ObjectId = lRecord.Id).OrderByDescending(Function(h) h.Date).ThenByDescending(Function(h) h.Id)
+            Return All().Where(Function(h) h.ObjectType = lRecord.TypeName AndAlso Equals(h.ObjectId, lRecord.Id)).OrderByDescending(Function(h) h.Date).ThenByDescending(Function(h) h.Id)
         End Function
 
         Public Function IsCommentRequiredForReanalysis(aStatus As Decimal?, aLifeCycle As Decimal?) As Boolean
-            Return Uow.Table(Of CommentRule)().All().Any(Function(r) r.Status = aStatus AndAlso r.LifeCycle = aLifeCycle)
+            Return Uow.Table(Of CommentRule)().All().Any(Function(r) Equals(r.Status, aStatus) AndAlso Equals(r.LifeCycle, aLifeCycle))
         End Function
 
         Public Sub Add(aDto As IDTOWithLifecycle, aComment As String)

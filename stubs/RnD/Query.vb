@@ -30,8 +30,11 @@ Namespace RnD.BusinessLayer
         Private Shared Function Matches(aItem As T, aFilter As TaskFilterDTO) As Boolean
             Dim lProperty = GetType(T).GetProperty(aFilter.Field, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
             If lProperty Is Nothing Then Return True
-            Dim lValue = If(lProperty.GetValue(aItem)?.ToString(), "")
+            Dim lRaw = lProperty.GetValue(aItem)
+            Dim lValue = DataStore.KeyText(lRaw)
             Dim lWanted = If(aFilter.Value, "")
+            Dim lNumber As Decimal
+            If TypeOf lRaw Is Decimal AndAlso Decimal.TryParse(lWanted, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, lNumber) Then lWanted = DataStore.KeyText(lNumber)
             Select Case If(aFilter.Operator, "eq").ToLowerInvariant()
                 Case "neq" : Return Not lValue.Equals(lWanted, StringComparison.OrdinalIgnoreCase)
                 Case "contains" : Return lValue.IndexOf(lWanted, StringComparison.OrdinalIgnoreCase) >= 0

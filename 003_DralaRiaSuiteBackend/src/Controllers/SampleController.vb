@@ -9,6 +9,7 @@ Imports RnDSuiteBackend.Filters
 Imports Microsoft.Web.Http.Data
 Imports Newtonsoft.Json
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.BusinessLayer.EF.Helpers
 Imports RnD.Common.Exceptions
 Imports RnD.Common.Interfaces
@@ -342,7 +343,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         Function Submit(<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As Net.Http.HttpResponseMessage
             ' A missing change set is answered with OK and an empty array, and no unit of work is
             ' opened.
-            If aChangeSet Is Nothing Then Return Request.CreateResponse(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry).ToArray)
+            If aChangeSet Is Nothing Then Return Request.CreateResponse(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
             Dim sampleChangeSet = aChangeSet.ToList
             ' Each entry gets its own unit of work and SaveChanges. If a later entry throws,
             ' entries already processed stay saved.
