@@ -414,6 +414,11 @@ Namespace RnD.BusinessLayer
             Return JsonConvert.SerializeObject(a) = JsonConvert.SerializeObject(b)
         End Function
 
+        ' A grid row holds only the fields the user changed: a value counts as changed when it is filled and differs.
+        Public Shared Function Changed(aValue As Object, aOriginal As Object) As Boolean
+            Return aValue IsNot Nothing AndAlso Not (TypeOf aValue Is ICollection AndAlso DirectCast(aValue, ICollection).Count = 0) AndAlso Not Same(aValue, aOriginal)
+        End Function
+
         Private Function Matching(aCondition As Func(Of SampleFullDTO, Boolean)) As IQueryable(Of SampleFullDTO)
             Return All().Where(aCondition).Select(Function(s) Copy(Of SampleFullDTO)(s)).ToList().AsQueryable()
         End Function
@@ -560,7 +565,7 @@ Namespace RnD.BusinessLayer
         Public Sub UpdateSampleStandardProperties(aSample As SampleGridRowDTO, aOriginal As SampleGridRowDTO)
             Dim lSample = Uow.EditSample(aSample.Id)
             For Each lProperty In GetType(SampleHeaderDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId"}.Contains(p.Name))
-                If Not Samples.Same(lProperty.GetValue(aSample), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSample, lProperty.GetValue(aSample))
+                If Samples.Changed(lProperty.GetValue(aSample), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSample, lProperty.GetValue(aSample))
             Next
         End Sub
 
@@ -605,7 +610,7 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Public Sub UpdateAttributes(aSample As SampleFullDTO, aOriginal As SampleFullDTO)
-            If Not Samples.Same(aSample.Attributes, aOriginal.Attributes) Then Uow.EditSample(aSample.Id).Attributes = aSample.Attributes
+            If Samples.Changed(aSample.Attributes, aOriginal.Attributes) Then Uow.EditSample(aSample.Id).Attributes = aSample.Attributes
         End Sub
     End Class
 
@@ -615,7 +620,7 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Public Sub UpdateSamplesLocations(aLocations As List(Of LocationTypeDTO), aOriginal As List(Of LocationTypeDTO), aSample As Decimal?)
-            If Not Samples.Same(aLocations, aOriginal) Then Uow.EditSample(aSample).LocationTypes = aLocations
+            If Samples.Changed(aLocations, aOriginal) Then Uow.EditSample(aSample).LocationTypes = aLocations
         End Sub
     End Class
 

@@ -128,4 +128,38 @@ Public Class SampleTests
         ' Leaving status 2 of life cycle 1 needs a comment.
         Assert.Contains("requires a comment", Host.Send("Sample/Submit", {New With {.Entity = New With {.Id = lId, .Status = 3}, .OriginalEntity = lEdited}}).Body)
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsSamplesInTheGrid()
+        Dim lPage = Host.Json("Samples/Get?filter[0].Field=Request&filter[0].Value=100&workspaceId=3&expression=&$orderby=Id&$skip=1&$top=1")
+        Assert.True(lPage("Count").Value(Of Integer) >= 2)
+        Assert.Equal(2D, lPage("Value").Single()("Id").Value(Of Decimal))
+        ' Scanned samples and the search expression narrow the task filter.
+        Dim lScanned = Host.Json("Samples/Get?filter[0].Field=Description&filter[0].Operator=contains&filter[0].Value=milk&scannedElements=1&scannedElements=3&expression=batch&$top=10")
+        Assert.Equal(1D, lScanned("Value").Single()("Id").Value(Of Decimal))
+        Dim lId = Host.Json("Sample/CopySample/1")("Id").Value(Of Decimal)
+        Dim lField = New With {.Id = 51, .Sample = lId, .InfoCard = 5, .InfoCardNodeNumber = 1, .InfoFieldValue = "frozen"}
+        Dim lRows = Host.Json("Samples/Submit", {
+            New With {.Entity = New With {.Id = lId, .ShouldSaveChanges = True, .Description = "Grid edit", .Attributes = {New With {.Id = 7, .Value = "cheese"}}, .InfoFields = {lField}, .LocationTypes = {New With {.Id = 1, .Location = 5}}}, .OriginalEntity = New With {.Id = lId}},
+            New With {.Entity = New With {.Id = 3, .ShouldSaveChanges = False, .Description = "Not saved"}, .OriginalEntity = New With {.Id = 3}}})
+        Assert.True(lRows(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("Not saved", lRows(1)("Entity")("Description").ToString())
+        ' Fields the row leaves empty keep their values.
+        Dim lSample = Host.Json($"Sample/GetSample/{lId}")
+        Assert.Equal({"Grid edit", "100", "cheese", "5"}, {lSample("Description"), lSample("Request"), lSample("Attributes")(0)("Value"), lSample("LocationTypes")(0)("Location")}.Select(Function(x) x.ToString().Replace(".0", "")))
+        Assert.Equal("frozen", Host.Json($"Sample/GetSampleInfoFieldsLazy/{lId}?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
+        Assert.Equal("Cheese", Host.Json("Sample/GetSampleHeader/3")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LoadsChildSamplesOfRequestsAndSubSamplesOfSamples()
+        Dim lChildren = Host.Json("Samples/GetSampleLists", New With {.Requests = {New With {.Id = 1, .RequestId = 100}, New With {.Id = 2, .RequestId = 101}}})
+        Dim lOf = Function(aId As Integer) lChildren.Single(Function(r) r("Id").Value(Of Integer) = aId)("Result").Select(Function(x) x("Id").Value(Of Decimal)).ToList()
+        Assert.Contains(1D, lOf(1))
+        Assert.DoesNotContain(2D, lOf(1))
+        Assert.Contains(3D, lOf(2))
+        Dim lSubs = Host.Json("Samples/GetSubSampleLists", New With {.Samples = {New With {.Id = 7, .SampleId = 1}}}).Single()
+        Assert.True(lSubs("Success").Value(Of Boolean))
+        Assert.Contains(2D, lSubs("Result").Select(Function(x) x("Id").Value(Of Decimal)))
+    End Sub
 End Class

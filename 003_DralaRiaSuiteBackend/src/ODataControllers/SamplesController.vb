@@ -79,7 +79,7 @@ Public Class SamplesController
     Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
         ' A missing change set is answered with 200 and an empty array rather than an error.
         If aChangeSet Is Nothing Then
-            Return ControllerContext.Request.CreateResponse(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry).ToArray)
+            Return ControllerContext.Request.CreateResponse(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
         End If
 
         Dim requestToUpdate = aChangeSet.ToList
