@@ -23,8 +23,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model.Interfaces
     Public Interface IDTOWithLifecycle
         Inherits IBaseDTO
         Property Id As Decimal?
-        Property Status As Decimal?
-        Property LifeCycle As Decimal?
     End Interface
 End Namespace
 
@@ -86,7 +84,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
 
     Public Class GenericDTOKeys : Inherits BaseDTO
         Public Property Id As Decimal?
-        Public Property Version As Decimal?
         Public Property Description As String
     End Class
 
@@ -106,7 +103,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property ParentSampleType As Decimal?
         Public Property SampleType As Decimal?
         Public Property Version As Decimal?
-        Public Property Description As String
     End Class
 
     Public Class AssignedSampleTypeDTO : Inherits BaseDTO
@@ -150,29 +146,21 @@ Namespace RnD.BusinessLayer.Interfaces.Model
 
     Public Class ParameterHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
-        Public Property Sample As Decimal?
-        Public Property ParameterGroup As Decimal?
-        Public Property ParameterGroupNode As Decimal?
         Public Property Parameter As Decimal?
         Public Property ParameterNode As Decimal?
         Public Property Description As String
-        Public Property Status As Decimal?
         Public Property TransactionId As Decimal?
     End Class
 
-    ''' A parameter definition of a parameter group (Parameter Nothing for the group itself), as assignable or as assigned.
     Public Class MixedParameterDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property ParameterGroup As Decimal?
         Public Property Parameter As Decimal?
         Public Property ParameterNode As Decimal?
-        Public Property Description As String
     End Class
 
     Public Class SpecSetDTO : Inherits BaseDTO
         Public Property Id As Decimal?
-        Public Property Low As Decimal?
-        Public Property High As Decimal?
     End Class
 
     Public Class ParameterValidationResultDTO : Inherits BaseDTO
@@ -207,20 +195,16 @@ Namespace RnD.BusinessLayer.Interfaces.Model
 
     Public Class MethodHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
-        Public Property Sample As Decimal?
         Public Property MethodId As Decimal?
         Public Property MethodNode As Decimal?
-        Public Property ShortDescription As String
         Public Property TransactionId As Decimal?
     End Class
 
-    ''' A method definition of a parameter (by Parameter), as assignable or as assigned.
     Public Class MixedMethodDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Parameter As Decimal?
         Public Property MethodId As Decimal?
         Public Property MethodNode As Decimal?
-        Public Property ShortDescription As String
     End Class
 
     Public Class ResultValidationUserAttribute
@@ -229,14 +213,12 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Attribute As String
     End Class
 
-    ''' A predefined comment text of a comment group.
     Public Class CommentDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property ObjectType As ObjectType
         Public Property Comment As String
     End Class
 
-    ''' A status and life cycle whose reanalysis needs a comment.
     Public Class CommentRule
         Public Property Id As Decimal?
         Public Property Status As Decimal?
@@ -254,8 +236,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
 
     Public Class DTOWithLifecycle : Inherits BaseDTO : Implements IDTOWithLifecycle
         Public Property Id As Decimal? Implements IDTOWithLifecycle.Id
-        Public Property Status As Decimal? Implements IDTOWithLifecycle.Status
-        Public Property LifeCycle As Decimal? Implements IDTOWithLifecycle.LifeCycle
     End Class
 
     Public Class SingleCommentDTO : Inherits BaseDTO
@@ -271,7 +251,6 @@ End Namespace
 
 Namespace RnD.BusinessLayer.EF.Helpers
     Public Class ResponseHelper
-        ''' The key and the properties whose values differ between what the client sent and what the server made of it.
         Public Shared Function GetUpdatedProperties(aClient As Object, aServer As Object) As Dictionary(Of String, Object)
             Return aServer.GetType().GetProperties().Where(Function(p) p.Name = "Id" OrElse Not Samples.Same(p.GetValue(aClient), p.GetValue(aServer))).ToDictionary(Function(p) p.Name, Function(p) p.GetValue(aServer))
         End Function
@@ -309,7 +288,6 @@ Namespace RnD.BusinessLayer
 
         Public Property EventManagerType As EventManagerType Implements Interfaces.Factory.IEventAwareObjectFactory.EventManagerType
 
-        ''' The sample as this unit of work changes it: a copy staged for saving on the first call.
         Public Function EditSample(aId As Decimal?) As SampleFullDTO
             Dim lSample As SampleFullDTO = Nothing
             If Not mEditedSamples.TryGetValue(CDec(If(aId, 0D)), lSample) Then
@@ -396,7 +374,6 @@ Namespace RnD.BusinessLayer
         End Property
     End Class
 
-    ''' Sample lists: filtered, ordered and paged reads of the stored samples.
     Public Class Samples
         Inherits Table(Of SampleFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -431,7 +408,6 @@ Namespace RnD.BusinessLayer
             Return Matching(Function(s) Equals(s.Request, aRequest))
         End Function
 
-        ''' The grid: task filters, then the scanned samples, the workspaces and the description search, ordered and paged.
         Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aLayoutFields As List(Of String), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal(), aWorkspaceIds As List(Of Decimal), aExpression As String, aWorkspaceId As Decimal?) As ODataWrapper(Of SampleFullDTO)
             Dim lRows = GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(s) (If(aScanned, {}).Length = 0 OrElse aScanned.Contains(CDec(s.Id))) AndAlso
                 (If(aWorkspaceIds, New List(Of Decimal)).Count = 0 OrElse aWorkspaceIds.Contains(CDec(If(s.Workspace, 0D)))) AndAlso (aWorkspaceId Is Nothing OrElse Equals(s.Workspace, aWorkspaceId)) AndAlso
@@ -448,7 +424,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' One sample: read with or without its parts, create, copy, plan, assign and update.
     Public Class SampleService
         Inherits Table(Of SampleFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -480,13 +455,11 @@ Namespace RnD.BusinessLayer
             Return Read(aId, False, True, False)
         End Function
 
-        ''' Stores the new sample and gives back a copy of it.
         Private Function Store(aSample As SampleFullDTO) As SampleFullDTO
             Save(aSample)
             Return Samples.Copy(Of SampleFullDTO)(aSample)
         End Function
 
-        ''' A new sample of the sample type, with the task filter's values set where the sample has such a property.
         Public Function Create(aSampleType As Decimal?, aVersion As Decimal?, aFilter As List(Of TaskFilterDTO)) As SampleFullDTO
             Dim lSample As New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion}
             For Each lFilter In If(aFilter, New List(Of TaskFilterDTO)).Where(Function(f) f?.Field IsNot Nothing)
@@ -511,13 +484,11 @@ Namespace RnD.BusinessLayer
             Return Store(lCopy)
         End Function
 
-        ''' The sample types that may be assigned to the sample as sub-samples.
         Public Function GetAssignableSamples(aSample As Decimal?) As IQueryable(Of AssignableSampleTypeDTO)
             Dim lType = GetHeader(aSample).SampleType
             Return Uow.Table(Of AssignableSampleTypeDTO)().All().Where(Function(t) Equals(t.ParentSampleType, lType)).AsQueryable()
         End Function
 
-        ''' Creates Counter sub-samples of each sample type under the sample.
         Public Sub AssignSamples(aSample As Decimal?, aSampleTypes As AssignedSampleTypeDTO())
             Dim lParent = GetHeader(aSample)
             For Each lType In aSampleTypes
@@ -537,7 +508,6 @@ Namespace RnD.BusinessLayer
             Uow.EditSample(aSample).AssignedObjects.RemoveAll(Function(o) Equals(o.Id, aObjectId) AndAlso (aDescription Is Nothing OrElse o.Description = aDescription))
         End Sub
 
-        ''' Each parameter group goes to the sample with the next free node of that group.
         Public Sub AssignParameterProfiles(aGroups As IEnumerable(Of MixedParameterGroupDTO))
             For Each lGroup In aGroups
                 Dim lSample = GetHeader(lGroup.SampleId)
@@ -546,7 +516,6 @@ Namespace RnD.BusinessLayer
             Next
         End Sub
 
-        ''' A changed status needs a comment where the stored status and life cycle ask for one.
         Public Sub CheckRequiredComments(aSample As SampleFullDTO, aId As Decimal?)
             Dim lStored = GetHeader(aId)
             If Not Equals(aSample.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aSample.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
@@ -554,7 +523,6 @@ Namespace RnD.BusinessLayer
             End If
         End Sub
 
-        ''' Sets on the stored sample every property that the client changed.
         Public Sub UpdateSample(aSample As SampleFullDTO, aOriginal As SampleFullDTO)
             Dim lSample = Uow.EditSample(aSample.Id)
             For Each lProperty In GetType(SampleFullDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId", "ParameterGroups"}.Contains(p.Name))
@@ -579,7 +547,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' The sample's info cards without their info fields.
         Public Function GetLazy(aSample As Decimal?) As IQueryable(Of InfoCardFullDTO)
             Return Uow.Sample.GetSampleInfoCards(aSample).InfoCards.Select(Function(c) New InfoCardFullDTO With {.Id = c.Id, .InfoCardNodeNumber = c.InfoCardNodeNumber}).AsQueryable()
         End Function
@@ -593,7 +560,6 @@ Namespace RnD.BusinessLayer
         Public Function GetLazy(aSample As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?) As IQueryable(Of InfoFieldFullDTO)
             Return Uow.Sample.GetSampleInfoCards(aSample).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
         End Function
-        ''' Sets the changed values on the info fields of the stored samples (found by Sample, InfoCard, InfoCardNodeNumber and Id).
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
             For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
                 Dim lCard = Uow.EditSample(lField.Sample).InfoCards.FirstOrDefault(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber))
@@ -646,7 +612,6 @@ Namespace RnD.BusinessLayer
             Save(lGroup)
         End Sub
 
-        ''' A new node of the group on the same sample, with the group's parameters copied to it.
         Public Function ReanalyseParameterGroup(aGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
             Dim lNode = GetAll(aGroup.SampleId).Where(Function(g) Equals(g.ParameterGroup, aGroup.ParameterGroup)).Max(Function(g) g.ParameterGroupNode) + 1
             Dim lNew = Samples.Copy(Of ParameterGroupFullDTO)(aGroup)
@@ -683,7 +648,6 @@ Namespace RnD.BusinessLayer
             Return GetAll(aSample, aGroup, aGroupNode, False, Nothing).Select(Function(p) Samples.Copy(Of MixedParameterDTO)(p))
         End Function
 
-        ''' Every node of the parameter in the group, i.e. the parameter and its reanalyses.
         Public Function GetParameterReAnalysis(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As List(Of ParameterHeaderDTO)
             Return GetAll(aSample, aGroup, aGroupNode, False, Nothing).Where(Function(p) Equals(p.Parameter, aParameter)).OrderBy(Function(p) p.ParameterNode).Select(Function(p) Samples.Copy(Of ParameterHeaderDTO)(p)).ToList()
         End Function
@@ -705,7 +669,6 @@ Namespace RnD.BusinessLayer
             Uow.Table(Of ParameterDocumentDTO)().Delete(aDocument)
         End Sub
 
-        ''' A parameter is valid while it is on its sample and not cancelled.
         Public Function CustomValidate(aParameter As ParameterFullDTO) As ParameterValidationResultDTO
             Dim lStored = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
             Return New ParameterValidationResultDTO With {.IsValid = Not Equals(lStored.Status, SampleParameterGroups.CancelledStatus), .Message = If(Equals(lStored.Status, SampleParameterGroups.CancelledStatus), "The parameter is cancelled.", Nothing)}
@@ -717,7 +680,6 @@ Namespace RnD.BusinessLayer
             Save(lStored)
         End Sub
 
-        ''' A new node of the parameter in the same group.
         Public Sub ReanalyseParameter(aParameter As ParameterFullDTO)
             Dim lNew = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
             lNew.Id = Nothing : lNew.Comment = Nothing
@@ -744,7 +706,6 @@ Namespace RnD.BusinessLayer
             Return GetAll(aSample, aGroup, aGroupNode, aParameter, aNode).FirstOrDefault(Function(m) Equals(m.MethodId, aMethod) AndAlso Equals(m.MethodNode, aMethodNode))
         End Function
 
-        ''' A new node of the method on the same parameter, not yet started.
         Public Function ReanalyseMethod(aMethod As MethodFullDTO) As MethodHeaderDTO
             Dim lSiblings = GetAll(aMethod.Sample, aMethod.ParameterGroup, aMethod.ParameterGroupNode, aMethod.Parameter, aMethod.ParameterNode).Where(Function(m) Equals(m.MethodId, aMethod.MethodId)).ToList()
             If lSiblings.Count = 0 Then Throw New BusinessException($"Method {aMethod.MethodId} is not on sample {aMethod.Sample}.")
@@ -760,7 +721,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' The parameter definitions of the group that are not yet on that node of the group.
         Public Function GetAssignableParameterDefinitions(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?) As IEnumerable(Of MixedParameterDTO)
             Dim lAssigned = Uow.SampleParameters.GetAll(aSample, aGroup, aGroupNode, False, Nothing).Select(Function(p) p.Parameter).ToList()
             Return All().Where(Function(d) Equals(d.ParameterGroup, aGroup) AndAlso Not lAssigned.Contains(d.Parameter))
@@ -772,14 +732,12 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' The method definitions of the parameter that are not yet on that node of the parameter.
         Public Function GetAssignableMethodDefinitions(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?) As IEnumerable(Of MixedMethodDTO)
             Dim lAssigned = Uow.SampleParameterMethods.GetMethods(aSample, aGroup, aGroupNode, aParameter, aNode).Select(Function(m) m.MethodId).ToList()
             Return All().Where(Function(d) Equals(d.Parameter, aParameter) AndAlso Not lAssigned.Contains(d.MethodId))
         End Function
     End Class
 
-    ''' The result validation grid of a sample (the context): its parameters with the given attribute value, paged.
     Public Class SampleResultValidation
         Inherits Table(Of ParameterFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -803,7 +761,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' Predefined comments, comment rules and the history notes of records.
     Public Class CommentService
         Inherits Table(Of HistoryDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -814,7 +771,6 @@ Namespace RnD.BusinessLayer
             Return Uow.Table(Of CommentDTO)().All().Where(Function(c) c.ObjectType = aGroup)
         End Function
 
-        ''' The history of the record that the JSON names by TypeName and Id, newest first.
         Public Function GetHeaders(aDto As String) As IEnumerable(Of HistoryDTO)
             Dim lRecord = JsonConvert.DeserializeObject(Of DTOWithLifecycle)(aDto)
             Return All().Where(Function(h) h.ObjectType = lRecord.TypeName AndAlso Equals(h.ObjectId, lRecord.Id)).OrderByDescending(Function(h) h.Date).ThenByDescending(Function(h) h.Id)
