@@ -12,16 +12,14 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Value As String
     End Class
 
-    Public Class StudyFullDTO : Inherits BaseDTO
-        Public Property Id As Decimal?
-        Public Property Description As String
-    End Class
-End Namespace
-
-Namespace RnD.BusinessLayer.Interfaces
     Public Class ODataWrapper(Of T)
         Public Property Count As Integer
         Public Property Value As List(Of T)
+    End Class
+
+    Public Class StudyFullDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
     End Class
 End Namespace
 

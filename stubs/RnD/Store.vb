@@ -47,7 +47,12 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Shared Function SameKey(a As Object, b As Object) As Boolean
-            Return KeyOf(a).Select(Function(x) If(x Is Nothing, "", x.ToString())).SequenceEqual(KeyOf(b).Select(Function(x) If(x Is Nothing, "", x.ToString())))
+            Return KeyOf(a).Select(AddressOf KeyText).SequenceEqual(KeyOf(b).Select(AddressOf KeyText))
+        End Function
+
+        ''' A key as text; decimals without trailing zeros, so that 2 and 2.0 are the same key.
+        Public Shared Function KeyText(aKey As Object) As String
+            Return If(TypeOf aKey Is Decimal, CDec(aKey).ToString("G29", Globalization.CultureInfo.InvariantCulture), If(aKey?.ToString(), ""))
         End Function
     End Class
 
@@ -65,7 +70,7 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function Find(ParamArray aKey As Object()) As T
-            Return All().FirstOrDefault(Function(x) DataStore.KeyOf(x).Take(aKey.Length).Select(Function(k) If(k Is Nothing, "", k.ToString())).SequenceEqual(aKey.Select(Function(k) If(k Is Nothing, "", k.ToString()))))
+            Return All().FirstOrDefault(Function(x) DataStore.KeyOf(x).Take(aKey.Length).Select(AddressOf DataStore.KeyText).SequenceEqual(aKey.Select(AddressOf DataStore.KeyText)))
         End Function
 
         ''' Stages an insert or replace; gives the item a new id when it has none.

@@ -24,6 +24,37 @@ Public Class MethodsResultsChartsTests
     <Fact>
     Public Sub LooksUpValueLists()
         Assert.Equal({"Red", "Blue"}, Host.Json("FormatValue/GetLookUpValues/Color").Select(Function(l) l("Description").ToString()))
-        Assert.Equal(3, Host.Json("FormatValue/GetLookUpValues").Count())
+        Assert.Equal(5, Host.Json("FormatValue/GetLookUpValues").Count())
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesChartTypes()
+        Assert.Equal({"XBAR"}, Host.Json("ChartType/GetChartTypes?filter=x-bar&take=10").Select(Function(c) c("ShortDescription").ToString()))
+        Assert.Contains(Host.Json("ChartType/GetChartTypesFull"), Function(c) c("ShortDescription").ToString() = "XBAR")
+        ' A filter on Attributes runs on the attribute query.
+        Assert.Equal({"XBAR"}, Host.Json("ChartType/GetHeaders?$filter=Attributes/any(a:a/Value eq 'ISO 7870')").Select(Function(c) c("ShortDescription").ToString()))
+        Assert.Equal({"XBAR"}, Host.Json("ChartType/GetHeaders?$filter=VisualStyle eq 'Line'").Select(Function(c) c("ShortDescription").ToString()))
+        Assert.Equal("Histogram", Host.Json("ChartType/GetFull?id=2&version=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndSavesChartTypes()
+        Dim lEmpty = Host.Json("ChartType/GetEmpty")
+        Assert.Equal(1, lEmpty("Version").Value(Of Integer))
+        Assert.False(lEmpty("Active").Value(Of Boolean))
+        Dim lNew = Host.Json("ChartType/CreateNewVersion?id=2&version=1")
+        Assert.Equal({"2", "False", "Histogram"}, {lNew("Version").ToString(), lNew("Active").ToString(), lNew("Description").ToString()})
+        Assert.Equal(2, Host.Json("ChartType/GetEditableVersion?id=2")("Version").Value(Of Integer))
+        Dim lEdited = CType(lNew.DeepClone(), JObject)
+        lEdited("Description") = "Histogram of results"
+        Host.Json("ChartType/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lNew}})
+        Assert.Equal("Histogram of results", Host.Json("ChartType/GetFull?id=2&version=2")("Description").ToString())
+        Assert.Equal("Histogram", Host.Json("ChartType/GetFull?id=2&version=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LooksUpDataPointUnitsAndChartTypeStyles()
+        Assert.Equal({"Sample", "Day"}, Host.Json("ChartType/GetDataPointUnits").ToObject(Of String()))
+        Assert.Equal({"Mean", "Limit"}, Host.Json("ChartType/GetChartTypeStyles?visualStyle=Line&id=1&version=1").Select(Function(s) s("Description").ToString()))
     End Sub
 End Class

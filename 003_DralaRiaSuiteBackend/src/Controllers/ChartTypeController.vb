@@ -5,6 +5,7 @@ Imports Microsoft.Web.Http.Data
 Imports RnD.Common.Enums
 Imports Newtonsoft.Json
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports System.Net.Http
 Imports RnD.BusinessLayer.Interfaces.Model
