@@ -57,4 +57,23 @@ Public Class MethodsResultsChartsTests
         Assert.Equal({"Sample", "Day"}, Host.Json("ChartType/GetDataPointUnits").ToObject(Of String()))
         Assert.Equal({"Mean", "Limit"}, Host.Json("ChartType/GetChartTypeStyles?visualStyle=Line&id=1&version=1").Select(Function(s) s("Description").ToString()))
     End Sub
+
+    <Fact>
+    Public Sub ViewsAndEditsCharts()
+        Dim lChart = Host.Json("Chart/GetFull/1")
+        Assert.Equal(7.1D, lChart("DataPoints")(0)("Value").Value(Of Decimal))
+        Dim lEdited = CType(lChart.DeepClone(), JObject)
+        lEdited("Description") = "pH of tap water"
+        Assert.Null(Host.Json("Charts/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lChart}})(0)("OriginalEntity").Value(Of String))
+        Assert.Equal("pH of tap water", Host.Json("Chart/GetFull/1")("Description").ToString())
+        ' A missing change set is answered with an empty one.
+        Assert.Empty(Host.Json("Charts/Submit", JValue.CreateNull()))
+    End Sub
+
+    <Fact>
+    Public Sub LicensedActionsOfTheGroupAreRefused()
+        For Each lPath In {"Charts/Get?expression=", "Chart/CanMergeCharts?aChartShortDescriptions=PH-XBAR", "Chart/GetChartsForParameterWithActiveDatapoints?aSample=1&aParameterGroup=&aParameterGroupNode=&aParameter=&aParameterNode="}
+            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
+        Next
+    End Sub
 End Class

@@ -14,7 +14,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
     ''' <summary>
     ''' Listing charts requires the APPLIC functional access right.
     ''' </summary>
-    <AuthorizeByUserLicense(Enums.FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
     Public Function [Get](<FromUri()> filter As Model.TaskFilterDTO(), <FromUri()> scannedElements As Decimal(), <FromUri()> expression As String) As Model.ODataWrapper(Of Model.ChartFullDTO)
       Try
         Return CreateUnitOfWork(Enums.EventManagerType.None).Charts.GetHeaders(filter.ToList, OrderBy, Skip, Take, scannedElements, expression)
@@ -30,7 +30,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
     Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
       ' A missing body is answered with 200 and an empty change set rather than an error.
       If aChangeSet Is Nothing Then
-        Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry).ToArray)
+        Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
       End If
 
       Dim chartChangeSet As List(Of ChangeSetEntry) = aChangeSet.ToList()
