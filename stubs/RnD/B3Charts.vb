@@ -67,10 +67,6 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property Chart As ChartService
         ReadOnly Property Charts As ChartService
     End Interface
-
-    Partial Public Interface IEventAwareObjectFactory
-        Property EventManagerType As EventManagerType
-    End Interface
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -90,7 +86,6 @@ Namespace RnD.BusinessLayer
                 Return New ChartService(Me)
             End Get
         End Property
-        Public Property EventManagerType As EventManagerType Implements Interfaces.Factory.IEventAwareObjectFactory.EventManagerType
     End Class
 
     Public Class StyleService

@@ -30,6 +30,7 @@ Namespace RnD.BusinessLayer
         Private ReadOnly mSession As FactorySession
         Private ReadOnly mTimeZoneId As TimeZoneId
         Private mDisposed As Boolean
+        Private Shared mLastTransaction As Long
 
         Public Sub New(aConnectionName As String, aDatabaseAccessMode As DatabaseAccessMode, aEventManagerType As EventManagerType, aTask As String, aTaskType As String, aBrowserGuid As Guid,
                        aUseDataLanguagePref As NullableBool, aDataLanguage As String, aUserAppLanguagePref As String, aTimeZoneId As TimeZoneId, aIsGsmSession As Boolean, aSourceConnectionName As String)
@@ -41,7 +42,7 @@ Namespace RnD.BusinessLayer
         Public Sub New(aConnectionName As String, aDataBaseAccessMode As DatabaseAccessMode, aTimeZoneId As TimeZoneId)
             Store = DataStore.For(aConnectionName)
             mTimeZoneId = aTimeZoneId
-            mSession = New FactorySession With {.DatabaseName = aConnectionName, .TransactionId = Guid.NewGuid(), .User = New SessionUser(Me, aConnectionName)}
+            mSession = New FactorySession With {.DatabaseName = aConnectionName, .TransactionId = Threading.Interlocked.Increment(mLastTransaction), .User = New SessionUser(Me, aConnectionName)}
         End Sub
 
         Public Sub Stage(aWrite As Action(Of DataStore))
@@ -114,7 +115,7 @@ Namespace RnD.BusinessLayer
     Public Class FactorySession
         Implements Interfaces.ISession
         Public Property DatabaseName As String
-        Public Property TransactionId As Guid
+        Public Property TransactionId As Decimal
         Public Property User As SessionUser Implements Interfaces.ISession.User
         Public Property Task As SessionTask Implements Interfaces.ISession.Task
         Public Property UserAppLanguagePref As String

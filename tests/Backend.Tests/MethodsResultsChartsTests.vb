@@ -75,5 +75,39 @@ Public Class MethodsResultsChartsTests
         For Each lPath In {"Charts/Get?expression=", "Chart/CanMergeCharts?aChartShortDescriptions=PH-XBAR", "Chart/GetChartsForParameterWithActiveDatapoints?aSample=1&aParameterGroup=&aParameterGroupNode=&aParameter=&aParameterNode="}
             Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
         Next
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Method/LogAuditForTrainigMode?" & OvenDrying, New Object).Status)
+    End Sub
+
+    Private Const OvenDrying As String = "aSampleId=3&aParameterGroup=21&aParameterGroupNode=1&aParameter=31&aParameterNode=1&aMethodID=41&aMethodNode=1"
+
+    <Fact>
+    Public Sub ListsAParametersMethodsAndTheirReanalyses()
+        Assert.Equal({"1", "2"}, Host.Json("Method/GetParameterMethods/3?parameterGroupId=21&parameterGroupNode=1&parameterId=31&parameterNode=1").Select(Function(m) m("MethodNode").ToString()))
+        Assert.Equal({"2", "3"}, Host.Json("Method/GetMethodReAnalysis?aSampleId=3&aParameterGroupId=21&aParameterGroupNode=1&aParameterId=31&aParameterNode=1&aMethodId=41&aMethodNode=1").Select(Function(m) m("Id").ToString()))
+        ' The second analysis is cancelled.
+        Assert.True(Host.Json("Method/ReanalysisAllowed", New With {.Id = 2}).Value(Of Boolean))
+        Assert.False(Host.Json("Method/ReanalysisAllowed", New With {.Id = 3}).Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndReadsMethodCellsAndTheirValueLists()
+        Assert.False(Host.Json("Method/CheckIfMethodCellsAreCreated", New With {.Id = 2}).Value(Of Boolean))
+        Assert.Equal({"Weight before", "Weight after", "Appearance"}, Host.Json("Method/CreateMethodCells", New With {.Id = 2}).Select(Function(c) c("Description").ToString()))
+        Assert.True(Host.Json("Method/CheckIfMethodCellsAreCreated", New With {.Id = 2}).Value(Of Boolean))
+        Assert.Equal(3, Host.Json("Method/GetMethodCells?sampleId=3&parameterGroupId=21&parameterGroupNode=1&parameterId=31&parameterNode=1&methodId=41&methodNode=1").Count())
+        Assert.Equal("Appearance", Host.Json("Method/GetMethodCell?aCellId=3&" & OvenDrying)("Description").ToString())
+        Assert.Equal({"OK", "BURNT"}, Host.Json("Method/GetValueListForMethodCell?aMethodId=41&aCellId=3&aCellVersion=")("Values").Select(Function(v) v("Value").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub ListsAndSavesWorklistMethods()
+        Dim lPage = Host.Json("Methods/Get?filter[0].Field=Sample&filter[0].Value=3&$orderby=MethodNode desc&take=1&expression=")
+        Assert.Equal({"2", "3"}, {lPage("Count").ToString(), lPage("Value")(0)("Id").ToString()})
+        Dim lRow = CType(Host.Json("Methods/Get?filter[0].Field=Sample&filter[0].Value=3&take=10&scannedElements[0].Id=2&expression=")("Value").Single(), JObject)
+        Dim lEdited = CType(lRow.DeepClone(), JObject)
+        lEdited("Comment") = "Dried for 4 h"
+        lEdited("ShouldSaveChanges") = True
+        Host.Json("Methods/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lRow}})
+        Assert.Equal({"2"}, Host.Json("Methods/Get?filter[0].Field=Comment&filter[0].Value=Dried for 4 h&take=10&expression=")("Value").Select(Function(m) m("Id").ToString()))
     End Sub
 End Class

@@ -92,7 +92,7 @@ Partial Public Class MethodController
     ''' </summary>
     <HttpPost()>
     <ActionExceptionMessage("LogAuditForTrainigMode")>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     Function LogAuditForTrainigMode(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal,
                                     aParameter As Decimal, aParameterNode As Decimal, aMethodID As Decimal, aMethodNode As Decimal) As net.http.httpresponsemessage
         Using bo = CreateUnitOfWork()
