@@ -110,4 +110,26 @@ Public Class MethodsResultsChartsTests
         Host.Json("Methods/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lRow}})
         Assert.Equal({"2"}, Host.Json("Methods/Get?filter[0].Field=Comment&filter[0].Value=Dried for 4 h&take=10&expression=")("Value").Select(Function(m) m("Id").ToString()))
     End Sub
+
+    <Fact>
+    Public Sub ChecksAndFormatsValuesAgainstMeasurementRanges()
+        Dim lCell = New With {.MethodId = 41, .MethodVersion = 1, .CellId = 1, .Description = "Weight before", .Format = "0.000"}
+        ' Within a range its format applies to the diluted value; beyond all ranges the nearest limit is shown.
+        Assert.Equal("2.47", Host.Json("MeasurementRanges/HandleMeasurementRanges?value=1.23456&dilutionValue=2", lCell)("StringValue").ToString())
+        Dim lSheet = Host.Json("MeasurementRanges/HandleSpreadSheetMeasurementRanges", New With {.MethodCell = lCell, .Values = {1D, 0.2D, 9D}})
+        Assert.Equal({"1.00", "<0.50", ">5.00"}, lSheet("Results").Select(Function(r) r("StringValue").ToString()))
+        ' A range that refuses values beyond it fails the action.
+        Dim lAnswer = Host.Send("MeasurementRanges/HandleMeasurementRanges?value=9&dilutionValue=", New With {.MethodId = 41, .CellId = 2, .Description = "Weight after"})
+        Assert.Equal(HttpStatusCode.InternalServerError, lAnswer.Status)
+        Assert.Contains("outside the measurement range of Weight after", lAnswer.Body)
+    End Sub
+
+    <Fact>
+    Public Sub ShowsTheMeasurementRangeSetup()
+        Assert.Equal({"2", "1"}, Host.Json("MeasurementRanges/GetForMethodDefinition?id=41&version=1").Select(Function(r) r("CellId").ToString()))
+        Assert.Equal("200", Host.Json("MeasurementRanges/GetForEquipment?id=7&version=1")(0)("HighLimit").ToString())
+        Assert.Equal({"Water", "Fat"}, Host.Json("MeasurementRanges/GetComponents").Select(Function(c) c("Description").ToString()))
+        Dim lTypes = Host.Json("MeasurementRanges/GetMeasurementRangeLimitsAndValidationTypes")
+        Assert.Equal({"LowLimit", "HighLimit", "Warning", "Reject"}, lTypes("Limits").Concat(lTypes("ValidationTypes")).Select(Function(t) t.ToString()))
+    End Sub
 End Class
