@@ -66,7 +66,7 @@ Namespace RnD.BusinessLayer
     End Class
 
     ''' The cells that a method definition (MethodId) gives each of its sample methods, with their value lists.
-    Public Class MethodCellDefinition
+    Partial Public Class MethodCellDefinition
         Public Property Id As Decimal?
         Public Property MethodId As Decimal?
         Public Property CellId As Decimal?
@@ -132,7 +132,7 @@ Namespace RnD.BusinessLayer
         End Sub
     End Class
 
-    Public Class SampleMethodCells
+    Partial Public Class SampleMethodCells
         Inherits Table(Of MethodCellHeaderDTO)
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)

@@ -15,6 +15,8 @@ Namespace RnD.Common.Enums
         EntityManager
         StudyEventManager
         SampleEventManager
+        MethodCellValidate
+        Unknown
     End Enum
 
     Public Enum NullableBool

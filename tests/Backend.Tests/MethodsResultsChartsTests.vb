@@ -92,9 +92,9 @@ Public Class MethodsResultsChartsTests
     <Fact>
     Public Sub CreatesAndReadsMethodCellsAndTheirValueLists()
         Assert.False(Host.Json("Method/CheckIfMethodCellsAreCreated", New With {.Id = 2}).Value(Of Boolean))
-        Assert.Equal({"Weight before", "Weight after", "Appearance"}, Host.Json("Method/CreateMethodCells", New With {.Id = 2}).Select(Function(c) c("Description").ToString()))
+        Assert.Equal({"Weight before", "Weight after", "Appearance", "Loss %"}, Host.Json("Method/CreateMethodCells", New With {.Id = 2}).Select(Function(c) c("Description").ToString()))
         Assert.True(Host.Json("Method/CheckIfMethodCellsAreCreated", New With {.Id = 2}).Value(Of Boolean))
-        Assert.Equal(3, Host.Json("Method/GetMethodCells?sampleId=3&parameterGroupId=21&parameterGroupNode=1&parameterId=31&parameterNode=1&methodId=41&methodNode=1").Count())
+        Assert.Equal(4, Host.Json("Method/GetMethodCells?sampleId=3&parameterGroupId=21&parameterGroupNode=1&parameterId=31&parameterNode=1&methodId=41&methodNode=1").Count())
         Assert.Equal("Appearance", Host.Json("Method/GetMethodCell?aCellId=3&" & OvenDrying)("Description").ToString())
         Assert.Equal({"OK", "BURNT"}, Host.Json("Method/GetValueListForMethodCell?aMethodId=41&aCellId=3&aCellVersion=")("Values").Select(Function(v) v("Value").ToString()))
     End Sub
@@ -131,5 +131,30 @@ Public Class MethodsResultsChartsTests
         Assert.Equal({"Water", "Fat"}, Host.Json("MeasurementRanges/GetComponents").Select(Function(c) c("Description").ToString()))
         Dim lTypes = Host.Json("MeasurementRanges/GetMeasurementRangeLimitsAndValidationTypes")
         Assert.Equal({"LowLimit", "HighLimit", "Warning", "Reject"}, lTypes("Limits").Concat(lTypes("ValidationTypes")).Select(Function(t) t.ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub ValidatesAndRecalculatesMethodCellsThroughCustomFunctions()
+        Dim lCells = {New With {.CellId = 1, .Description = "Weight before", .Value = "2.000", .Format = "0.000"}, New With {.CellId = 2, .Description = "Weight after", .Value = "1.800", .Format = "0.000"},
+                      New With {.CellId = 3, .Description = "Appearance", .Value = "WET", .Format = ""}, New With {.CellId = 4, .Description = "Loss %", .Value = "", .Format = "0.00"}}
+        Dim lMethod = New With {.MethodId = 41, .MethodCells = lCells}
+        Dim lValidation = Host.Json("CustomFunction/ValidateMethodCell?aMethodCellId=3&aTargetCf=LossOnDrying", lMethod)
+        Assert.Equal({"WET is not in the value list of Appearance."}, lValidation("Messages").ToObject(Of String()))
+        Assert.Equal({"LossOnDrying"}, Host.Json("CustomFunction/GetCalculationPostBackFunctions").ToObject(Of String()))
+        Dim lPostBack = Host.Json("CustomFunction/CalculationFunctionPostBack?cellId=2&t=Calculation&vcf=LossOnDrying", lMethod)
+        Assert.Equal("10.00", lPostBack("Result")("MethodCells")(3)("Value").ToString())
+        Dim lAverage = Host.Json("CustomFunction/ExecuteSimpleCalculation", New With {.Method = lMethod, .TargetCellId = 4, .SourceCellIds = {1, 2}, .Operation = "Average"})
+        Assert.Equal("1.90", lAverage("Result")("MethodCells")(3)("Value").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub RunsANamedGenericFunctionOverContexts()
+        ' CancelSampleMethod cancels the method of each context; with aSkipSave nothing is kept.
+        Assert.Equal("4", Host.Json("CustomFunction/Execute?FunctionName=CancelSampleMethod&aSkipSave=true", {"4"})("Results")(0)("Id").ToString())
+        Assert.True(Host.Json("Method/ReanalysisAllowed", New With {.Id = 4}).Value(Of Boolean))
+        Dim lRun = Host.Json("CustomFunction/Execute?FunctionName=CancelSampleMethod", {"4", "99"})
+        Assert.Equal({1, 1}, {lRun("Results").Count(), lRun("Errors").Count()})
+        Assert.False(Host.Json("Method/ReanalysisAllowed", New With {.Id = 4}).Value(Of Boolean))
+        Assert.Equal("FunctionContext is empty", Host.Json("CustomFunction/Execute?FunctionName=CancelSampleMethod", New String() {}).ToString())
     End Sub
 End Class
