@@ -18,7 +18,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Description As String
         Public Property Active As Boolean
         Public Property VisualStyle As String
-        Public Property DataPointUnit As String
         Public Property Attributes As New List(Of ChartTypeAttributeDTO)
     End Class
 
@@ -36,7 +35,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property ChartTypeVersion As Decimal?
         Public Property VisualStyle As String
         Public Property Description As String
-        Public Property Color As String
     End Class
 
     Public Class ChartDataPointDTO
@@ -98,7 +96,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' Chart types are versioned: a new version is a stored copy with the next version number, inactive (editable) until activated.
     Public Class ChartTypeService
         Inherits Table(Of ChartTypeFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -125,7 +122,6 @@ Namespace RnD.BusinessLayer
         Public Function GetDataPointUnits() As List(Of String)
             Return Uow.ValueFormatter.GetLookUpValues("DataPointUnit").Select(Function(l) l.Value).ToList()
         End Function
-        ''' Headers whose short description or description contains the filter, paged.
         Public Function GetFilteredHeaders(aFilter As String, aSkip As Integer, aTake As Integer) As IQueryable(Of ChartTypeHeaderDTO)
             Return All().Where(Function(c) String.IsNullOrEmpty(aFilter) OrElse (c.ShortDescription & " " & c.Description).IndexOf(aFilter, StringComparison.OrdinalIgnoreCase) >= 0).Skip(aSkip).Take(aTake).
                 Select(Function(c) New ChartTypeHeaderDTO With {.Id = c.Id, .Version = c.Version, .ShortDescription = c.ShortDescription, .Description = c.Description, .Active = c.Active}).AsQueryable()
@@ -141,7 +137,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' A chart follows sample parameters through its data points; a key left out (Nothing) matches any.
     Public Class ChartService
         Inherits Table(Of ChartFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -157,11 +152,9 @@ Namespace RnD.BusinessLayer
         Public Function GetChartsForParameterWithActiveDatapoints(aSample As Decimal?, aParameterGroup As Decimal?, aParameterGroupNode As Decimal?, aParameter As Decimal?, aParameterNode As Decimal?) As List(Of String)
             Return GetFullChartsForParameterWithActiveDataPoints(aSample, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode).Select(Function(c) c.ShortDescription).ToList()
         End Function
-        ''' A JSON chart specification: per chart its title, visual style and the values of its active data points.
         Public Function GetChartVisualizationCode(aShortDescriptions As List(Of String)) As String
             Return JsonConvert.SerializeObject(All().Where(Function(c) aShortDescriptions.Contains(c.ShortDescription)).Select(Function(c) New With {.title = c.Description, .style = Uow.ChartType.Find(c.ChartTypeId, c.ChartTypeVersion)?.VisualStyle, .values = c.DataPoints.Where(Function(p) p.Active).Select(Function(p) p.Value)}))
         End Function
-        ''' Charts can be merged when there are several and they share one chart type.
         Public Function CanMergeCharts(aShortDescriptions As List(Of String)) As Boolean
             Dim lCharts = All().Where(Function(c) aShortDescriptions.Contains(c.ShortDescription)).ToList()
             Return lCharts.Count > 1 AndAlso lCharts.Select(Function(c) c.ChartTypeId).Distinct().Count() = 1

@@ -19,7 +19,6 @@ Namespace RnD.CustomFunctionTypes
         Function Execute(aContext As String) As Object
     End Interface
 
-    ''' Works on a method's cells (in place) after cell aCellId changed; gives the problems it found.
     Public Interface IMethodCellFunction
         Function Execute(aMethod As MethodFullDTO, aCellId As Decimal?, aActionType As PostActionType) As List(Of String)
     End Interface
@@ -53,7 +52,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Result As T
     End Class
 
-    ''' Sets the target cell to the Sum, Average, Min or Max of the source cells' values.
     Public Class BasicCalculationDTO
         Public Property Method As MethodFullDTO
         Public Property TargetCellId As Decimal?
@@ -95,7 +93,6 @@ Namespace RnD.BusinessLayer
         Public Function GetTypes(Of T)() As List(Of Type)
             Return If(ConfigurationManager.AppSettings("CustomFunctions"), "").Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(n) Type.GetType(n.Trim(), True)).Where(Function(x) GetType(T).IsAssignableFrom(x)).ToList()
         End Function
-        ''' A new instance of the configured T named aName, given the unit of work when its constructor takes one.
         Public Function GetCustomFunction(Of T)(aName As String) As T
             Dim lType = GetTypes(Of T)().FirstOrDefault(Function(x) x.Name = aName)
             If lType Is Nothing Then Throw New BusinessException($"Custom function {aName} of type {GetType(T).Name} not found.")
@@ -111,7 +108,6 @@ Namespace RnD.BusinessLayer
         Public Function GetPostBackCustomFunctions() As List(Of String)
             Return mUow.CustomFunctionResolver.GetTypes(Of IMethodCellFunction)().Select(Function(x) x.Name).ToList()
         End Function
-        ''' Runs vcf, else the functions of the method's cells, on the method.
         Public Function CalculationFunctionPostBack(aCellId As Decimal?, aFunction As String, aMethod As MethodFullDTO, aType As PostActionType) As PostActionResult(Of MethodFullDTO)
             Dim lNames = If(aFunction IsNot Nothing, {aFunction}, aMethod.MethodCells.Select(Function(c) c.CustomFunction).Where(Function(n) Not String.IsNullOrEmpty(n)).Distinct())
             Return New PostActionResult(Of MethodFullDTO) With {.ActionType = aType, .Messages = lNames.SelectMany(Function(n) mUow.CustomFunctionResolver.GetCustomFunction(Of IMethodCellFunction)(n).Execute(aMethod, aCellId, aType)).ToList(), .Result = aMethod}
@@ -133,7 +129,6 @@ Namespace RnD.BusinessLayer
     End Class
 
     Partial Public Class SampleMethodCells
-        ''' The target function's findings, and a value missing from the cell's value list.
         Public Function Validate(aCellId As Decimal, aTargetCf As String, aMethod As MethodFullDTO) As ValidationResultDTO(Of MethodFullDTO)
             Dim lMessages = If(String.IsNullOrEmpty(aTargetCf), New List(Of String), Uow.CustomFunctionResolver.GetCustomFunction(Of IMethodCellFunction)(aTargetCf).Execute(aMethod, aCellId, PostActionType.Validation))
             Dim lCell = aMethod.MethodCells.First(Function(c) c.CellId = aCellId)
@@ -145,7 +140,6 @@ Namespace RnD.BusinessLayer
 End Namespace
 
 Namespace RnD.CustomFunctions.Examples
-    ''' Loss on drying: "Loss %" from "Weight before" and "Weight after".
     Public Class LossOnDrying
         Implements IMethodCellFunction
         Public Function Execute(aMethod As MethodFullDTO, aCellId As Decimal?, aActionType As PostActionType) As List(Of String) Implements IMethodCellFunction.Execute
@@ -158,7 +152,6 @@ Namespace RnD.CustomFunctions.Examples
         End Function
     End Class
 
-    ''' Cancels the sample method whose id is the context.
     Public Class CancelSampleMethod
         Implements IGenericFunction
         Private ReadOnly mUow As ObjectFactory

@@ -55,7 +55,6 @@ Namespace RnD.BusinessLayer
         Public Property Value As String
     End Class
 
-    ''' System settings are the SystemSetting rows of the store.
     Public Class SystemConfiguration
         Private ReadOnly mUow As ObjectFactory
         Public Sub New(aUow As ObjectFactory)
@@ -66,7 +65,6 @@ Namespace RnD.BusinessLayer
                 Return mUow.Table(Of SystemSetting)().Find("DefaultFormat")?.Value
             End Get
         End Property
-        ''' The variable format ranges by their low limit; the first aCount of them when a count is given.
         Public Function GetAllVariableFormats(aCount As Decimal?) As List(Of FormatDTO)
             Dim lRanges = mUow.Table(Of FormatDTO)().All().OrderBy(Function(f) f.LowLimit)
             Return If(aCount.HasValue, lRanges.Take(CInt(aCount.Value)), lRanges).ToList()
@@ -78,7 +76,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             mUow = aUow
         End Sub
-        ''' The decimal, else the string read as a number, formatted with the format (the system default when none); a text that is no number stays as it is.
         Public Function FormatResult(aDecimal As Decimal?, aString As String, aFormat As String) As FormattedValueDTO
             Dim lNumber As Decimal
             If Not aDecimal.HasValue AndAlso Decimal.TryParse(aString, NumberStyles.Float, CultureInfo.InvariantCulture, lNumber) Then aDecimal = lNumber

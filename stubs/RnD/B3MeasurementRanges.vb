@@ -91,7 +91,6 @@ Namespace RnD.BusinessLayer
             Return New MeasurementRangesLimitsDTO With {.Limits = [Enum].GetNames(GetType(MeasurementRangeLimit)).ToList(), .ValidationTypes = [Enum].GetNames(GetType(MeasurementRangeValidationType)).ToList()}
         End Function
 
-        ''' The value times the dilution, formatted with the format of the cell's range that holds it; beyond all ranges "<" or ">" the nearest limit, unless that range refuses.
         Public Function HandleMeasurementRanges(aValue As Decimal?, aDilution As Decimal?, aCell As MethodCellHeaderDTO) As FormattedValueDTO
             If Not aValue.HasValue Then Return Uow.ValueFormatter.FormatResult(Nothing, Nothing, aCell.Format)
             Dim lValue = aValue.Value * If(aDilution, 1D)

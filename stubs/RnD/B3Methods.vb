@@ -65,7 +65,6 @@ Namespace RnD.BusinessLayer
         End Property
     End Class
 
-    ''' The cells that a method definition (MethodId) gives each of its sample methods, with their value lists.
     Partial Public Class MethodCellDefinition
         Public Property Id As Decimal?
         Public Property MethodId As Decimal?
@@ -87,7 +86,6 @@ Namespace RnD.BusinessLayer
     Partial Public Class SampleParameterMethods
         Public Const CancelledMethodStatus As Decimal = 9D
 
-        ' A copy of the item's members as a T, typed as T.
         Public Shared Function Clone(Of T)(aItem As Object) As T
             Dim lItem = Newtonsoft.Json.Linq.JObject.FromObject(aItem)
             lItem.Remove("TypeName")
@@ -98,19 +96,16 @@ Namespace RnD.BusinessLayer
             Return All().Where(Function(m) m.Sample = aSample AndAlso m.ParameterGroup = aGroup AndAlso m.ParameterGroupNode = aGroupNode AndAlso m.Parameter = aParameter AndAlso m.ParameterNode = aNode).OrderBy(Function(m) m.MethodNode)
         End Function
 
-        ''' The methods of a sample parameter, only those with a short description in aFilter when one is given, with their cells when aWithCells.
         Public Function GetAll(aSample As Decimal?, aGroup As Decimal?, aGroupNode As Decimal?, aParameter As Decimal?, aNode As Decimal?, aWithCells As Boolean, aFilter As List(Of String)) As List(Of MethodFullDTO)
             Dim lMethods = OfParameter(aSample, aGroup, aGroupNode, aParameter, aNode).Where(Function(m) aFilter Is Nothing OrElse aFilter.Contains(m.ShortDescription)).Select(Function(m) Clone(Of MethodFullDTO)(m)).ToList()
             If aWithCells Then lMethods.ForEach(Sub(m) m.MethodCells = Uow.SampleMethodCells.GetAll(m.Sample, m.ParameterGroup, m.ParameterGroupNode, m.Parameter, m.ParameterNode, m.MethodId, m.MethodNode))
             Return lMethods
         End Function
 
-        ''' Every analysis of the method on that parameter: the first one and its reanalyses, by node.
         Public Function GetMethodReAnalysis(aSample As Decimal, aGroup As Decimal, aGroupNode As Decimal, aParameter As Decimal, aNode As Decimal, aMethod As Decimal, aMethodNode As Decimal) As List(Of MethodHeaderDTO)
             Return OfParameter(aSample, aGroup, aGroupNode, aParameter, aNode).Where(Function(m) m.MethodId = aMethod).Select(Function(m) Clone(Of MethodHeaderDTO)(m)).ToList()
         End Function
 
-        ''' A method may be reanalysed when it is stored and not cancelled.
         Public Function ReanalysisAllowed(aMethod As MethodHeaderDTO) As Boolean
             Dim lStored = Find(aMethod.Id)
             Return lStored IsNot Nothing AndAlso lStored.Status <> CancelledMethodStatus
@@ -120,7 +115,6 @@ Namespace RnD.BusinessLayer
             Uow.Table(Of AuditEntry)().Save(New AuditEntry With {.Action = "TrainingModeAccess", .ObjectKey = String.Join("/", aSample, aGroup, aGroupNode, aParameter, aNode, aMethod, aMethodNode), .User = Uow.User.DatabaseUser, .Date = Date.Now})
         End Sub
 
-        ''' The worklist: methods passing the filters (only the scanned ones when some are given), ordered and paged.
         Public Function GetSampleMethodsHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As List(Of MethodHeaderDTO), aInnerColumns As List(Of String), aExpression As String) As ODataWrapper(Of MethodFullDTO)
             Dim lRows = GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(m) aScanned Is Nothing OrElse aScanned.Count = 0 OrElse aScanned.Any(Function(s) s.Id = m.Id)).ToList()
             Return New ODataWrapper(Of MethodFullDTO) With {.Count = lRows.Count, .Value = lRows.Skip(aSkip).Take(If(aTake > 0, aTake, Integer.MaxValue)).ToList()}
@@ -156,7 +150,6 @@ Namespace RnD.BusinessLayer
             Return CellsOf(aMethod).Count > 0
         End Function
 
-        ''' Creates the cells of the method's definition that the method does not have yet; gives all its cells.
         Public Function CreateMethodCells(aMethod As MethodHeaderDTO) As List(Of MethodCellHeaderDTO)
             Dim lCells = CellsOf(aMethod)
             Dim lMethod = Uow.SampleParameterMethods.Find(aMethod.Id)

@@ -50,7 +50,7 @@ Namespace RnD.BusinessLayer
             Return KeyOf(a).Select(AddressOf KeyText).SequenceEqual(KeyOf(b).Select(AddressOf KeyText))
         End Function
 
-        ''' A key as text; decimals without trailing zeros, so that 2 and 2.0 are the same key.
+        ' A key as text: 4 and 4.0 are the same decimal key.
         Public Shared Function KeyText(aKey As Object) As String
             Return If(TypeOf aKey Is Decimal, CDec(aKey).ToString("G29", Globalization.CultureInfo.InvariantCulture), If(aKey?.ToString(), ""))
         End Function
