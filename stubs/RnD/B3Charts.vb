@@ -159,8 +159,10 @@ Namespace RnD.BusinessLayer
             Dim lCharts = All().Where(Function(c) aShortDescriptions.Contains(c.ShortDescription)).ToList()
             Return lCharts.Count > 1 AndAlso lCharts.Select(Function(c) c.ChartTypeId).Distinct().Count() = 1
         End Function
-        Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScannedElements As Decimal(), aExpression As String) As ODataWrapper(Of ChartFullDTO)
-            Return MyBase.GetHeaders(aFilters, aOrderBy, aSkip, aTake)
+        Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal(), aExpression As String) As ODataWrapper(Of ChartFullDTO)
+            Dim lRows = MyBase.GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(c) (If(aScanned, {}).Length = 0 OrElse aScanned.Contains(CDec(c.Id))) AndAlso
+                (String.IsNullOrEmpty(aExpression) OrElse If(c.Description, "").IndexOf(aExpression, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
+            Return New ODataWrapper(Of ChartFullDTO) With {.Count = lRows.Count, .Value = lRows.Skip(aSkip).Take(If(aTake > 0, aTake, Integer.MaxValue)).ToList()}
         End Function
         Public Sub UpdateChart(aChart As ChartFullDTO, aOriginal As ChartFullDTO)
             Save(aChart)

@@ -116,7 +116,8 @@ Namespace RnD.BusinessLayer
         End Sub
 
         Public Function GetSampleMethodsHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As List(Of MethodHeaderDTO), aInnerColumns As List(Of String), aExpression As String) As ODataWrapper(Of MethodFullDTO)
-            Dim lRows = GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(m) aScanned Is Nothing OrElse aScanned.Count = 0 OrElse aScanned.Any(Function(s) s.Id = m.Id)).ToList()
+            Dim lRows = GetHeaders(aFilters, aOrderBy, 0, 0).Value.Where(Function(m) (aScanned Is Nothing OrElse aScanned.Count = 0 OrElse aScanned.Any(Function(s) Equals(s.Id, m.Id))) AndAlso
+                (String.IsNullOrEmpty(aExpression) OrElse If(m.ShortDescription, "").IndexOf(aExpression, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
             Return New ODataWrapper(Of MethodFullDTO) With {.Count = lRows.Count, .Value = lRows.Skip(aSkip).Take(If(aTake > 0, aTake, Integer.MaxValue)).ToList()}
         End Function
 

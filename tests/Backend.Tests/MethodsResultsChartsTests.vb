@@ -103,7 +103,7 @@ Public Class MethodsResultsChartsTests
     Public Sub ListsAndSavesWorklistMethods()
         Dim lPage = Host.Json("Methods/Get?filter[0].Field=Sample&filter[0].Value=3&$orderby=MethodNode desc&take=1&expression=")
         Assert.Equal({"2", "3"}, {lPage("Count").ToString(), lPage("Value")(0)("Id").ToString()})
-        Dim lRow = CType(Host.Json("Methods/Get?filter[0].Field=Sample&filter[0].Value=3&take=10&scannedElements[0].Id=2&expression=")("Value").Single(), JObject)
+        Dim lRow = CType(Host.Json("Methods/Get?filter[0].Field=Sample&filter[0].Value=3&take=10&scannedElements[0].Id=2&expression=oven")("Value").Single(), JObject)
         Dim lEdited = CType(lRow.DeepClone(), JObject)
         lEdited("Comment") = "Dried for 4 h"
         lEdited("ShouldSaveChanges") = True
