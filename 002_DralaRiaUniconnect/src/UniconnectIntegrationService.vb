@@ -19,7 +19,7 @@ Public Class UniconnectIntegrationService
         Dim lQueue As UniconnectQueue
 
         ' Created outside the Try, so a failure here reaches the caller instead of returning NOK.
-        lQueue = New UniconnectQueue(QueueType.Outgoing)
+        lQueue = New UniconnectQueue(QueueType.IntegrationCallQueue)
         Try
             Dim lMessage As String
             Dim lResult As Boolean

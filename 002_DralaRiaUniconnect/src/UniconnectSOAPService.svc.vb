@@ -27,7 +27,7 @@ Public Class UniconnectSOAPService
 
             Logger.Info("SOAP Uniconnect Service received an Upload call.")
             ProcessUploadedBytes(FileProcessParametersInternal.FromFileProcessParamters(aFileProcessParameters, TimeZoneDatabase.TzDb))
-        Catch ex As Security.SecurityException
+        Catch ex As System.Security.SecurityException
             Dim message As String = String.Format("The Unilink service has encountered a serious error. You may not have permission to call the service.")
             Logger.Error(message, ex)
             ' Only a failed permission check reaches the caller, and it arrives as an HTTP 403
@@ -45,7 +45,7 @@ Public Class UniconnectSOAPService
         Try
             Dim callerPermission As New PrincipalPermission(Nothing, "UniconnectServiceCaller")
             callerPermission.Demand()
-        Catch ex As Security.SecurityException
+        Catch ex As System.Security.SecurityException
             Dim message As String = String.Format("The Unilink service has encountered a serious error. You may not have permission to call the service.")
             Logger.Error(message, ex)
             Throw New WebFaultException(Of String)(message, HttpStatusCode.Forbidden)

@@ -48,7 +48,7 @@ End Namespace
 Namespace RnD.Common.TimeZone
     Public Enum TimeZoneDatabase
         Windows
-        Iana
+        TzDb
     End Enum
 
     Public Class TimeZoneId

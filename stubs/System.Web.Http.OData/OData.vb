@@ -48,6 +48,8 @@ Namespace System.Web.Http.OData.Extensions
         <Extension>
         Public Sub MapODataServiceRoute(aRoutes As HttpRouteCollection, aRouteName As String, aRoutePrefix As String, aModel As IEdmModel)
             GlobalConfiguration.Configuration.MapODataServiceRoute(aRouteName, aRoutePrefix, aModel)
+            ' v4 routes need the configuration initialised before their first request; v3 routes did not.
+            GlobalConfiguration.Configuration.EnsureInitialized()
         End Sub
     End Module
 End Namespace
