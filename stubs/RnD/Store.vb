@@ -14,16 +14,22 @@ Namespace RnD.BusinessLayer
             Return All.GetOrAdd(If(aDatabase, ""), Function(x) Load(x))
         End Function
 
-        ' A database starts with the rows of App_Data/<name>.json, if there is one: {"TypeName": [rows], ...}.
+        ' A database starts with the rows of App_Data/<name>.json and App_Data/<name>.*.json, if any: {"TypeName": [rows], ...}.
         Private Shared Function Load(aDatabase As String) As DataStore
             Dim lStore As New DataStore
-            Dim lFile = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data", aDatabase & ".json")
-            If File.Exists(lFile) Then
+            Dim lFolder = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data")
+            If Not Directory.Exists(lFolder) Then Return lStore
+            For Each lFile In Directory.GetFiles(lFolder, aDatabase & ".json").Concat(Directory.GetFiles(lFolder, aDatabase & ".*.json"))
                 For Each lRows As JProperty In JObject.Parse(File.ReadAllText(lFile)).Properties()
                     Dim lType = GetType(DataStore).Assembly.GetTypes().Single(Function(t) t.Name = lRows.Name)
-                    lStore.mTables(lType) = DirectCast(lRows.Value.ToObject(GetType(List(Of )).MakeGenericType(lType)), IList)
+                    Dim lList = DirectCast(lRows.Value.ToObject(GetType(List(Of )).MakeGenericType(lType)), IList)
+                    If lStore.mTables.ContainsKey(lType) Then
+                        For Each lRow In lList : lStore.mTables(lType).Add(lRow) : Next
+                    Else
+                        lStore.mTables(lType) = lList
+                    End If
                 Next
-            End If
+            Next
             Return lStore
         End Function
 
