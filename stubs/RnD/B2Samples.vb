@@ -461,12 +461,7 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function Create(aSampleType As Decimal?, aVersion As Decimal?, aFilter As List(Of TaskFilterDTO)) As SampleFullDTO
-            Dim lSample As New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion}
-            For Each lFilter In If(aFilter, New List(Of TaskFilterDTO)).Where(Function(f) f?.Field IsNot Nothing)
-                Dim lProperty = GetType(SampleFullDTO).GetProperty(lFilter.Field, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
-                If lProperty IsNot Nothing AndAlso lProperty.CanWrite Then lProperty.SetValue(lSample, JsonConvert.DeserializeObject(JsonConvert.SerializeObject(lFilter.Value), lProperty.PropertyType))
-            Next
-            Return Store(lSample)
+            Return Store(Fill(New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion}, aFilter))
         End Function
 
         Public Function PlanSample(aSampleType As Decimal?, aVersion As Decimal?, aReferenceDate As Date, aNumber As Decimal, aTask As Object) As List(Of SampleFullDTO)

@@ -7,6 +7,7 @@ Namespace RnD.Common.Enums
         ReadWrite
         Immediate
         [ReadOnly]
+        Read
     End Enum
 
     Public Enum EventManagerType

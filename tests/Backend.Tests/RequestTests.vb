@@ -1,0 +1,27 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B4: requests, request templates, request classes, studies and sample types through the running app.
+<Collection("Backend")>
+Public Class RequestTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    Private Function Ids(aPath As String, Optional aKey As String = "Id") As List(Of Decimal)
+        Return Host.Json(aPath).Select(Function(s) s(aKey).Value(Of Decimal)).ToList()
+    End Function
+
+    Private Function Text(aToken As JToken) As String
+        Return aToken.ToString(Newtonsoft.Json.Formatting.None).Trim(""""c)
+    End Function
+
+    <Fact>
+    Public Sub CreatesAStudyFromATemplate()
+        Dim lStudy = Host.Json("Study/CreateStudy/70?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Shelf life")
+        Assert.Equal({"Shelf life", "70"}, {lStudy("Description"), lStudy("StudyTemplate")}.Select(Function(x) x.ToString().Replace(".0", "")))
+        Assert.True(lStudy("Id").Value(Of Decimal) > 0 AndAlso lStudy("TransactionId").Value(Of Decimal) > 0)
+    End Sub
+End Class
