@@ -19,6 +19,12 @@ Public Class RequestTests
     End Function
 
     <Fact>
+    Public Sub ListsTheSampleTypesOfARequestTemplate()
+        Assert.Equal(2, Host.Json("RequestTemplateSampleType/GetRequestTemplateSampleTypesFull/60?version=1").Single()("Counter").Value(Of Integer))
+        Assert.Equal({1D}, Ids("RequestTemplateSampleType/GetRequestTemplateSampleTypesHeaders/60?version=1", "Sequence"))
+    End Sub
+
+    <Fact>
     Public Sub CreatesAStudyFromATemplate()
         Dim lStudy = Host.Json("Study/CreateStudy/70?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Shelf life")
         Assert.Equal({"Shelf life", "70"}, {lStudy("Description"), lStudy("StudyTemplate")}.Select(Function(x) x.ToString().Replace(".0", "")))
