@@ -30,4 +30,10 @@ Public Class RequestTests
         Assert.Equal({"Shelf life", "70"}, {lStudy("Description"), lStudy("StudyTemplate")}.Select(Function(x) x.ToString().Replace(".0", "")))
         Assert.True(lStudy("Id").Value(Of Decimal) > 0 AndAlso lStudy("TransactionId").Value(Of Decimal) > 0)
     End Sub
+
+    <Fact>
+    Public Sub BrowsesSampleTypesInATaskGrid()
+        Dim lPage = Host.Json("SampleTypes/Get?filter[0].Field=Active&filter[0].Value=true&expression=milk&$top=10")
+        Assert.Equal({10D}, lPage("Value").Select(Function(t) t("Id").Value(Of Decimal)))
+    End Sub
 End Class
