@@ -19,6 +19,12 @@ Public Class RequestTests
     End Function
 
     <Fact>
+    Public Sub ListsRequestTemplatesForTheGrid()
+        Dim lPage = Host.Json("RequestTemplates/Get?filter[0].Field=Active&filter[0].Value=true&scannedElements=60&scannedElements=61&expression=stab&$top=10")
+        Assert.Equal({61D}, lPage("Value").Select(Function(t) t("Id").Value(Of Decimal)))
+    End Sub
+
+    <Fact>
     Public Sub ListsTheSampleTypesOfARequestTemplate()
         Assert.Equal(2, Host.Json("RequestTemplateSampleType/GetRequestTemplateSampleTypesFull/60?version=1").Single()("Counter").Value(Of Integer))
         Assert.Equal({1D}, Ids("RequestTemplateSampleType/GetRequestTemplateSampleTypesHeaders/60?version=1", "Sequence"))
