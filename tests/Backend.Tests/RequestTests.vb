@@ -38,6 +38,34 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub ViewsTheRequestClassHierarchy()
+        Assert.Subset(Host.Json("RequestClassHierarchy/GetRequestClassHierarchy")("RequestClasses").Select(Function(c) c("Id").ToString()).ToHashSet(), New HashSet(Of String) From {"QC", "STAB", "ENV"})
+        Assert.Equal("Stabilität", Host.Json("RequestClassHierarchy/GetRequestClasses").Single(Function(c) c("Id").ToString() = "STAB")("Description").ToString())
+        Assert.Equal("Stability", Host.Json("RequestClassHierarchy/GetRequestClassesOnDefaultLanguage").Single(Function(c) c("Id").ToString() = "STAB")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub TellsWhatDependsOnARequestClass()
+        Assert.True(Host.Json("RequestClassHierarchy/GetRequestTemplates?RequestClassType=STAB").Value(Of Boolean))
+        Assert.False(Host.Json("RequestClassHierarchy/GetRequestTemplates?RequestClassType=ENV").Value(Of Boolean))
+        Assert.Equal({1D, 2D, 0D}, {"STAB", "ENV", "NONE"}.Select(Function(c) Host.Json($"RequestClassHierarchy/GetDependencies?RequestClassType={c}").Value(Of Decimal)))
+    End Sub
+
+    <Fact>
+    Public Sub EditsTheRequestClassHierarchy()
+        Assert.Empty(Host.Json("RequestClassHierarchy/GetEmptyRequestClassHierarchy")("RequestClasses"))
+        Dim lOld = Host.Json("RequestClassHierarchy/GetRequestClassHierarchy")
+        Dim lNew = lOld.DeepClone()
+        CType(lNew("RequestClasses"), JArray).Add(New JObject From {{"Id", "MICRO"}, {"Description", "Mikro"}, {"DefaultDescription", "Micro"}, {"ParentClass", "QC"}})
+        Host.Json("RequestClassHierarchy/Submit", {New With {.Entity = lNew, .OriginalEntity = lOld}})
+        ' A new class gets its life cycle; a removed one loses it.
+        Assert.Equal(2D, Host.Json("RequestClassHierarchy/GetDependencies?RequestClassType=MICRO").Value(Of Decimal))
+        Host.Json("RequestClassHierarchy/Submit", {New With {.Entity = lOld, .OriginalEntity = lNew}})
+        Assert.Equal(0D, Host.Json("RequestClassHierarchy/GetDependencies?RequestClassType=MICRO").Value(Of Decimal))
+        Assert.DoesNotContain("MICRO", Host.Json("RequestClassHierarchy/GetRequestClasses").Select(Function(c) c("Id").ToString()))
+    End Sub
+
+    <Fact>
     Public Sub BrowsesSampleTypesInATaskGrid()
         Dim lPage = Host.Json("SampleTypes/Get?filter[0].Field=Active&filter[0].Value=true&expression=milk&$top=10")
         Assert.Equal({10D}, lPage("Value").Select(Function(t) t("Id").Value(Of Decimal)))

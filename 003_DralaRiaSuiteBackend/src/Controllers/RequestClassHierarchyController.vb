@@ -9,6 +9,7 @@ Imports RnD.Business.InvalidOperationExceptions
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Controllers
 Imports RnDSuiteBackend.Filters
 Imports RnD.Common.Enums
