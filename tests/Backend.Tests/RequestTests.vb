@@ -19,6 +19,36 @@ Public Class RequestTests
     End Function
 
     <Fact>
+    Public Sub BrowsesRequestTemplatesAndTheirParts()
+        Assert.Equal("Milk release", Host.Json("RequestTemplate/GetFull/60?version=1")("Description").ToString())
+        Assert.Contains(61D, Ids("RequestTemplate/GetRequestTemplatesFull"))
+        Assert.Equal({61D}, Ids("RequestTemplate/GetHeaders?$filter=RequestType eq 'STAB'"))
+        Assert.Equal("dairy", Host.Json("RequestTemplate/GetRequestTemplateAttributes/60?version=1").Single()("Value").ToString())
+        Assert.Equal(2, Host.Json("RequestTemplate/GetRequestTemplateSampleTypeFull?rqid=60&rqversion=1&stid=10&seq=1")("Counter").Value(Of Integer))
+        Assert.Equal({10D}, Ids("RequestTemplate/GetRequestTemplateSampleTypeHeaders/60?version=1", "SampleType"))
+        Assert.Equal({80D}, Ids("RequestTemplate/GetRequestTemplateInfoProfilesHeader/60?version=1", "InfoProfile"))
+        Assert.Equal("Shipping", Host.Json("RequestTemplate/GetRequestTemplateInfoProfileFull?rqid=60&rqversion=1&ipid=80&seq=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsSchedulesAndSavesRequestTemplates()
+        Dim lEmpty = Host.Json("RequestTemplate/GetEmpty")
+        lEmpty("ShortDescription") = "RT-NEW" : lEmpty("RequestType") = "QC"
+        Dim lId = Host.Json("RequestTemplate/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal(2D, Host.Json($"RequestTemplate/CreateNewVersion/{lId}?version=1")("Version").Value(Of Decimal))
+        Assert.Equal(2D, Host.Json($"RequestTemplate/GetEditableVersion/{lId}")("Version").Value(Of Decimal))
+        Host.Json("RequestTemplate/UpdateLastScheduled", New With {.Id = lId, .Version = 2, .LastScheduled = "2026-04-01T00:00:00"})
+        Assert.StartsWith("2026-04-01", Text(Host.Json($"RequestTemplate/GetFull/{lId}?version=2")("LastScheduled")))
+        Assert.Equal("RT-NEW", Host.Json($"RequestTemplate/GetFull/{lId}?version=1")("ShortDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PicksActiveTrainingRequestTemplates()
+        Assert.Equal({60D}, Ids("RequestTemplate/GetActiveTrainingRequestTemplates?filter=milk&$top=10"))
+        Assert.Empty(Host.Json("RequestTemplate/GetActiveTrainingRequestTemplates?filter=stab&$top=10"))
+    End Sub
+
+    <Fact>
     Public Sub ListsRequestTemplatesForTheGrid()
         Dim lPage = Host.Json("RequestTemplates/Get?filter[0].Field=Active&filter[0].Value=true&scannedElements=60&scannedElements=61&expression=stab&$top=10")
         Assert.Equal({61D}, lPage("Value").Select(Function(t) t("Id").Value(Of Decimal)))
