@@ -96,6 +96,37 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub BrowsesCreatesVersionsAndEditsSampleTypes()
+        Assert.Equal("Raw milk", Host.Json("SampleType/GetFull/10?version=1")("Description").ToString())
+        Assert.Equal({10D}, Ids("SampleType/GetSampleTypes?filter[0].Field=ShortDescription&filter[0].Value=MILK&$top=10"))
+        Assert.Contains(11D, Ids("SampleType/GetSampleTypesFull"))
+        Assert.Equal({11D}, Ids("SampleType/GetHeaders?$filter=ShortDescription eq 'ALIQ'"))
+        Assert.Equal({10D}, Ids("SampleType/GetHeaders?$filter=Attributes/any(a: a/Value eq 'dairy')"))
+        Assert.Equal(11D, Host.Json("SampleType/GetCurrentHeaders?filter.logic=and&filter.filters[0].field=ShortDescription&filter.filters[0].operator=eq&filter.filters[0].value=ALIQ&take=10")("Value").Single()("Id").Value(Of Decimal))
+        Assert.Equal({11D}, Ids("SampleType/GetSampleTypeSubSamples?aSampleTypeId=10&aVersion=1", "SubSampleType"))
+        Dim lEmpty = Host.Json("SampleType/GetEmpty")
+        lEmpty("ShortDescription") = "CHEESE"
+        Dim lId = Host.Json("SampleType/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal(2D, Host.Json($"SampleType/CreateNewVersion/{lId}?version=1")("Version").Value(Of Decimal))
+        Assert.Equal("CHEESE", Host.Json($"SampleType/GetEditableVersion/{lId}")("ShortDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PicksSampleTypesInOtherScreens()
+        Dim lActive = Ids("SampleType/GetActiveSampleTypeHeaders")
+        Assert.Contains(10D, lActive)
+        Assert.DoesNotContain(11D, lActive)
+        Assert.Equal({10D}, Ids("SampleType/GetHeadersFiltered?$filter=ShortDescription eq 'MILK'"))
+        Assert.Equal({10D}, Ids("SampleType/GetSampleTypesHeaderForRequest/60?version=1"))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsWhenASampleTypeWasLastScheduled()
+        Host.Json("SampleType/UpdateLastScheduled", New With {.Id = 11, .Version = 1, .LastScheduled = "2026-05-01T00:00:00"})
+        Assert.StartsWith("2026-05-01", Text(Host.Json("SampleType/GetFull/11?version=1")("LastScheduled")))
+    End Sub
+
+    <Fact>
     Public Sub BrowsesSampleTypesInATaskGrid()
         Dim lPage = Host.Json("SampleTypes/Get?filter[0].Field=Active&filter[0].Value=true&expression=milk&$top=10")
         Assert.Equal({10D}, lPage("Value").Select(Function(t) t("Id").Value(Of Decimal)))

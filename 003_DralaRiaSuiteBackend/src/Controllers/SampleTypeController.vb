@@ -4,6 +4,7 @@ Imports RnD.BusinessLayer.Interfaces.Model
 Imports System.Web.Http
 Imports Newtonsoft.Json
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports Microsoft.Web.Http.Data
 Imports System.Net.Http
 Imports System.Net
