@@ -19,6 +19,84 @@ Public Class RequestTests
     End Function
 
     <Fact>
+    Public Sub OpensARequestAndItsDetails()
+        Assert.Equal("Milk spec", Host.Json("Request/GetRequest/100")("Specifications")(0)("Description").ToString())
+        Assert.Equal("truck", Host.Json("Request/GetRequestInfoDetails/100")("InfoCards")(0)("InfoFields")(0)("InfoFieldValue").ToString())
+        Assert.Empty(Host.Json("Request/GetRequestInfoDetailsLazy/100")("InfoCards")(0)("InfoFields"))
+        Assert.Empty(Host.Json("Request/GetRequestInfoCards/100").Single()("InfoFields"))
+        Assert.Equal({90D}, Ids("Request/GetRequestSpecifications/100"))
+        Assert.Equal("truck", Host.Json("Request/GetRequestInfoFieldsLazy/100?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
+        Assert.Equal("Milk release 1", Host.Json("Request/GetRequestHeader/100")("Description").ToString())
+        Dim lLists = Host.Json("Request/GetChildRequestLists", New With {.Requests = {New With {.Id = 1, .RequestId = 100}, New With {.Id = 2}}})
+        Assert.Contains(101D, lLists.Single(Function(l) l("Id").Value(Of Integer) = 1)("Result").Select(Function(r) r("Id").Value(Of Decimal)))
+        Assert.Empty(lLists.Single(Function(l) l("Id").Value(Of Integer) = 2)("Result"))
+        Assert.Equal("Stabilität", Host.Json("Request/GetRequestTemplateTypeDescription", "STAB").ToString())
+        Assert.Contains("Request 99 does not exist.", Host.Send("Request/GetRequest/99").Body)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesPlansAndCopiesRequests()
+        Dim lNew = Host.Json("Request/CreateRequest/60?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=New release").Single()
+        Assert.Equal("New release", lNew("Description").ToString())
+        ' The template's sample types (two of sample type 10) become the request's samples.
+        Assert.Equal({10D, 10D}, Ids($"Sample/GetRequestSamples/{lNew("Id")}", "SampleType"))
+        Dim lCounted = Host.Json("Request/CreateRequest/60?version=1&taskType=T&task=1&filter[0].Field=&counter[0].ID=61&counter[0].Version=1&counter[0].Counter=2")
+        Assert.Equal({61D, 61D}, lCounted.Select(Function(r) r("RequestTemplate").Value(Of Decimal)))
+        Dim lPlanned = Host.Json("Request/PlanRequest/60?version=1&refdate=2026-03-01&number=2", New With {.Id = 0})
+        Assert.Equal(2, lPlanned.Count())
+        Assert.StartsWith("2026-03-01", Text(lPlanned(0)("PlannedDate")))
+        Dim lCopy = Host.Json("Request/CopyRequest/100")
+        Assert.NotEqual(100D, lCopy("Id").Value(Of Decimal))
+        Assert.Equal("dairy", Host.Json($"Request/GetRequest/{lCopy("Id")}")("Attributes")(0)("Value").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub AssignsAndRemovesSamplesSubRequestsAndObjects()
+        Dim lId = Host.Json("Request/CopyRequest/100")("Id").Value(Of Decimal)
+        ' Licensed: the licence stand-in refuses.
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send($"Request/GetAssignableSamples/{lId}").Status)
+        Assert.Equal({61D}, Ids($"Request/GetAssignableRequests/{lId}?requestType=STAB", "RequestTemplate"))
+        Assert.True(Host.Json($"Request/AssignSamples/{lId}?taskType=T&task=1", {New With {.SampleType = 11, .Version = 1, .Counter = 2}})("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal({11D, 11D}, Ids($"Sample/GetRequestSamples/{lId}", "SampleType"))
+        Host.Json($"Request/AssignRequests/{lId}?taskType=T&task=1", {New With {.RequestTemplate = 61, .Version = 1, .Counter = 1}})
+        Dim lChildren = Host.Json("Request/GetChildRequestLists", New With {.Requests = {New With {.Id = 1, .RequestId = lId}}}).Single()("Result")
+        Assert.Equal(61D, lChildren.Single()("RequestTemplate").Value(Of Decimal))
+        Assert.Equal(3D, Host.Json($"Request/AssignObjectToRequest?aId={lId}&aObjectType=Sample", {New With {.Id = 3, .Description = "Cheese"}})("AssignedObjects").Single()("Id").Value(Of Decimal))
+        Assert.Equal(2, Host.Json($"Request/AssignPhantomObjectToRequest?aId={lId}&aObjectType=Method", {New With {.Id = 40, .Description = "pH-meter"}})("AssignedObjects").Count())
+        Host.Json($"Request/RemoveAssignedObject?aId={lId}&aObjectType=Sample&aObjectId=3&aDescription=Cheese", New With {.Id = 0})
+        Host.Json($"Request/RemoveAssignedSpecFromRequest?aId={lId}&aObjectId=90&aObjectVersion=1&aDescription=Milk spec", New With {.Id = 0})
+        Dim lRequest = Host.Json($"Request/GetRequest/{lId}")
+        Assert.Equal(40D, lRequest("AssignedObjects").Single()("Id").Value(Of Decimal))
+        Assert.True(lRequest("AssignedObjects").Single()("Phantom").Value(Of Boolean))
+        Assert.Empty(lRequest("Specifications"))
+    End Sub
+
+    <Fact>
+    Public Sub ShowsAndSavesTheRequestResultsPivotTable()
+        Assert.Equal({"pH", "Fat"}, Host.Json("Request/GetRequestPivotTableHeader/100?aSkip=0&aTake=10")("Columns").ToObject(Of String()))
+        Assert.Equal({"Sample", "pH", "Fat"}, Host.Json("Request/GetRequestCustomHeader/100").Single()("Cells").ToObject(Of String()))
+        Assert.True(Host.Json("Request/UpdatePivotTable/100", New With {.Rows = {New With {.Request = 100, .Sample = 2, .Column = "pH", .Value = "6.9"}}})("TransactionId").Value(Of Decimal) > 0)
+        Dim lPage = Host.Json("Request/GetRequestPivotTableData/100?aSkip=1&aTake=1")
+        Assert.Equal(2, lPage("Total").Value(Of Integer))
+        Assert.Equal("6.9", lPage("Rows").Single()("Cells").Single()("Value").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub EditsAndCancelsARequest()
+        Dim lRequest = Host.Json("Request/CopyRequest/100")
+        Dim lId = lRequest("Id").Value(Of Decimal)
+        Dim lEdited = lRequest.DeepClone()
+        lEdited("Description") = "Edited release"
+        Assert.True(Host.Json("Request/Submit", {New With {.Entity = lEdited, .OriginalEntity = lRequest}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("Edited release", Host.Json($"Request/GetRequestHeader/{lId}")("Description").ToString())
+        ' Leaving status 2 of life cycle 1 needs a comment.
+        Assert.Contains("requires a comment", Host.Send("Request/Submit", {New With {.Entity = New With {.Id = 101, .Status = 3}, .OriginalEntity = New With {.Id = 101}}}).Body)
+        ' Cancel answers the header as it was before.
+        Assert.Equal(1D, Host.Json("Request/Cancel", lId)("Status").Value(Of Decimal))
+        Assert.Equal(9D, Host.Json($"Request/GetRequestHeader/{lId}")("Status").Value(Of Decimal))
+    End Sub
+
+    <Fact>
     Public Sub BrowsesRequestTemplatesAndTheirParts()
         Assert.Equal("Milk release", Host.Json("RequestTemplate/GetFull/60?version=1")("Description").ToString())
         Assert.Contains(61D, Ids("RequestTemplate/GetRequestTemplatesFull"))

@@ -159,7 +159,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             End Using
         End Function
 
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC, EnumRightType.DOREAD)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.READ)>
         <Filters.ActionExceptionMessage("GetAssignableSamples")>
         Public Function GetAssignableSamples(ByVal id As Decimal) As IQueryable(Of AssignableSampleTypeDTO)
             Return CreateUnitOfWork().Request.GetAssignableSamples(id)
