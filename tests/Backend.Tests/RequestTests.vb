@@ -97,6 +97,28 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub ListsRequestsForTheGrid()
+        Dim lPage = Host.Json("Requests/Get?filter[0].Field=RequestTemplate&filter[0].Value=60&workspaceId=3&expression=milk&$orderby=Id&$top=1")
+        Assert.Equal(100D, lPage("Value").Single()("Id").Value(Of Decimal))
+        Assert.True(lPage("Count").Value(Of Integer) >= 1)
+        Dim lScanned = Host.Json("Requests/Get?filter[0].Field=&scannedElements=100&scannedElements=101&expression=cheese&$top=10")
+        Assert.Equal(101D, lScanned("Value").Single()("Id").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub SavesGridEditsOfRequests()
+        Dim lId = Host.Json("Request/CopyRequest/100")("Id").Value(Of Decimal)
+        Dim lField = New With {.Id = 52, .Request = lId, .InfoCard = 5, .InfoCardNodeNumber = 1, .InfoFieldValue = "train"}
+        Dim lRows = Host.Json("Requests/Submit", {
+            New With {.Entity = New With {.Id = lId, .ShouldSaveChanges = True, .Attributes = {New With {.Id = 7, .Value = "cheese"}}, .InfoFields = {lField}}, .OriginalEntity = New With {.Id = lId}},
+            New With {.Entity = New With {.Id = 101, .ShouldSaveChanges = False, .Attributes = {New With {.Id = 7, .Value = "not saved"}}}, .OriginalEntity = New With {.Id = 101}}})
+        Assert.True(lRows(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Dim lRequest = Host.Json($"Request/GetRequest/{lId}")
+        Assert.Equal({"cheese", "train", "Milk release 1"}, {lRequest("Attributes")(0)("Value"), lRequest("InfoCards")(0)("InfoFields")(0)("InfoFieldValue"), lRequest("Description")}.Select(Function(x) x.ToString()))
+        Assert.Empty(Host.Json("Request/GetRequest/101")("Attributes"))
+    End Sub
+
+    <Fact>
     Public Sub BrowsesRequestTemplatesAndTheirParts()
         Assert.Equal("Milk release", Host.Json("RequestTemplate/GetFull/60?version=1")("Description").ToString())
         Assert.Contains(61D, Ids("RequestTemplate/GetRequestTemplatesFull"))
