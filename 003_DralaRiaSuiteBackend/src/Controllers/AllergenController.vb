@@ -11,6 +11,7 @@ Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.BusinessLayer.Interfaces.Interspec.Model
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.Common.Enums
 Imports RnD.Common
 Imports RnDSuiteBackend.Filters

@@ -8,6 +8,7 @@ Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.BusinessLayer.Interfaces.Interspec.Model
 Imports RnD.Common.Enums
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports Microsoft.Web.Http.Data
 

@@ -12,6 +12,7 @@ Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.BusinessLayer.Interfaces.Interspec.Model
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.Common.Enums
 Imports RnD.Common
 Imports RnDSuiteBackend.Filters

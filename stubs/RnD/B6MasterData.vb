@@ -1,0 +1,46 @@
+' Stand-in for the Interspec master data services of the business layer: regulations, component groups and functions, synonyms, allergens and specification types.
+Imports RnD.BusinessLayer.Interfaces.Interspec.Model
+Imports RnD.Common.Interfaces
+
+Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
+    Public Class RegulationDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
+End Namespace
+
+Namespace RnD.BusinessLayer
+    Partial Public Class InterspecServices
+        Public ReadOnly Property Regulation As RegulationService
+            Get
+                Return New RegulationService(mUow)
+            End Get
+        End Property
+    End Class
+
+    Public Class InterspecTable(Of T As Class)
+        Inherits Table(Of T)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Overloads Function GetHeaders() As List(Of T)
+            Return All()
+        End Function
+        Public Function GetFull(aId As Decimal) As T
+            Return Find(aId)
+        End Function
+    End Class
+
+    Public Class RegulationService
+        Inherits InterspecTable(Of RegulationDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function CreateRegulation() As RegulationDTO
+            Return New RegulationDTO
+        End Function
+        Public Sub UpdateRegulation(aRegulation As RegulationDTO, aOriginal As RegulationDTO)
+            Save(aRegulation)
+        End Sub
+    End Class
+End Namespace

@@ -1,0 +1,29 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B6: Interspec master data (regulations, component groups and functions, synonyms, allergens, specification types, components, frames) through the running app.
+<Collection("Backend")>
+Public Class InterspecMasterDataTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    ' GetEmpty gives a new object without id; Submit stores it with a new id and then stores an edit of it; GetFull and GetHeaders read it back.
+    Private Function CreatesEditsAndReads(aController As String, aDescription As String, Optional aHeaders As String = "GetHeaders") As Decimal
+        Assert.Null(Host.Json($"{aController}/GetEmpty")("Id").Value(Of Decimal?))
+        Dim lSaved = Host.Json($"{aController}/Submit", {New With {.Entity = New With {.Description = "draft"}, .OriginalEntity = New With {.Id = 0}}})(0)
+        Assert.Null(lSaved("OriginalEntity").Value(Of String))
+        Dim lId = lSaved("Entity")("Id").Value(Of Decimal)
+        Host.Json($"{aController}/Submit", {New With {.Entity = New With {.Id = lId, .Description = aDescription}, .OriginalEntity = lSaved("Entity")}})
+        Assert.Equal(aDescription, Host.Json($"{aController}/GetFull/{lId}")("Description").ToString())
+        Assert.Equal(lId, Host.Json($"{aController}/{aHeaders}?$filter=Description eq '{aDescription}'").Single()("Id").Value(Of Decimal))
+        Return lId
+    End Function
+
+    <Fact>
+    Public Sub BrowsesAndEditsRegulations()
+        CreatesEditsAndReads("Regulation", "EU 1169/2011")
+    End Sub
+End Class
