@@ -7,6 +7,11 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
         Public Property Id As Decimal?
         Public Property Description As String
     End Class
+
+    Public Class ComponentGroupDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -14,6 +19,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Regulation As RegulationService
             Get
                 Return New RegulationService(mUow)
+            End Get
+        End Property
+        Public ReadOnly Property Group As ComponentGroupService
+            Get
+                Return New ComponentGroupService(mUow)
             End Get
         End Property
     End Class
@@ -41,6 +51,19 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub UpdateRegulation(aRegulation As RegulationDTO, aOriginal As RegulationDTO)
             Save(aRegulation)
+        End Sub
+    End Class
+
+    Public Class ComponentGroupService
+        Inherits InterspecTable(Of ComponentGroupDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function CreateGroup() As ComponentGroupDTO
+            Return New ComponentGroupDTO
+        End Function
+        Public Sub UpdateGroup(aGroup As ComponentGroupDTO, aOriginal As ComponentGroupDTO)
+            Save(aGroup)
         End Sub
     End Class
 End Namespace

@@ -26,4 +26,10 @@ Public Class InterspecMasterDataTests
     Public Sub BrowsesAndEditsRegulations()
         CreatesEditsAndReads("Regulation", "EU 1169/2011")
     End Sub
+
+    <Fact>
+    Public Sub BrowsesCreatesAndSavesComponentGroups()
+        Dim lId = CreatesEditsAndReads("ComponentGroup", "Sweeteners")
+        Assert.Contains(Host.Json("ComponentGroup/GetGroups?$orderby=Id desc&$top=1"), Function(g) g("Id").Value(Of Decimal) = lId)
+    End Sub
 End Class
