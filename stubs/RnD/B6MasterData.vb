@@ -12,6 +12,14 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
         Public Property Id As Decimal?
         Public Property Description As String
     End Class
+
+    Public Class SynonymHeaderDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
+
+    Public Class SynonymFullDTO : Inherits SynonymHeaderDTO
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -24,6 +32,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Group As ComponentGroupService
             Get
                 Return New ComponentGroupService(mUow)
+            End Get
+        End Property
+        Public ReadOnly Property Synonym As SynonymService
+            Get
+                Return New SynonymService(mUow)
             End Get
         End Property
     End Class
@@ -64,6 +77,19 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub UpdateGroup(aGroup As ComponentGroupDTO, aOriginal As ComponentGroupDTO)
             Save(aGroup)
+        End Sub
+    End Class
+
+    Public Class SynonymService
+        Inherits InterspecTable(Of SynonymFullDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function CreateSynonym() As SynonymFullDTO
+            Return New SynonymFullDTO
+        End Function
+        Public Sub UpdateSynonym(aSynonym As SynonymFullDTO, aOriginal As SynonymFullDTO)
+            Save(aSynonym)
         End Sub
     End Class
 End Namespace

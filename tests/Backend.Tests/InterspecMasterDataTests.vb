@@ -32,4 +32,9 @@ Public Class InterspecMasterDataTests
         Dim lId = CreatesEditsAndReads("ComponentGroup", "Sweeteners")
         Assert.Contains(Host.Json("ComponentGroup/GetGroups?$orderby=Id desc&$top=1"), Function(g) g("Id").Value(Of Decimal) = lId)
     End Sub
+
+    <Fact>
+    Public Sub BrowsesCreatesAndEditsSynonyms()
+        CreatesEditsAndReads("Synonym", "Saccharose")
+    End Sub
 End Class
