@@ -20,6 +20,14 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
 
     Public Class SynonymFullDTO : Inherits SynonymHeaderDTO
     End Class
+
+    Public Class SpecificationTypeDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
+
+    Public Class SpecificationTypeFullDTO : Inherits SpecificationTypeDTO
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -37,6 +45,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Synonym As SynonymService
             Get
                 Return New SynonymService(mUow)
+            End Get
+        End Property
+        Public ReadOnly Property SpecificationType As SpecificationTypeService
+            Get
+                Return New SpecificationTypeService(mUow)
             End Get
         End Property
     End Class
@@ -90,6 +103,19 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub UpdateSynonym(aSynonym As SynonymFullDTO, aOriginal As SynonymFullDTO)
             Save(aSynonym)
+        End Sub
+    End Class
+
+    Public Class SpecificationTypeService
+        Inherits InterspecTable(Of SpecificationTypeFullDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function GetEmpty() As SpecificationTypeFullDTO
+            Return New SpecificationTypeFullDTO
+        End Function
+        Public Sub Update(aType As SpecificationTypeFullDTO, aOriginal As SpecificationTypeFullDTO)
+            Save(aType)
         End Sub
     End Class
 End Namespace

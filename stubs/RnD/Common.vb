@@ -7,6 +7,7 @@ Namespace RnD.Common.Enums
         ReadWrite
         Immediate
         [ReadOnly]
+        [Default]
     End Enum
 
     Public Enum EventManagerType

@@ -37,4 +37,11 @@ Public Class InterspecMasterDataTests
     Public Sub BrowsesCreatesAndEditsSynonyms()
         CreatesEditsAndReads("Synonym", "Saccharose")
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsSpecificationTypes()
+        CreatesEditsAndReads("SpecificationType", "Raw material")
+        ' No change set: nothing is saved.
+        Assert.Empty(Host.Json("SpecificationType/Submit", JValue.CreateNull()))
+    End Sub
 End Class
