@@ -28,6 +28,11 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
 
     Public Class SpecificationTypeFullDTO : Inherits SpecificationTypeDTO
     End Class
+
+    Public Class AllergenDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -50,6 +55,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property SpecificationType As SpecificationTypeService
             Get
                 Return New SpecificationTypeService(mUow)
+            End Get
+        End Property
+        Public ReadOnly Property Allergen As AllergenService
+            Get
+                Return New AllergenService(mUow)
             End Get
         End Property
     End Class
@@ -116,6 +126,22 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub Update(aType As SpecificationTypeFullDTO, aOriginal As SpecificationTypeFullDTO)
             Save(aType)
+        End Sub
+    End Class
+
+    Public Class AllergenService
+        Inherits InterspecTable(Of AllergenDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function GetFilteredHeaders(aFilter As String, aSkip As Integer, aTake As Integer) As IEnumerable(Of AllergenDTO)
+            Return All().Where(Function(a) If(a.Description, "").IndexOf(If(aFilter, ""), StringComparison.OrdinalIgnoreCase) >= 0).OrderBy(Function(a) a.Description).Skip(aSkip).Take(aTake)
+        End Function
+        Public Function CreateAllergen() As AllergenDTO
+            Return New AllergenDTO
+        End Function
+        Public Sub UpdateAllergen(aAllergen As AllergenDTO, aOriginal As AllergenDTO)
+            Save(aAllergen)
         End Sub
     End Class
 End Namespace

@@ -44,4 +44,14 @@ Public Class InterspecMasterDataTests
         ' No change set: nothing is saved.
         Assert.Empty(Host.Json("SpecificationType/Submit", JValue.CreateNull()))
     End Sub
+
+    <Fact>
+    Public Sub BrowsesCreatesAndEditsAllergens()
+        Dim lId = CreatesEditsAndReads("Allergen", "Peanut", "GetAllergens")
+        Assert.Contains(Host.Json("Allergen/GetHeaders"), Function(a) a("Id").Value(Of Decimal) = lId)
+        ' The filtered list searches the description and pages by skip and take.
+        Host.Json("Allergen/Submit", {New With {.Entity = New With {.Description = "Peanut oil"}, .OriginalEntity = New With {.Id = 0}}})
+        Assert.Equal({"Peanut", "Peanut oil"}, Host.Json("Allergen/GetAllergens?filter=PEANUT&skip=0&take=5").Select(Function(a) a("Description").ToString()))
+        Assert.Equal({"Peanut oil"}, Host.Json("Allergen/GetAllergens?filter=peanut&skip=1&take=5").Select(Function(a) a("Description").ToString()))
+    End Sub
 End Class
