@@ -33,6 +33,11 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
         Public Property Id As Decimal?
         Public Property Description As String
     End Class
+
+    Public Class ComponentFunctionDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer
@@ -60,6 +65,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Allergen As AllergenService
             Get
                 Return New AllergenService(mUow)
+            End Get
+        End Property
+        Public ReadOnly Property [Function] As ComponentFunctionService
+            Get
+                Return New ComponentFunctionService(mUow)
             End Get
         End Property
     End Class
@@ -142,6 +152,19 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub UpdateAllergen(aAllergen As AllergenDTO, aOriginal As AllergenDTO)
             Save(aAllergen)
+        End Sub
+    End Class
+
+    Public Class ComponentFunctionService
+        Inherits InterspecTable(Of ComponentFunctionDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function CreateFunction() As ComponentFunctionDTO
+            Return New ComponentFunctionDTO
+        End Function
+        Public Sub UpdateFunction(aFunction As ComponentFunctionDTO, aOriginal As ComponentFunctionDTO)
+            Save(aFunction)
         End Sub
     End Class
 End Namespace

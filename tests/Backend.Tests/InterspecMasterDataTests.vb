@@ -54,4 +54,10 @@ Public Class InterspecMasterDataTests
         Assert.Equal({"Peanut", "Peanut oil"}, Host.Json("Allergen/GetAllergens?filter=PEANUT&skip=0&take=5").Select(Function(a) a("Description").ToString()))
         Assert.Equal({"Peanut oil"}, Host.Json("Allergen/GetAllergens?filter=peanut&skip=1&take=5").Select(Function(a) a("Description").ToString()))
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsComponentFunctions()
+        Dim lId = CreatesEditsAndReads("ComponentFunction", "Emulsifier", "GetFunctions")
+        Assert.Contains(Host.Json("ComponentFunction/GetHeaders"), Function(f) f("Id").Value(Of Decimal) = lId)
+    End Sub
 End Class
