@@ -60,4 +60,35 @@ Public Class InterspecMasterDataTests
         Dim lId = CreatesEditsAndReads("ComponentFunction", "Emulsifier", "GetFunctions")
         Assert.Contains(Host.Json("ComponentFunction/GetHeaders"), Function(f) f("Id").Value(Of Decimal) = lId)
     End Sub
+
+    <Fact>
+    Public Sub BrowsesFrames()
+        ' A filter on Attributes runs on the query with attributes; the other query leaves them out.
+        Assert.Equal({"1", "3"}, Host.Json("Frame/GetHeaders?$filter=Attributes/any(a:a/Value eq 'food') and Version eq 1&$orderby=Id").Select(Function(f) f("Id").ToString()))
+        Assert.Empty(Host.Json("Frame/GetHeaders?$filter=Id eq 1").Single()("Attributes"))
+        Assert.Equal("Dairy products, plant B", Host.Json("Frame/GetFull?id=2&version=1&context=2")("Description").ToString())
+        Assert.Equal(3, Host.Json("Frame/GetFrameInfo?frameValue=FR-BAKERY")("Id").Value(Of Integer))
+        Assert.Equal({1, 2}, Host.Json("Frame/GetFrameContexts?frameValue=FR-DAIRY")("Contexts").ToObject(Of Integer()))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndEditsFrames()
+        Assert.Equal(1, Host.Json("Frame/GetEmpty")("Version").Value(Of Integer))
+        Dim lNew = Host.Json("Frame/CreateNewVersion?id=3&version=1&context=1")
+        Assert.Equal({"2", "False", "Bakery products"}, {lNew("Version").ToString(), lNew("Active").ToString(), lNew("Description").ToString()})
+        Assert.Equal(2, Host.Json("Frame/GetEditableVersion?id=3&context=1")("Version").Value(Of Integer))
+        Dim lEdited = CType(lNew.DeepClone(), JObject)
+        lEdited("Description") = "Bakery and pastry"
+        Host.Json("Frame/Submit", {New With {.Entity = lEdited, .OriginalEntity = lNew}})
+        Assert.Equal("Bakery and pastry", Host.Json("Frame/GetFull?id=3&version=2&context=1")("Description").ToString())
+        Assert.Equal("Bakery products", Host.Json("Frame/GetFull?id=3&version=1&context=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ListsFrameHeaders()
+        Dim lPage = Host.Json("Frames/Get?filter[0].Field=ShortDescription&filter[0].Value=FR-DAIRY&$orderby=Context desc&take=1")
+        Assert.Equal(2, lPage("Count").Value(Of Integer))
+        Assert.Equal("Dairy products, plant B", lPage("Value").Single()("Description").ToString())
+        Assert.Null(lPage("Value")(0)("Attributes"))
+    End Sub
 End Class
