@@ -91,4 +91,48 @@ Public Class InterspecMasterDataTests
         Assert.Equal("Dairy products, plant B", lPage("Value").Single()("Description").ToString())
         Assert.Null(lPage("Value")(0)("Attributes"))
     End Sub
+
+    <Fact>
+    Public Sub BrowsesComponents()
+        Assert.Equal({"CHOC", "COCOA"}, Host.Json("SpecificationComponent/GetHeaders?$filter=startswith(ShortDescription,'C')").Select(Function(c) c("ShortDescription").ToString()))
+        Dim lPage = Host.Json("SpecificationComponent/Get?filter[0].Field=Description&filter[0].Operator=contains&filter[0].Value=milk&$orderby=ShortDescription desc&take=1")
+        Assert.Equal({"2", "MILK-POWDER"}, {lPage("Count").ToString(), lPage("Value").Single()("ShortDescription").ToString()})
+        Assert.Equal(3, Host.Json("SpecificationComponent/GetFull?id=4&version=1")("Composition").Count())
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndEditsComponents()
+        Assert.Equal(1, Host.Json("SpecificationComponent/GetEmpty")("Version").Value(Of Integer))
+        Dim lNew = Host.Json("SpecificationComponent/CreateNewVersion?id=2&version=1")
+        Assert.Equal({"2", "False"}, {lNew("Version").ToString(), lNew("Active").ToString()})
+        Assert.Equal(2, Host.Json("SpecificationComponent/GetEditableVersion?id=2")("Version").Value(Of Integer))
+        Dim lEdited = CType(lNew.DeepClone(), JObject)
+        lEdited("Description") = "Cane sugar"
+        Host.Json("SpecificationComponent/Submit", {New With {.Entity = lEdited, .OriginalEntity = lNew}})
+        Assert.Equal("Cane sugar", Host.Json("SpecificationComponent/GetFull?id=2&version=2")("Description").ToString())
+        Assert.Equal("Sugar", Host.Json("SpecificationComponent/GetFull?id=2&version=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PicksComponentsToAdd()
+        ' The current versions of the picked components, less the parent they are added to.
+        Dim lPicked = Host.Json("SpecificationComponent/GetComponentsToAdd?parent=4&aObjectType=Sample", {New With {.Id = 1}, New With {.Id = 4}, New With {.Id = 3}})
+        Assert.Equal({"COCOA", "MILK-POWDER"}, lPicked.Select(Function(c) c("ShortDescription").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub ExplodesAndReconstitutesComponents()
+        Dim lList = New With {.Component = 4, .Components = {New With {.Component = 4, .Quantity = 50}, New With {.Component = 2, .Quantity = 50}}}
+        Dim lExploded = Host.Json("SpecificationComponent/ExplodeComponent", lList)("Components")
+        Assert.Equal({"COCOA:15:4", "SUGAR:25:4", "MILK-POWDER:10:4", ":50:"}, lExploded.Select(Function(r) $"{r("ShortDescription")}:{r("Quantity").Value(Of Decimal):0}:{r("Parent")}"))
+        Assert.True(Host.Json("SpecificationComponent/CanReconstitute", New With {.Component = 4, .Components = lExploded})("CanReconstitute").Value(Of Boolean))
+        Dim lBack = Host.Json("SpecificationComponent/Reconstitute", New With {.Component = 4, .Components = lExploded})("Components")
+        Assert.Equal({"CHOC:50", ":50"}, lBack.Select(Function(r) $"{r("ShortDescription")}:{r("Quantity").Value(Of Decimal):0}"))
+        ' Without all its sub-components a component is not reconstituted.
+        Dim lPartial = New With {.Component = 4, .Components = lExploded.Skip(1)}
+        Assert.Equal("CHOC cannot be reconstituted without COCOA.", Host.Json("SpecificationComponent/CanReconstitute", lPartial)("Message").ToString())
+        Dim lRefused = Host.Send("SpecificationComponent/Reconstitute", lPartial)
+        Assert.Equal(HttpStatusCode.InternalServerError, lRefused.Status)
+        Assert.Contains("without COCOA", lRefused.Body)
+    End Sub
 End Class
