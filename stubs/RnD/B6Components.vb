@@ -82,7 +82,6 @@ Namespace RnD.BusinessLayer
         Public Function GetFull(aId As Decimal, aVersion As Decimal) As ComponentFullDTO
             Return Find(aId, aVersion)
         End Function
-        ' The current version: the highest active one.
         Public Function GetCurrent(aId As Decimal?) As ComponentFullDTO
             Return All().Where(Function(c) c.Id = aId AndAlso c.Active).OrderByDescending(Function(c) c.Version).FirstOrDefault()
         End Function
@@ -101,7 +100,6 @@ Namespace RnD.BusinessLayer
         Public Sub UpdateComponent(aComponent As ComponentFullDTO, aOriginal As ComponentFullDTO)
             Save(aComponent)
         End Sub
-        ' The current versions of the picked components; the parent itself is not added under itself.
         Public Function GetComponentsToAdd(aKeys As List(Of GenericDTOKeys), aParent As Decimal?, aObjectType As ObjectType) As List(Of ComponentFullDTO)
             Return aKeys.Where(Function(k) Not Equals(k.Id, aParent)).Select(Function(k) GetCurrent(k.Id)).Where(Function(c) c IsNot Nothing).ToList()
         End Function
@@ -113,7 +111,6 @@ Namespace RnD.BusinessLayer
             mUow = aUow
         End Sub
 
-        ' A component's row is replaced by rows of its sub-components, each with its share of the row's quantity.
         Public Function ExplodeComponent(aContext As ExplodeComponentDataContextDTO) As ComponentListComponentsDTO
             Dim lComponent = mUow.Interspec.Component.GetCurrent(aContext.Component)
             If lComponent.Composition.Count = 0 Then Throw New BusinessException($"{lComponent.ShortDescription} has no sub-components.")
@@ -124,7 +121,6 @@ Namespace RnD.BusinessLayer
             Return New ComponentListComponentsDTO With {.Components = lRows}
         End Function
 
-        ' A component can be reconstituted when the list holds a row exploded from it for each of its sub-components.
         Public Function CanReconstitute(aContext As ComponentListDataContextDTO) As ReconstitutionValidationResultDTO
             Dim lComponent = mUow.Interspec.Component.GetCurrent(aContext.Component)
             Dim lMissing = lComponent.Composition.Where(Function(p) Not aContext.Components.Any(Function(r) Equals(r.Parent, lComponent.Id) AndAlso Equals(r.Component, p.Component))).Select(Function(p) p.ShortDescription).ToList()
@@ -132,7 +128,6 @@ Namespace RnD.BusinessLayer
                 .Message = If(lMissing.Count = 0, Nothing, $"{lComponent.ShortDescription} cannot be reconstituted without {String.Join(", ", lMissing)}.")}
         End Function
 
-        ' The rows exploded from a component are replaced by one row of it with their total quantity.
         Public Function Reconstitute(aContext As ReconstitutionContextDTO) As ComponentListComponentsDTO
             Dim lCheck = CanReconstitute(aContext)
             If Not lCheck.CanReconstitute Then Throw New BusinessException(lCheck.Message)

@@ -46,7 +46,7 @@ Namespace RnD.BusinessLayer
             Return New FrameHeaderDTO With {.Id = aFrame.Id, .Version = aFrame.Version, .Context = aFrame.Context, .ShortDescription = aFrame.ShortDescription, .Description = aFrame.Description, .Active = aFrame.Active}
         End Function
         Private Function InContext(aContext As Decimal) As IEnumerable(Of FrameFullDTO)
-            Return All().Where(Function(f) f.Context = aContext)
+            Return All().Where(Function(f) Equals(f.Context, aContext))
         End Function
         Public Function GetFrameHeaderAttribute() As IEnumerable(Of FrameFullDTO)
             Return All()
@@ -62,7 +62,7 @@ Namespace RnD.BusinessLayer
             Return New ODataWrapper(Of FrameHeaderDTO) With {.Count = lPage.Count, .Value = lPage.Value.Select(AddressOf Header).ToList()}
         End Function
         Public Function GetFull(aId As Decimal, aVersion As Decimal, aContext As Decimal) As FrameFullDTO
-            Return InContext(aContext).FirstOrDefault(Function(f) f.Id = aId AndAlso f.Version = aVersion)
+            Return InContext(aContext).FirstOrDefault(Function(f) DataStore.SameKey(f, New FrameFullDTO With {.Id = aId, .Version = aVersion}))
         End Function
         Public Function GetFrameInfo(aFrameValue As String) As FrameHeaderDTO
             Return All().Where(Function(f) f.ShortDescription = aFrameValue AndAlso f.Active).OrderBy(Function(f) f.Context).ThenByDescending(Function(f) f.Version).Select(AddressOf Header).FirstOrDefault()
