@@ -8,6 +8,7 @@ Namespace RnD.Common.Enums
         Immediate
         [ReadOnly]
         Read
+        [Default]
     End Enum
 
     Public Enum EventManagerType
