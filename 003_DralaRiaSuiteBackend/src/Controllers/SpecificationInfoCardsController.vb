@@ -7,6 +7,7 @@ Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.Common.Enums
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports RnD.BusinessLayer.Interfaces.Interspec
 Imports RnD.BusinessLayer.Interfaces.Interspec.Model
@@ -50,7 +51,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' The only action in this class gated by a user licence right. The spec is identified here
         ''' by a String, not a Decimal id.
         ''' </summary>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterSpecApplication)>
         <ActionExceptionMessage("GetSpecificationBomInfoFields")>
         Public Function GetSpecificationBomInfoFields(ByVal aSpecValue As String, aVersion As Decimal) As IQueryable(Of BillOfMaterialFullDTO)
             Dim boe As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)

@@ -1,0 +1,50 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B5: specifications, their info cards and their sign-off through the running app.
+<Collection("Backend")>
+Public Class SpecificationTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    <Fact>
+    Public Sub ViewsASpecificationsInfoCardsAndFields()
+        Dim lCards = Host.Json("SpecificationInfoCards/GetSpecificationInfoCards?aSpecId=500&aVersion=1")
+        Assert.Equal({"4 C", "21 days", "cup"}, lCards.SelectMany(Function(c) c("InfoFields")).Select(Function(f) f("InfoFieldValue").ToString()))
+        Dim lLazy = Host.Json("SpecificationInfoCards/GetSpecificationInfoCardsLazy?aSpecId=500&aVersion=1")
+        Assert.Equal({"1", "2"}, lLazy.Select(Function(c) c("InfoCardNodeNumber").ToString()))
+        Assert.Empty(lLazy(0)("InfoFields"))
+        Assert.Equal({"601", "602"}, Host.Json("SpecificationInfoCards/GetSpecificationInfoFieldsLazy?aSpecId=500&aVersion=1&aInfoCardNodeNumber=1").Select(Function(f) f("Id").ToString()))
+        ' An unknown specification fails the action with its message key.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("SpecificationInfoCards/GetSpecificationInfoCards?aSpecId=599&aVersion=1").Status)
+    End Sub
+
+    <Fact>
+    Public Sub ComparesTheInfoCardsOfTwoSpecifications()
+        Dim lCompare = Host.Json("SpecificationInfoCards/CompareSpecificationInfoCards?aOriginalSpecId=500&aOriginalSpecVersion=1&aComnparedSpecId=500&aComparedSpecVersion=2")
+        Assert.Equal({"60:False", "61:True"}, lCompare.Select(Function(c) $"{c("InfoCard")}:{c("IsEqual")}"))
+        ' A card only one specification has is not equal.
+        Assert.Equal({"60:False", "61:False", "62:False"}, Host.Json("SpecificationInfoCards/CompareSpecificationInfoCards?aOriginalSpecId=500&aOriginalSpecVersion=1&aComnparedSpecId=501&aComparedSpecVersion=1").Select(Function(c) $"{c("InfoCard")}:{c("IsEqual")}"))
+    End Sub
+
+    <Fact>
+    Public Sub EditsInfoCards()
+        Dim lCard = CType(Host.Json("SpecificationInfoCards/GetSpecificationInfoCards?aSpecId=501&aVersion=1")(0), JObject)
+        lCard("Specification") = 501 : lCard("SpecificationVersion") = 1
+        Dim lEdited = CType(lCard.DeepClone(), JObject)
+        lEdited("InfoFields")(0)("InfoFieldValue") = "pink"
+        Assert.Null(Host.Json("SpecificationInfoCards/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lCard}})(0)("OriginalEntity").Value(Of String))
+        Assert.Equal("pink", Host.Json("SpecificationInfoCards/GetSpecificationInfoFieldsLazy?aSpecId=501&aVersion=1&aInfoCardNodeNumber=1")(0)("InfoFieldValue").ToString())
+        Assert.Empty(Host.Json("SpecificationInfoCards/Submit", JValue.CreateNull()))
+    End Sub
+
+    <Fact>
+    Public Sub LicensedActionsOfTheGroupAreRefused()
+        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1"}
+            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
+        Next
+    End Sub
+End Class
