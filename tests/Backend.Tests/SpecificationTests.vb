@@ -42,6 +42,37 @@ Public Class SpecificationTests
     End Sub
 
     <Fact>
+    Public Sub BrowsesSpecificationsAwaitingSignOff()
+        ' lims signs off specifications of type 1 and 2 in status 2; 501 is signed off by lims already.
+        Dim lPage = Host.Json("SignOffSpecifications/Get?take=10&filter[0].Field=Workspace&filter[0].Value=3&expression=yoghurt&$orderby=Version")
+        Assert.Equal({"1", "500"}, {lPage("Count").ToString(), lPage("Value")(0)("Id").ToString()})
+        Assert.Equal(0, Host.Json("SignOffSpecifications/Get?take=10&filter[0].Field=Workspace&filter[0].Value=4&expression=")("Count").Value(Of Integer))
+    End Sub
+
+    <Fact>
+    Public Sub EditsSpecificationsAwaitingSignOff()
+        Dim lRow = CType(Host.Json("SignOffSpecifications/Get?take=10&filter[0].Field=Id&filter[0].Value=502&expression=")("Value")(0), JObject)
+        Dim lEdited = CType(lRow.DeepClone(), JObject)
+        lEdited("Description") = "Cheese block 1 kg" : lEdited("ShouldSaveChanges") = True : lEdited("Plants") = New JArray("P1", "P2")
+        lEdited("InfoFields") = JArray.FromObject({New With {.Id = 631, .Specification = 502, .SpecificationVersion = 1, .InfoCard = 63, .InfoCardNodeNumber = 1, .InfoFieldValue = "sliced"}})
+        Dim lAnswer = Host.Json("SignOffSpecifications/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lRow}, New With {.Id = 1, .Entity = lRow, .OriginalEntity = lRow}})
+        ' A row without the flag comes back as sent.
+        Assert.Equal({"True", "False"}, lAnswer.Select(Function(e) (e("Entity")("TransactionId").Type = JTokenType.Null).ToString()).Reverse())
+        Dim lSaved = Host.Json("SignOffSpecifications/Get?take=10&filter[0].Field=Id&filter[0].Value=502&expression=")("Value")(0)
+        Assert.Equal({"Cheese block 1 kg", "P1,P2"}, {lSaved("Description").ToString(), String.Join(",", lSaved("Plants"))})
+        Assert.Equal("sliced", Host.Json("SpecificationInfoCards/GetSpecificationInfoFieldsLazy?aSpecId=502&aVersion=1&aInfoCardNodeNumber=1")(0)("InfoFieldValue").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ShowsTheApprovalStateOfASpecification()
+        Assert.Equal({"lims", "qa", "qa"}, Host.Json("SignOffSpecifications/GetConfigApprovals?specID=500&v=1").Select(Function(a) a("User").ToString()))
+        Assert.Equal({"Submitted", "Approved"}, Host.Json("SignOffSpecifications/GetApprovalStatuses?specID=500&v=1").Select(Function(s) s("Description").ToString()))
+        Assert.Equal({"qa"}, Host.Json("SignOffSpecifications/GetUsersThatApproved?id=500&v=1").Select(Function(a) a("User").ToString()))
+        Dim lPending = Host.Json("SignOffSpecifications/GetPendingApprovals?id=500&v=1")
+        Assert.Equal({"lims", "qa"}, {String.Join(",", lPending("PendingUsers")), String.Join(",", lPending("ApprovedUsers"))})
+    End Sub
+
+    <Fact>
     Public Sub LicensedActionsOfTheGroupAreRefused()
         For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1"}
             Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)

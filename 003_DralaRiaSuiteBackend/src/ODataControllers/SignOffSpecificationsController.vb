@@ -32,7 +32,7 @@ Public Class SignOffSpecificationsController
     <HttpPost()>
     Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         If aChangeSet Is Nothing Then
-            Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry).ToArray)
+            Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
         End If
 
         Dim specChangeSet As List(Of ChangeSetEntry) = aChangeSet.ToList()
