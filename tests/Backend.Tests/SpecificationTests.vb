@@ -74,8 +74,9 @@ Public Class SpecificationTests
 
     <Fact>
     Public Sub LicensedActionsOfTheGroupAreRefused()
-        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1"}
+        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1", "Specifications/Get?take=10&expression="}
             Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
         Next
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Specifications/Submit", New Object() {}).Status)
     End Sub
 End Class

@@ -17,7 +17,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
     Public Class SpecificationsController
         Inherits BaseController
 
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterSpecApplication)>
         Public Function [Get](<FromUri> ByVal filter As List(Of TaskFilterDTO), <FromUri> ByVal layoutFields As List(Of String), <FromUri> workspaceIds As List(Of Decimal), <FromUri> expression As String, <FromUri> Optional workspaceId As Decimal? = Nothing) As ODataWrapper(Of SpecificationFullDTO)
             Try
                 Using factory = CreateUnitOfWork(EventManagerType.None)
@@ -34,12 +34,12 @@ Namespace Global.RnDSuiteBackend.ODataControllers
 
         <System.Web.Http.HttpPost>
         <ValidationResponseFilter>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterSpecApplication)>
         <ActionExceptionMessage("Specifications save changes failed!")>
         Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of Microsoft.Web.Http.Data.ChangeSetEntry)) As HttpResponseMessage
             ' A missing body gets the same reply shape as a normal submit, an empty entry array,
             ' so the client needs no special case.
-            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry).ToArray)
+            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)().ToArray)
             Dim changeSet = aChangeSet.ToList
             Using factory = CreateUnitOfWork()
                 ' The transaction id is read once, so every saved row in this batch carries the
