@@ -17,6 +17,7 @@ Namespace RnD.Common.Enums
         SampleEventManager
         MethodCellValidate
         Unknown
+        Manual
     End Enum
 
     Public Enum NullableBool

@@ -73,10 +73,19 @@ Public Class SpecificationTests
     End Sub
 
     <Fact>
+    Public Sub ListsSpecificationTypesForConfiguration()
+        Dim lTypes = Host.Json("Specification/GetSpecificationTypesForConfig").Select(Function(t) t("Description").ToString())
+        Assert.Contains("Dairy product", lTypes)
+        Assert.Contains("Cheese", lTypes)
+    End Sub
+
+    <Fact>
     Public Sub LicensedActionsOfTheGroupAreRefused()
-        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1", "Specifications/Get?take=10&expression="}
+        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1", "Specifications/Get?take=10&expression=", "Specification/GetSpecification?aSpecId=500&aVersion=1", "Specification/GetSpecificationTypes"}
             Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
         Next
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Specifications/Submit", New Object() {}).Status)
+        For Each lPath In {"Specifications/Submit", "Specification/Submit", "Specification/DeleteSpecifications"}
+            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath, New Object() {}).Status)
+        Next
     End Sub
 End Class

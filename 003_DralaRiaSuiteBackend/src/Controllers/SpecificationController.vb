@@ -33,7 +33,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "public Read API"
 
 #Region "GetSpecification"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetFullSpecification")>
         Public Function GetSpecification(aSpecId As [Decimal], aVersion As [Decimal]) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork
@@ -42,21 +42,21 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 #End Region
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSpecifications() As IEnumerable(Of SpecificationHeaderDTO)
             Using lUnitOfWork = CreateUnitOfWork()
                 Return lUnitOfWork.Interspec.Specification.GetSpecifications()
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSpecificationsWithVersionFiltered(oqp As ODataQueryOptions(Of SpecificationDescribedKeysDTO)) As ODataResult(Of SpecificationDescribedKeysDTO)
             Using lUnitOfWork = CreateUnitOfWork()
                 Return lUnitOfWork.Interspec.Specification.GetSpecificationsWithVersionFiltered(oqp)
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSpecificationsFiltered(oqp As ODataQueryOptions(Of SpecificationDescribedKeysDTO)) As ODataResult(Of SpecificationDescribedKeysDTO)
             Using lUnitOfWork = CreateUnitOfWork()
                 Return lUnitOfWork.Interspec.Specification.GetSpecificationsFiltered(oqp)
@@ -65,7 +65,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 
 #Region "GetSpecification"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationHeader")>
         Public Function GetSpecificationHeader(aSpecId As [Decimal], aVersion As [Decimal]) As SpecificationHeaderDTO
             Using lUnitOfWork = CreateUnitOfWork
@@ -74,13 +74,13 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 #End Region
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Function GetSpecificationPED(aSpecId As Decimal, aVersion As Decimal) As System.DateTimeOffset
             Return CreateUnitOfWork().Interspec.Specification.GetSpecificationPED(aSpecId, aVersion)
         End Function
 
         <ActionExceptionMessage("GetSpecificationTypes")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSpecificationTypes() As List(Of SpecificationTypeDTO)
             Return CreateUnitOfWork().Interspec.Specification.GetSpecificationTypes()
         End Function
@@ -96,7 +96,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Full BomExplosion"
         <ActionExceptionMessage("BomExplosion")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpPost>
         Public Function BomExplosion(<FromBody> param As Object) As BillOfMaterialExplosionItemDTO
             ' The body is bound as Object and parsed again from its JSON text with the shared
@@ -109,7 +109,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "Nutritional Calculation"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("NutritionalCalculation")>
         <HttpPost>
         Public Function NutritionalCalculation(<FromBody> param As Object) As NutritionalCalculationResultDTO
@@ -123,7 +123,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "Component Declaration"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("ComponentDeclaration")>
         <HttpPost>
         Public Function ComponentDeclaration(<FromBody> param As Object) As ComponentDeclarationDTO
@@ -139,7 +139,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                                                                                 lSearchParameters.CheckForCrossContaminants)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetComponentDeclarationBillOfMaterial")>
         <HttpPost>
         Public Function GetComponentDeclarationBillOfMaterial(<FromBody> param As Object) As ComponentDeclarationBillOfMaterialDTO
@@ -151,7 +151,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                                                                                 lSearchParameters.CalculationDate)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetComponentDeclarationFromBillOfMaterial")>
         <HttpPost>
         Public Function GetComponentDeclarationFromBillOfMaterial(<FromBody> param As Object) As ComponentDeclarationDTO
@@ -172,7 +172,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' The component list comes from the body and format from the query string; both go
         ''' unchanged to RecalculateComponents.
         ''' </summary>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Recalculateto100")>
         <HttpPost>
         Public Function RecalculateComponents(<FromBody> param As List(Of ComponentFullDTO), <FromUri>format As String) As List(Of ComponentFullDTO)
@@ -183,7 +183,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Specs compare values"
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetMaterialValues")>
         <HttpPost>
         Public Function GetMaterialValues(<FromBody> param As Object) As IQueryable(Of ParameterPPSGSpecificationDTO)
@@ -195,7 +195,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Return CreateUnitOfWork().Interspec.Specification.GetParameterValuesFromSpec(lSearchParameters.MaterialList, lSearchParameters.ItemList)
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetMaterialAttributeValues")>
         <HttpPost>
         Public Function GetMaterialAttributeValues(<FromBody> param As Object) As IQueryable(Of Object)
@@ -214,7 +214,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Create/Save new Specification API"
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("CreateSpecification")>
         Public Function CreateSpecification(<FromBody> ByVal aFrameObject As CreateSpecificationDTO) As SpecificationFullDTO
             ' Opened read-write with manual event handling, while CreateNewVersion and Copy open
@@ -230,7 +230,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("CreateNewVersion")>
         Public Function CreateNewVersion(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork(Common.Enums.DatabaseAccessMode.ReadWrite)
@@ -252,7 +252,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("CopySpecification")>
         Public Function Copy(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal], <FromBody> aCreationObject As CreateSpecificationDTO) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork(Common.Enums.DatabaseAccessMode.ReadWrite)
@@ -267,7 +267,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             End Using
         End Function
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         Public Function IsCreateNewVersionAllowed(ByVal id As [Decimal]) As Boolean
             Return CreateUnitOfWork().Interspec.Specification.IsCreateNewVersionAllowed(id)
@@ -280,14 +280,14 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Business Objecs Read API"
 
 #Region "Source Specification Data API"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSourceSpecificationData(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SourceSpecificationDTO
             Return CreateUnitOfWork().Interspec.Specification.GetSourceSpecificationData(aSpecificationId, aSpecificationVersion)
         End Function
 #End Region
 
 #Region "Empty BOM Header API"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetEmptyBOMHeader")>
         Public Function GetEmptyBomHeader(id As [Decimal], version As [Decimal], aInfoCardId As [Decimal], aInfoCardNode As [Decimal], aInfoField As [Decimal], aInfoFieldNode As [Decimal], plantId As [Decimal]) As BillOfMaterialHeaderDTO
             Return CreateUnitOfWork().Interspec.BillOfMaterial.GetEmptyHeader(id, version, aInfoCardId, aInfoCardNode, aInfoField, aInfoFieldNode, plantId)
@@ -295,7 +295,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "GetEmptyBomItems"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetFullBOM")>
         Public Function GetEmptyBomItems(<FromUri>aBomHeader As Object, <FromUri>aSpecList As Object) As List(Of EmptyBomItemResultDTO)
             ' Without a spec list the action returns Nothing and creates no unit of work.
@@ -313,7 +313,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "GetSpecification lazy"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationLazy")>
         Public Function GetSpecificationLazy(id As [Decimal], version As [Decimal]) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork
@@ -323,7 +323,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "GetSpecificationInfoCards lazy"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationInfoCardsLazy")>
         Public Function GetSpecificationInfoCardsLazy(id As [Decimal], version As [Decimal]) As IQueryable(Of InfoCardFullDTO)
             Using lUnitOfWork = CreateUnitOfWork
@@ -333,7 +333,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "Get SpecificationInfoFields lazy"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationInfoFieldsLazy")>
         Public Function GetSpecificationInfoFieldsLazy(id As [Decimal], version As [Decimal], infoCard As [Decimal], infoCardNodeNumber As [Decimal]) As IQueryable(Of InfoFieldFullDTO)
             Using lUnitOfWork = CreateUnitOfWork
@@ -343,7 +343,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "GetSpecificationFromBomItem"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationFromBomItem")>
         Public Function GetSpecificationFromBomItem(id As [Decimal]) As SpecificationHeaderDTO
             Return CreateUnitOfWork().Interspec.Specification.GetSpecFromBomItem(id)
@@ -351,7 +351,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #End Region
 
 #Region "GetAssignedSpecifications"
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecification")>
         Public Function GetChildSpecifications(id As [Decimal], version As [Decimal]) As IQueryable(Of AssignedSpecificationDTO)
             Using lUnitOfWork = CreateUnitOfWork()
@@ -364,7 +364,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "GetSpecification with attributes"
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("GetSpecificationAndAttributes")>
         Public Function GetSpecificationAndAttributes(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SpecificationFullDTO
@@ -381,7 +381,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' Simple parameters bind from the query string by name, so renaming any of these
         ''' parameters, aComnparedSpecId included, changes the URL callers must send.
         ''' </summary>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("CompareSpecificationProperties")>
         Public Function CompareSpecificationProperties(aOriginalSpecId As [Decimal], aOriginalSpecVersion As [Decimal], aComnparedSpecId As [Decimal], aComparedSpecVersion As [Decimal]) As List(Of KellermanSoftware.CompareNetObjects.Difference)
@@ -394,7 +394,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Compare Specification InfoFields"
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("CompareSpecificationInfoFields")>
         Public Function CompareSpecificationInfoFields(aOriginalSpecId As [Decimal], aOriginalSpecVersion As [Decimal], aComnparedSpecId As [Decimal], aComparedSpecVersion As [Decimal], aOriginalInfoCardNodeNumber As [Decimal], aComparedInfoCardNodeNumber As [Decimal]) As List(Of SpecificationInfoFieldCompare)
@@ -415,7 +415,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <HttpPost>
         <ValidationResponseFilter>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("SaveSpecification")>
         Public Function Submit(<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
             ' A missing change set is answered with 200 and an empty array, not an error, and no
@@ -476,7 +476,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <HttpPost>
         <ActionExceptionMessage("GetSpecificationLists failed! ")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function GetSpecificationLists(<FromBody> aListGets As ChildObjectListGets) As IQueryable(Of ChildObjectResponseDTO(Of SpecificationFullDTO))
             Dim lResult As New List(Of ChildObjectResponseDTO(Of SpecificationFullDTO))
             ' Each request is handled on its own. A failure is caught and recorded with Success
@@ -499,7 +499,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Assign objects to specification"
 
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Specification to Specification failed! ")>
         Public Function AssignObjectToSpecification(<FromUri>aId As [Decimal], <FromUri> aVersion As [Decimal], <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
             Dim lResult As New AssignObjectToSpecificationResponseDTO()
@@ -517,7 +517,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Assign phantom objects to specification"
 
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Phantom Specification to Specification failed! ")>
         Public Function AssignPhantomObjectToSpecification(<FromUri>aId As [Decimal], <FromUri> aVersion As [Decimal], <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
             Dim lResult As New AssignObjectToSpecificationResponseDTO()
@@ -534,7 +534,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Remove assigned Specs from Specification"
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Specification to Specification failed! ")>
         Public Function RemoveAssignedSpec(<FromUri>parentId As [Decimal], <FromUri> parentVersion As [Decimal], <FromUri> childId As [Decimal], <FromUri> childVersion As [Decimal], <FromUri> aDescription As String) As HttpResponseMessage
             Using lUnitOfWork = CreateUnitOfWork()
@@ -548,7 +548,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Relink frame"
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         Public Function ChangeFrame(aSpecId As Decimal, aSpecVersion As Decimal, aFrameId As Decimal, aFrameVersion As Decimal, aContextId As Decimal) As HttpResponseMessage
             Using lUnitOfWork = CreateUnitOfWork()
                 lUnitOfWork.Interspec.Specification.ChangeFrame(aSpecId, aSpecVersion, aFrameId, aFrameVersion, aContextId)
@@ -563,7 +563,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("MultipleFrameRefresh")>
         Public Function MultipleFrameRefresh(<FromBody> aSpecifications As List(Of SpecificationKeysDTO)) As HttpResponseMessage
             Using lUnitOfWork = CreateUnitOfWork()
@@ -575,7 +575,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <HttpPost>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("MultipleCreateNewVersion")>
         Public Function MultipleCreateNewVersion(<FromBody> aSpecifications As List(Of SpecificationKeysDTO)) As MultipleCreateNewVersionResult
             Dim lResult = New MultipleCreateNewVersionResult()
@@ -594,7 +594,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Delete specifications"
 
         <ActionExceptionMessage("Delete Specification failed! ")>
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpPost>
         Public Function DeleteSpecifications(<FromBody> aSpecifications As Object) As List(Of DeleteSpecificationResult)
             ' Parsed with the default Json.NET settings, not the shared JsonSerializerSettings
@@ -618,7 +618,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Get Component Headers"
 
-        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC Or Common.Enums.FunctionalAccessRights.VIEW)>
+        <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetComponentHeaders")>
         <HttpPost>
         Public Function GetComponentHeaders(<FromBody> params As GetComponentsHeaderParametersDTO) As ComponentsHeaderDTO
