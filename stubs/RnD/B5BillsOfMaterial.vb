@@ -7,11 +7,16 @@ Imports RnD.Common.Exceptions
 Imports RnD.Common.Interfaces
 
 Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
-    ' Also declared by B6 when its components come in: keep one copy when merging.
-    Public Class ComponentFullDTO : Inherits BaseDTO
+    ' Also declared by B6 (B6Components.vb): keep one copy when merging.
+    Public Class ComponentHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Version As Decimal?
+        Public Property ShortDescription As String
         Public Property Description As String
+        Public Property Active As Boolean
+    End Class
+
+    Partial Public Class ComponentFullDTO : Inherits ComponentHeaderDTO
         Public Property Value As Decimal?
         Public Property IsCrossContaminant As Boolean
     End Class

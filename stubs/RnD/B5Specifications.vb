@@ -68,12 +68,6 @@ Namespace RnD.BusinessLayer.Interfaces.Interspec.Model
         Public Property Description As String
     End Class
 
-    Public Class AssignedSpecificationDTO : Inherits BaseDTO
-        Public Property Id As Decimal?
-        Public Property Version As Decimal?
-        Public Property Description As String
-    End Class
-
     Public Class AssignObjectToSpecificationResponseDTO : Inherits BaseDTO
         Public Property Specification As Decimal?
         Public Property Version As Decimal?
@@ -133,6 +127,13 @@ Namespace RnD.BusinessLayer.Interfaces.Search.Model
 End Namespace
 
 Namespace RnD.BusinessLayer.Interfaces.Model
+    ' Also declared by B4 (B4Requests.vb): keep one copy when merging.
+    Public Class AssignedSpecificationDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Version As Decimal?
+        Public Property Description As String
+    End Class
+
     Partial Public Class GenericDTOKeys
         Public Property Version As Decimal?
     End Class
