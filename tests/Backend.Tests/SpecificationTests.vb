@@ -56,8 +56,8 @@ Public Class SpecificationTests
         lEdited("Description") = "Cheese block 1 kg" : lEdited("ShouldSaveChanges") = True : lEdited("Plants") = New JArray("P1", "P2")
         lEdited("InfoFields") = JArray.FromObject({New With {.Id = 631, .Specification = 502, .SpecificationVersion = 1, .InfoCard = 63, .InfoCardNodeNumber = 1, .InfoFieldValue = "sliced"}})
         Dim lAnswer = Host.Json("SignOffSpecifications/Submit", {New With {.Id = 0, .Entity = lEdited, .OriginalEntity = lRow}, New With {.Id = 1, .Entity = lRow, .OriginalEntity = lRow}})
-        ' A row without the flag comes back as sent.
-        Assert.Equal({"True", "False"}, lAnswer.Select(Function(e) (e("Entity")("TransactionId").Type = JTokenType.Null).ToString()).Reverse())
+        ' A saved row carries the transaction id; a row without the flag comes back as sent.
+        Assert.Equal({"Float", "Null"}, lAnswer.Select(Function(e) e("Entity")("TransactionId").Type.ToString()))
         Dim lSaved = Host.Json("SignOffSpecifications/Get?take=10&filter[0].Field=Id&filter[0].Value=502&expression=")("Value")(0)
         Assert.Equal({"Cheese block 1 kg", "P1,P2"}, {lSaved("Description").ToString(), String.Join(",", lSaved("Plants"))})
         Assert.Equal("sliced", Host.Json("SpecificationInfoCards/GetSpecificationInfoFieldsLazy?aSpecId=502&aVersion=1&aInfoCardNodeNumber=1")(0)("InfoFieldValue").ToString())
