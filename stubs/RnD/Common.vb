@@ -14,6 +14,7 @@ Namespace RnD.Common.Enums
         None
         NoEventManagement = None
         EntityManager
+        SuiteEventManager
         StudyEventManager
         SampleEventManager
         MethodCellValidate

@@ -5,6 +5,7 @@ Imports System.Web.Http
 Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.Common.Enums
 Imports Microsoft.Web.Http.Data
 Imports RnDSuiteBackend.Controllers

@@ -1,0 +1,56 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B7: formulation, materials and prices through the running app.
+<Collection("Backend")>
+Public Class FormulationTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    Private Function Ids(aToken As JToken) As Decimal()
+        Return aToken.Select(Function(r) r("Id").Value(Of Decimal)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub CreatesViewsAndSavesPrices()
+        Dim lEmpty = Host.Json("Price/GetEmpty")
+        lEmpty("Description") = "Cocoa list price" : lEmpty("ObjectType") = "RndvMaterial" : lEmpty("ObjectId") = 501 : lEmpty("Value") = 2.5
+        Dim lId = Host.Json("Price/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal(2.5D, Host.Json($"Price/GetFull/{lId}")("Value").Value(Of Decimal))
+        Dim lNewVersion = Host.Json($"Price/GetFull/{lId}?forCreatingNewVersion=true")
+        Assert.Equal(JTokenType.Null, lNewVersion("Id").Type)
+        Assert.Contains("Price 999 does not exist.", Host.Send("Price/GetFull/999").Body)
+    End Sub
+
+    <Fact>
+    Public Sub FillsThePriceDropDowns()
+        Assert.Equal({501D}, Ids(Host.Json("Price/GetPriceableItem?type=RndvMaterial&filter.logic=and&filter.filters[0].value=coc&$top=10")("Value")))
+        Assert.Equal(2, Host.Json("Price/GetPriceableItem?type=RndvMaterial&$top=1")("Count").Value(Of Integer))
+        Assert.Equal({1D}, Ids(Host.Json("Price/GetPriceTypes?standardOnly=true")("Value")))
+        Assert.Equal(2, Host.Json("Price/GetPriceTypes?standardOnly=false")("Count").Value(Of Integer))
+        ' A repeated query key fails the dictionary and answers 500.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Price/GetPriceableItem?type=RndvMaterial&type=RndvMethod").Status)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsPrices()
+        Dim lPage = Host.Json("Prices/Get?filter[0].Field=ObjectType&filter[0].Value=RndvMaterial&layoutFields=Value&expression=sugar&$orderby=Value&$top=1")
+        Assert.Equal(2, lPage("Count").Value(Of Integer))
+        Assert.Equal({2D}, Ids(lPage("Value")))
+        Dim lPrice = Host.Json("Price/GetFull/3")
+        Dim lEdited = lPrice.DeepClone() : lEdited("Value") = 14
+        Host.Json("Prices/Submit", {New With {.Entity = lEdited, .OriginalEntity = lPrice}})
+        Assert.Equal(14D, Host.Json("Price/GetFull/3")("Value").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub ListsThePriceChoicesOfAFormulationMaterial()
+        Dim lPage = Host.Json("FormulationPrices/Get?filter[0].ColumnID=OBJECT_TYPE&filter[0].Value=RndvMaterial&filter[1].Field=ObjectId&filter[1].Value=500&scannedElements=0&$top=10")
+        Assert.Equal({1D, 2D}, Ids(lPage("Value")).OrderBy(Function(i) i))
+        ' Without the material object type there are no choices.
+        Assert.Equal(0, Host.Json("FormulationPrices/Get?filter[0].ColumnID=OBJECT_TYPE&filter[0].Value=RndvMethod&scannedElements=0&$top=10")("Count").Value(Of Integer))
+    End Sub
+End Class
