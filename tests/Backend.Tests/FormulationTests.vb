@@ -53,4 +53,34 @@ Public Class FormulationTests
         ' Without the material object type there are no choices.
         Assert.Equal(0, Host.Json("FormulationPrices/Get?filter[0].ColumnID=OBJECT_TYPE&filter[0].Value=RndvMethod&scannedElements=0&$top=10")("Count").Value(Of Integer))
     End Sub
+
+    <Fact>
+    Public Sub ViewsCreatesAndEditsMaterials()
+        Assert.Equal(500D, Host.Json("Material/GetFull?materialValue=SUGAR-01")("Id").Value(Of Decimal))
+        Assert.Equal("COCOA-01", Host.Json("Material/GetMaterial/501")("MaterialValue").ToString())
+        Dim lEmpty = Host.Json("Material/GetEmpty")
+        lEmpty("MaterialValue") = "SALT-01" : lEmpty("Description") = "Salt"
+        Dim lId = Host.Json("Material/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("Salt", Host.Json("Material/GetFull?materialValue=SALT-01")("Description").ToString())
+        Host.Json($"Material/MakeHistoric?aMaterialId={lId}", New With {.Id = 0})
+        Assert.Equal("Historic", Host.Json($"Material/GetMaterial/{lId}")("Status").ToString())
+        Assert.Equal("OK", Host.Json($"Material/MakeActive?aMaterialId={lId}", New With {.Id = 0})("Message").ToString())
+        Assert.Equal("Active", Host.Json($"Material/GetMaterial/{lId}")("Status").ToString())
+        ' An empty change set is refused.
+        Assert.Contains("EmptyMaterial", Host.Send("Material/Submit", New Object() {}).Body)
+        Assert.Contains("Material NONE does not exist.", Host.Send("Material/GetFull?materialValue=NONE").Body)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsMaterialsInTheGrid()
+        Dim lPage = Host.Json("Materials/Get?filter[0].Field=Status&filter[0].Value=Active&workspaceIds=3&expression=a&$orderby=Description desc&$top=1")
+        Assert.Equal(2, lPage("Count").Value(Of Integer))
+        Assert.Equal({500D}, Ids(lPage("Value")))
+        Dim lMaterial = Host.Json("Material/GetMaterial/502")
+        Dim lEdited = lMaterial.DeepClone() : lEdited("Description") = "Whole milk"
+        Host.Json("Materials/Submit", {New With {.Entity = lEdited, .OriginalEntity = lMaterial}})
+        Assert.Equal("Whole milk", Host.Json("Material/GetMaterial/502")("Description").ToString())
+        ' A missing body is answered with an empty change set.
+        Assert.Empty(Host.Json("Materials/Submit", JValue.CreateNull()))
+    End Sub
 End Class

@@ -11,6 +11,7 @@ Imports RnD.Common
 Imports RnD.Common.Enums
 Imports RnD.Common.Exceptions
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 
 Namespace Global.RnDSuiteBackend.Controllers

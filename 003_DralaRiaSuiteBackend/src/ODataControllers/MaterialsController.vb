@@ -29,7 +29,7 @@ Public Class MaterialsController
     Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         ' A missing body is answered with 200 and an empty change set rather than an error.
         If aChangeSet Is Nothing Then
-            Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry).ToArray)
+            Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
         End If
 
         Dim changeSet As List(Of ChangeSetEntry) = aChangeSet.ToList()
