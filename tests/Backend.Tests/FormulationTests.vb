@@ -83,4 +83,19 @@ Public Class FormulationTests
         ' A missing body is answered with an empty change set.
         Assert.Empty(Host.Json("Materials/Submit", JValue.CreateNull()))
     End Sub
+
+    <Fact>
+    Public Sub ComparesFormulationsSideBySide()
+        Assert.Equal({"Fat", "Sugar"}, Host.Json("FormulationCompare/GetFormulationLayoutProperties?aFM=700").Select(Function(p) p("Description").ToString()))
+        Assert.Equal({"Chocolate A", "Chocolate B"}, Host.Json("FormulationCompare/GetFormulationCompareHeaderData", {700, 701})("Columns").ToObject(Of String()))
+        Dim lResults = Host.Json("FormulationCompare/LoadSelectedFormulations", New With {.Formulations = {700, 701}, .ValueField = "Value", .ComparisonType = "Difference", .Format = "0.0", .GroupingList = {"Fat"}})
+        Assert.Equal({"0.0", "5.0"}, lResults("Rows").Single()("Values").ToObject(Of String()))
+        Assert.Equal(2, Host.Json("FormulationCompare/GetFormulationComponentCompareHeaderData", {700, 701})("Columns").Count())
+        Dim lComponents = Host.Json("FormulationCompare/LoadComponentCompareData", New With {.Formulations = {700, 701}, .MaterialValue = "COCOA-MIX", .Level = 2})("Rows")
+        Assert.Equal({"50", "65"}, lComponents.Single(Function(r) r("Description").ToString() = "Cocoa")("Values").ToObject(Of String()))
+        Assert.True(Host.Json("FormulationCompare/FormulationHasFavorites?aFM=700").Value(Of Boolean))
+        Assert.Equal({"Chocolate A", "Chocolate B"}, Host.Json("FormulationCompare/LoadFavoriteCompareHeaderData", {700, 701})("Columns").ToObject(Of String()))
+        Assert.Equal({"2.1", "2.4"}, Host.Json("FormulationCompare/LoadFavoriteCompareData", {700, 701})("Rows").Single()("Values").ToObject(Of String()))
+        Assert.Equal(HttpStatusCode.BadRequest, Host.Send("FormulationCompare/LoadSelectedFormulations", JValue.CreateNull()).Status)
+    End Sub
 End Class
