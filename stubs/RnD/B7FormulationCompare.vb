@@ -107,7 +107,7 @@ Namespace RnD.BusinessLayer
                                                                                                                                                                     End Function).ToList()}).ToList()
         End Function
 
-        Private Shared Function Components(aMaterial As FormulationMaterialDTO) As IEnumerable(Of FormulationMaterialDTO)
+        Public Shared Function Components(aMaterial As FormulationMaterialDTO) As IEnumerable(Of FormulationMaterialDTO)
             Return aMaterial.Materials.SelectMany(Function(m) {m}.Concat(Components(m)))
         End Function
 

@@ -15,3 +15,11 @@ Namespace RnD.BusinessLayer
         End Sub
     End Class
 End Namespace
+
+Namespace RnD.BusinessLayer.Interfaces.Interspec.BillOfMaterial
+    Public Class BillOfMaterialExplosionParametersDTO
+    End Class
+
+    Public Class BillOfMaterialHeaderDTO : Inherits RnD.Common.Interfaces.BaseDTO
+    End Class
+End Namespace

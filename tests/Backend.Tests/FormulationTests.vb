@@ -98,4 +98,52 @@ Public Class FormulationTests
         Assert.Equal({"2.1", "2.4"}, Host.Json("FormulationCompare/LoadFavoriteCompareData", {700, 701})("Rows").Single()("Values").ToObject(Of String()))
         Assert.Equal(HttpStatusCode.BadRequest, Host.Send("FormulationCompare/LoadSelectedFormulations", JValue.CreateNull()).Status)
     End Sub
+
+    <Fact>
+    Public Sub OpensFormulationSheetsAndWorkbenches()
+        Assert.Equal(4, Host.Json("FormulationBuilder/LoadFormulationBuilder?aSheetId=1")("Rows").Count())
+        Assert.Contains(1D, Ids(Host.Json("FormulationBuilder/GetFormulationBuilderSheets", New With {.Filter = "trial", .Take = 10})("Sheets")))
+        Dim lLoaded = Host.Json("FormulationBuilder/LoadFormulaWorkbench?rq=100&c=4", {New With {.Id = 1}})
+        Assert.Equal({"Sugar", "Cocoa"}, lLoaded("Rows").Select(Function(r) r("Description").ToString()))
+        Assert.Equal(45D, lLoaded("Rows")(0)("Cells")(1)("Quantity").Value(Of Decimal))
+        Assert.Equal(4, lLoaded("Cells").Count())
+        Assert.Equal("Recipe class", Host.Json("FormulationBuilder/GetAttributeDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub AddsMaterialsAndFormulationColumns()
+        Dim lFirst = Host.Json("FormulationBuilder/GetFormulationBuilderMaterialUniqueID").Value(Of Decimal)
+        Assert.Equal(lFirst + 1, Host.Json("FormulationBuilder/GetFormulationBuilderMaterialUniqueID").Value(Of Decimal))
+        Dim lColumn = Host.Json("FormulationBuilder/GetNewFormulationColumn?aSheetId=1&aCells=3")
+        Assert.Equal(3, lColumn("Cells").Count())
+        Assert.True(Host.Json("FormulationBuilder/GetFormulationBuilderFormulationUniqueID").Value(Of Decimal) > lColumn("Column")("Id").Value(Of Decimal))
+        Dim lColumns = {New With {.Id = 1}, New With {.Id = 2}}
+        Dim lWithBom = Host.Json("FormulationBuilder/LoadMaterialWithBOM", New With {.Materials = {New With {.MaterialValue = "COCOA-MIX", .Description = "Cocoa mix"}}, .ParentLvl = 0, .Formulations = lColumns, .BomExplosionParameters = New With {.Id = 0}})("Rows")
+        Assert.Equal({1D, 2D, 2D}, lWithBom.Select(Function(r) r("Level").Value(Of Decimal)))
+        Assert.Equal(lWithBom(0)("Id"), lWithBom(1)("ParentId"))
+        Dim lSingle = Host.Json("FormulationBuilder/LoadMaterialWithoutBOM", New With {.Parent = New With {.Id = 2, .Level = 1}, .Material = New With {.MaterialValue = "SALT-01"}, .Cells = 2})("Rows").Single()
+        Assert.Equal(2D, lSingle("Level").Value(Of Decimal))
+        Assert.Equal(2, lSingle("Cells").Count())
+        Assert.Equal(HttpStatusCode.BadRequest, Host.Send("FormulationBuilder/LoadMaterialWithoutBOM", JValue.CreateNull()).Status)
+    End Sub
+
+    <Fact>
+    Public Sub RecalculatesFormulations()
+        Dim lSheet = Host.Json("FormulationBuilder/LoadFormulationBuilder?aSheetId=1")
+        Assert.Equal(100D, Host.Json("FormulationBuilder/TriggerCalculations", New With {.Sheet = lSheet, .Column = 1})("Total").Value(Of Decimal))
+        Assert.Equal(50D, Host.Json("FormulationBuilder/TriggerCalculationsOnRemove", New With {.Sheet = lSheet, .Rows = {3}})("Results")(0)("Total").Value(Of Decimal))
+        Dim lMoved = Host.Json("FormulationBuilder/TriggerCalculationsOnMaterialMove", New With {.Sheet = lSheet, .Row = 4, .NewParent = 1})
+        ' The moved milk (10) now makes up the sugar row: 10 + cocoa mix 50.
+        Assert.Equal(60D, lMoved("Results")(0)("Total").Value(Of Decimal))
+        Assert.Equal(2D, lMoved("Results")(0)("Rows").Single(Function(r) r("Id").Value(Of Decimal) = 4)("Level").Value(Of Decimal))
+        Assert.Equal(60D, Host.Json("FormulationBuilder/TriggerCalculationsOnRemoveSingle", New With {.Sheet = lSheet, .Column = 1, .Row = 1})("Total").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub SavesAFormulationSheet()
+        Dim lSheet = Host.Json("FormulationBuilder/LoadFormulationBuilder?aSheetId=1")
+        lSheet("Id") = Nothing : lSheet("Description") = "Chocolate trials 2"
+        Dim lId = Host.Json("FormulationBuilder/Save", New With {.Sheet = lSheet})("Id").Value(Of Decimal)
+        Assert.Equal("Chocolate trials 2", Host.Json($"FormulationBuilder/LoadFormulationBuilder?aSheetId={lId}")("Description").ToString())
+    End Sub
 End Class
