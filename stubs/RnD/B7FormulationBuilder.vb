@@ -99,14 +99,14 @@ Namespace RnD.BusinessLayer
     End Class
 
     Partial Public Class ObjectFactory
-        Public Function NextUniqueId(aSequence As String) As Decimal
+        Public Function NextUniqueId(aSequence As String, Optional aFloor As Decimal = 1D) As Decimal
             SyncLock Store.SyncRoot
                 Dim lSequence = Store.Table(Of IdSequence)().FirstOrDefault(Function(s) s.Id = aSequence)
                 If lSequence Is Nothing Then
                     lSequence = New IdSequence With {.Id = aSequence}
                     Store.Table(Of IdSequence)().Add(lSequence)
                 End If
-                lSequence.Value += 1D
+                lSequence.Value = Math.Max(lSequence.Value + 1D, aFloor)
                 Return lSequence.Value
             End SyncLock
         End Function

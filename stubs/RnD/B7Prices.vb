@@ -107,7 +107,7 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    Public Class FormulationPrices
+    Partial Public Class FormulationPrices
         Inherits Table(Of PriceFullDTO)
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)

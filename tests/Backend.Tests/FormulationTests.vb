@@ -146,4 +146,78 @@ Public Class FormulationTests
         Dim lId = Host.Json("FormulationBuilder/Save", New With {.Sheet = lSheet})("Id").Value(Of Decimal)
         Assert.Equal("Chocolate trials 2", Host.Json($"FormulationBuilder/LoadFormulationBuilder?aSheetId={lId}")("Description").ToString())
     End Sub
+
+    ' The request of formula workbench 100 as the workbench screen sends it.
+    Private Function Request() As JObject
+        Return New JObject From {{"Id", 100}, {"FormulaWorkbench", Host.Json("Formulation/GetRequestFwbLazy/100")}}
+    End Function
+
+    <Fact>
+    Public Sub OpensAFormulationWorkbench()
+        Assert.Equal("Chocolate A", Host.Json("Formulation/GetFormulationMaterials/700")("Description").ToString())
+        Assert.Equal("Milk chocolate", Host.Json("Formulation/GetRequestFwbLazy/100")("FormulationMaterial")("Description").ToString())
+        Assert.Equal(4D, Host.Json("Formulation/GetPlantLocationTypeID").Value(Of Decimal))
+        Dim lId = Host.Json("Formulation/GetFormulationMaterialUniqueID").Value(Of Decimal)
+        Assert.Equal(lId + 1, Host.Json("Formulation/GetFormulationMaterialUniqueID").Value(Of Decimal))
+        Assert.True(Host.Json("Formulation/GetFormulationFavoriteUniqueId").Value(Of Decimal) > 2)
+    End Sub
+
+    <Fact>
+    Public Sub BuildsTheFormulationTree()
+        ' Licensed: the licence stand-in refuses.
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Formulation/BuildFormulation", New With {.Request = Request(), .BomExplosionParameters = New With {.SpecId = 300}}).Status)
+        Dim lLoaded = Host.Json("Formulation/LoadDataForFormulationMaterial", New With {.Request = Request(), .Material = New With {.MaterialValue = "COCOA-01", .Quantity = 10}})
+        Assert.Equal(110D, lLoaded("CalculationResults")("Total").Value(Of Decimal))
+        Assert.Equal("Cocoa", lLoaded("FormulaWorkbench")("FormulationMaterial")("Materials")(2)("Description").ToString())
+        Dim lExploded = Host.Json("Formulation/AddIntermediateLevelFromExplosion", New With {.Request = Request(), .BomExplosionParameters = New With {.SpecId = 300, .SpecVersion = 1}, .SelectedMaterials = {12}})
+        Assert.Equal({"Cocoa"}, lExploded("Material")("Materials").Select(Function(m) m("Description").ToString()))
+        Assert.Equal(55D, lExploded("Material")("Quantity").Value(Of Decimal))
+        Dim lLevel = Host.Json("Formulation/AddIntermediateLevel", New With {.Request = Request(), .BomHeader = New With {.Specification = 300}, .SelectedMaterials = {11, 12}})
+        Assert.Equal("Cocoa mix", lLevel("Material")("Description").ToString())
+        Assert.Equal(2, lLevel("FormulationComponentDetails").Count(Function(c) c("Share").Value(Of Decimal) = 100D OrElse c("Description").ToString() = "Sugar"))
+        Assert.Equal(HttpStatusCode.BadRequest, Host.Send("Formulation/AddIntermediateLevel", JValue.CreateNull()).Status)
+    End Sub
+
+    <Fact>
+    Public Sub LoadsPricesAndParametersIntoAFormulation()
+        Dim lMaterial = Host.Json("Formulation/GetRequestFwbLazy/100")("FormulationMaterial")
+        Dim lPrices = Host.Json("Formulation/LoadPricesForFormulation", New With {.MaterialList = lMaterial, .ItemList = {Host.Json("Price/GetFull/1")}}).Single()
+        ' Sugar at 0.8 makes 45 of 100; cocoa has no price of this type.
+        Assert.Equal(0.36D, lPrices.Single(Function(p) p("Material").Value(Of Decimal) = 10)("Value").Value(Of Decimal))
+        Dim lParameters = Host.Json("Formulation/LoadParametersForFormulation", New With {.MaterialList = lMaterial, .ItemList = {New With {.Id = 1, .Description = "Fat"}}}).Single()
+        Assert.Equal(27.5D, lParameters.Single(Function(p) p("Material").Value(Of Decimal) = 10)("Value").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub RecalculatesAFormulation()
+        Dim lRequest = Request()
+        lRequest("FormulaWorkbench")("FormulationMaterial")("Materials")(0)("Quantity") = 55
+        lRequest("FormulaWorkbench")("FormulationMaterial")("Materials")(0)("Parameters") = New JArray(New JObject From {{"Id", 1}, {"Description", "Fat"}, {"Value", 0}})
+        lRequest("FormulaWorkbench")("FormulationMaterial")("Materials")(1)("Parameters") = New JArray(New JObject From {{"Id", 1}, {"Description", "Fat"}, {"Value", 50}})
+        ' Without CalculationsFor the column identifier decides.
+        Dim lResult = Host.Json("Formulation/TriggerCalculations", New With {.Request = lRequest, .ColumnIdentifier = "Parameters_1"})
+        Assert.Equal(110D, lResult("Total").Value(Of Decimal))
+        Assert.Equal(25D, lResult("Parameters").Single()("Value").Value(Of Decimal))
+        Assert.Empty(Host.Json("Formulation/TriggerCalculations", New With {.Request = lRequest, .CalculationsFor = 0, .ColumnIdentifier = "Parameters_1"})("Parameters"))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshesAMaterialToANewerSpecificationVersion()
+        Dim lState = Host.Json("Formulation/CheckMaterialRefreshState", New With {.Specification = 300, .SpecificationVersion = 1})
+        Assert.True(lState("CanRefresh").Value(Of Boolean))
+        Assert.Equal(2D, lState("NewestVersion").Value(Of Decimal))
+        Dim lRefreshed = Host.Json("Formulation/RefreshVersion", New With {.RequestDTO = Request(), .MaterialUniqueId = 12, .Specification = 300})
+        Dim lMaterial = CType(lRefreshed("Materials").First, JProperty).Value
+        Assert.Equal(2D, lMaterial("SpecificationVersion").Value(Of Decimal))
+        Assert.Equal({"Cocoa", "Skimmed milk"}, lMaterial("Materials").Select(Function(m) m("Description").ToString()))
+        Assert.Equal(100D, lRefreshed("CalculationResults")("Total").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub OptimisesWithTheSolver()
+        Dim lRequest = Host.Json("Formulation/LoadDefaultSolverSettings", Request())
+        Assert.Equal(200D, lRequest("FormulaWorkbench")("SolverTarget").Value(Of Decimal))
+        Dim lResult = Host.Json("Formulation/OptimizeWithSolver", lRequest)
+        Assert.Equal(90D, lResult("FormulationMaterial")("Materials")(0)("Quantity").Value(Of Decimal))
+    End Sub
 End Class

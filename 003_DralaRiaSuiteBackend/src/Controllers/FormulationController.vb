@@ -60,7 +60,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             End Using
         End Function
 
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterSpecApplication)>
         <Filters.ActionExceptionMessage("BuildFormulation")>
         <HttpPost>
         Public Function BuildFormulation(<FromBody> aParameters As BuildFormulationParameters) As FormulaWorkbenchWithResultsDTO
