@@ -11,7 +11,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property ObjectId As Decimal?
         Public Property PriceType As Decimal?
         Public Property Value As Decimal?
-        Public Property Currency As String
         Public Property ValidFrom As Date?
     End Class
 
