@@ -15,6 +15,7 @@ Namespace RnD.Common.Enums
         None
         NoEventManagement = None
         EntityManager
+        SuiteEventManager
         StudyEventManager
         SampleEventManager
         MethodCellValidate
