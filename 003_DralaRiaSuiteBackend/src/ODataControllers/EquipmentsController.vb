@@ -18,7 +18,7 @@ Public Class EquipmentsController
   ''' <summary>
   ''' Listing equipment requires the APPLIC functional access right.
   ''' </summary>
-  <AuthorizeByUserLicense(Enums.FunctionalAccessRights.APPLIC)>
+  <AuthorizeByUserLicense(Enums.FunctionalAccessRights.APPLIC.InterLimsClient)>
   Public Function [Get](<FromUri()> filter As Model.TaskFilterDTO(), <FromUri()> scannedElements As Decimal(), <FromUri()> expression As String) As Model.ODataWrapper(Of Model.EquipmentFullDTO)
     Try
       ' scannedElements and expression are passed through unchanged. Failures come back as a 500

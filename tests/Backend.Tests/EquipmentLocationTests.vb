@@ -1,0 +1,96 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B9: equipment, equipment types, interventions, SOP documents, locations, competences and contacts through the running app.
+<Collection("Backend")>
+Public Class EquipmentLocationTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    Private Shared Function Ids(aRows As JToken) As String()
+        Return aRows.Select(Function(r) r("Id").ToString()).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub BrowsesEquipment()
+        Assert.Equal("Balance BX-200", Host.Json("Equipment/GetFull?id=7&version=1")("Description").ToString())
+        Assert.Equal({"8"}, Ids(Host.Json("Equipment/GetHeaders?$filter=EquipmentType eq 3 and Description eq 'Weighing pan'")))
+        Assert.Equal({"8"}, Ids(Host.Json("Equipment/GetChildEquipments?equipmentId=7&equipmentVersion=1")))
+        ' A missing version is a business error.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Equipment/GetFull?id=7&version=9").Status)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndEditsEquipment()
+        Dim lEmpty = Host.Json("Equipment/GetEmpty")
+        Assert.Null(lEmpty("Id").Value(Of Decimal?))
+        Assert.Equal({"Weighing", "Heating"}, Host.Json("Equipment/GetCategory").Select(Function(c) c("Description").ToString()))
+        Assert.Equal({"EUR", "USD"}, Ids(Host.Json("Equipment/GetCurrency")))
+        lEmpty("Description") = "pH meter"
+        Dim lSaved = Host.Json("Equipment/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)
+        Assert.Null(lSaved("OriginalEntity").Value(Of String))
+        Dim lId = lSaved("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("pH meter", Host.Json($"Equipment/GetFull?id={lId}&version=1")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ReadsEquipmentConstants()
+        Assert.Equal({"Tare", "Drift", "MaxTemperature"}, Host.Json("Equipment/GetEquipmentConstants", {New With {.EquipmentType = 3}, New With {.EquipmentType = 4}}).ToObject(Of String()))
+        Assert.Equal({"Tare", "Drift"}, Host.Json("Equipment/GetEquipmentConstantsForEquipment?EquipmentId=7&EquipmentVersion=1", New With {.x = 0}).Select(Function(c) c("Description").ToString()))
+        Assert.Equal({"250"}, Host.Json("Equipment/GetConstants", {New With {.Id = 3}}).Select(Function(c) c("Value").ToString()))
+        ' No constants asked for is an error.
+        Dim lNone = Host.Send("Equipment/GetConstants", New Object() {})
+        Assert.Equal(HttpStatusCode.InternalServerError, lNone.Status)
+        Assert.Contains("No constants provided!", lNone.Body)
+    End Sub
+
+    <Fact>
+    Public Sub FindsActiveEquipmentForAMethodOrMethodCell()
+        Assert.Equal({"7", "8"}, Ids(Host.Json("Equipment/GetEquipmentsForMethod", New With {.MethodId = 41})))
+        Assert.Equal({"7"}, Ids(Host.Json("Equipment/GetEquipmentsForMethodCell", New With {.MethodId = 41, .CellId = 2})))
+    End Sub
+
+    <Fact>
+    Public Sub StartsValidatesAndInvalidatesInterventions()
+        Assert.Equal({"g", "mg"}, Host.Json("Equipment/GetCustomFunctionUnits?functionName=CalibrateBalance")("Units").ToObject(Of String()))
+        Assert.Equal("OK", Host.Json("Intervention/StartIntervention", New With {.Equipment = 8, .EquipmentVersion = 1, .Description = "Cleaning"}).ToString())
+        Dim lStarted = Host.Json("Intervention/GetHeaders?$filter=Description eq 'Cleaning'").Single()
+        Assert.Equal("Started", lStarted("Status").ToString())
+        Assert.Equal("OK", Host.Json("Equipment/ValidateIntervention", lStarted).ToString())
+        Assert.Equal("Validated", Host.Json($"Intervention/GetHeaders?$filter=Id eq {lStarted("Id")}").Single()("Status").ToString())
+        Host.Json("Equipment/InvalidateIntervention", lStarted)
+        Assert.Equal("Invalidated", Host.Json($"Intervention/GetHeaders?$filter=Id eq {lStarted("Id")}").Single()("Status").ToString())
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Equipment/ValidateIntervention", New With {.Id = 999}).Status)
+    End Sub
+
+    <Fact>
+    Public Sub ListingEquipmentForTheOpenWizardNeedsALicence()
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Equipments/Get?filter[0].Field=EquipmentType&filter[0].Value=3&expression=").Status)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesCreatesAndSavesEquipmentTypes()
+        Assert.Equal({"Tare", "Drift"}, Host.Json("EquipmentType/GetFull/3")("Constants").ToObject(Of String()))
+        Assert.Equal({"4"}, Ids(Host.Json("EquipmentType/GetEquipmentTypes?filter=ov&skip=0&take=5")))
+        Dim lEmpty = Host.Json("EquipmentType/GetEmpty")
+        lEmpty("Description") = "Titrator"
+        Host.Json("EquipmentType/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})
+        Assert.Single(Host.Json("EquipmentType/GetHeaders?$filter=Description eq 'Titrator'"))
+    End Sub
+
+    <Fact>
+    Public Sub ShowsStandardOperatingProcedures()
+        Dim lDocument = Host.Json("SOPDocument/GetSampleSOP?aSampleTypeId=12&aSampleTypeVersion=1&aIncludeBinaryData=true")
+        Assert.Equal("SGVsbG8=", lDocument("Data").ToString())
+        Dim lWithoutData = Host.Json("SOPDocument/GetMethodSOP?aMethodId=41&aMethodVersion=1&aIncludeBinaryData=false")
+        Assert.Equal("SOP weighing", lWithoutData("Description").ToString())
+        Assert.Equal(JTokenType.Null, lWithoutData("Data").Type)
+        Assert.Equal("SOP weighing", Host.Json("SOPDocument/GetEquipmentSOP?aEquipmentId=7&aEquipmentVersion=1&aIncludeBinaryData=true")("Description").ToString())
+        ' Without an SOP there is no document; an unknown object is an error.
+        Assert.Equal(JTokenType.Null, Host.Json("SOPDocument/GetMethodSOP?aMethodId=42&aMethodVersion=1&aIncludeBinaryData=true").Type)
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("SOPDocument/GetEquipmentSOP?aEquipmentId=70&aEquipmentVersion=1&aIncludeBinaryData=true").Status)
+    End Sub
+End Class
