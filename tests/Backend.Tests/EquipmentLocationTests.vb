@@ -93,4 +93,59 @@ Public Class EquipmentLocationTests
         Assert.Equal(JTokenType.Null, Host.Json("SOPDocument/GetMethodSOP?aMethodId=42&aMethodVersion=1&aIncludeBinaryData=true").Type)
         Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("SOPDocument/GetEquipmentSOP?aEquipmentId=70&aEquipmentVersion=1&aIncludeBinaryData=true").Status)
     End Sub
+
+    <Fact>
+    Public Sub BrowsesLocations()
+        Assert.Equal("Fridge 1", Host.Json("Location/GetFull/31")("Description").ToString())
+        Assert.Equal({"31"}, Ids(Host.Json("Location/GetHeaders?$filter=LocationType eq 21 and ShortDescription ne null")))
+        Assert.Equal({"Dairy supplier", "Fridge 1", "Plant Basel", "Plant Utrecht"}, Host.Json("Location/GetActiveLocations").Select(Function(l) l("Description").ToString()).Where(Function(d) d <> "Cold store"))
+        Assert.Equal({"30", "32", "33"}, Ids(Host.Json("Location/GetLocations?aLocationtype=20")))
+    End Sub
+
+    <Fact>
+    Public Sub PicksPlantsAndSupplierCompanies()
+        Assert.Equal({"Plant Antwerp", "Plant Basel", "Plant Utrecht"}, Host.Json("Location/GetPlants").Select(Function(l) l("Description").ToString()))
+        Assert.Equal({"Plant Utrecht"}, Host.Json("Location/GetPlants?filter=plant&skip=2&take=5").Select(Function(l) l("Description").ToString()))
+        ' The plants of the specification's material; no specification, no plants.
+        Assert.Equal({"33", "30"}, Ids(Host.Json("Location/GetSpecificationPlants?aSpecId=500")))
+        Assert.Empty(Host.Json("Location/GetSpecificationPlants?aSpecId="))
+        Assert.Equal({"34"}, Ids(Host.Json("Location/GetCompanies")))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndSavesLocations()
+        Dim lEmpty = Host.Json("Location/GetEmpty")
+        lEmpty("Description") = "Cold store"
+        lEmpty("LocationType") = 21
+        Dim lSaved = Host.Json("Location/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)
+        Assert.Null(lSaved("OriginalEntity").Value(Of String))
+        Assert.Equal("Cold store", Host.Json($"Location/GetFull/{lSaved("Entity")("Id")}")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesLocationTypes()
+        Assert.Equal({"20", "21", "22"}, Ids(Host.Json("LocationType/GetHeaders?$filter=Id le 22")))
+        Assert.Equal({"Plant", "Storage room"}, Host.Json("LocationType/GetActiveLocationTypes").Select(Function(t) t("Description").ToString()).Where(Function(d) d <> "Cabinet"))
+        Assert.Equal({"21"}, Ids(Host.Json("LocationType/GetActiveLocationTypes?filter=room&skip=0&take=5")))
+        Assert.Equal("Storage room", Host.Json("LocationType/GetFull/21")("Description").ToString())
+        Assert.Equal({"30", "33"}, Ids(Host.Json("LocationType/GetFullWithActiveLocations/20")("Locations")))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndSavesLocationTypes()
+        Dim lEmpty = Host.Json("LocationType/GetEmpty")
+        lEmpty("Description") = "Cabinet"
+        Dim lId = Host.Json("LocationType/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id")
+        Assert.Equal("Cabinet", Host.Json($"LocationType/GetFull/{lId}")("Description").ToString())
+        ' No change set: nothing is saved.
+        Assert.Empty(Host.Json("LocationType/Submit", JValue.CreateNull()))
+    End Sub
+
+    <Fact>
+    Public Sub ShowsTheLocationTypesLinkedToAnObject()
+        Assert.Equal({"20", "21"}, Ids(Host.Json("LocationType/GetSampleTypeLocations?aSampleTypeId=12&aVersion=1")))
+        Assert.Equal({"20"}, Ids(Host.Json("LocationType/GetRequestTemplateLocations?aRequestTemplateId=61&aVersion=1")))
+        Assert.Equal("31", Host.Json("LocationType/GetSampleLocations?aSampleId=3")(0)("Location").ToString())
+        Assert.Equal("32", Host.Json("LocationType/GetRequestLocations?aRequestId=101")(0)("Location").ToString())
+    End Sub
 End Class

@@ -7,6 +7,7 @@ Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.Common.Enums
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports RnD.BusinessLayer.Interfaces.Model
 

@@ -10,6 +10,7 @@ Imports System.Net
 Imports Newtonsoft.Json
 Imports RnD.Common
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports System.Web.Http.OData
 
 Namespace Global.RnDSuiteBackend.Controllers
