@@ -148,4 +148,45 @@ Public Class EquipmentLocationTests
         Assert.Equal("31", Host.Json("LocationType/GetSampleLocations?aSampleId=3")(0)("Location").ToString())
         Assert.Equal("32", Host.Json("LocationType/GetRequestLocations?aRequestId=101")(0)("Location").ToString())
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsCompetences()
+        Assert.Equal({"2"}, Ids(Host.Json("Competence/GetHeaders?$filter=ShortDescription eq 'WGH'")))
+        Assert.Equal("Weighing", Host.Json("Competence/GetCompetence?id=2")("Description").ToString())
+        Assert.Equal({"PIP", "WGH"}, Host.Json("Competence/GetActiveCompetences?skip=0&take=2").Select(Function(c) c("ShortDescription").ToString()))
+        Assert.Equal({"2"}, Ids(Host.Json("Competence/GetMoreActiveCompetences?filter=weigh&skip=0&take=5")))
+        Dim lEmpty = Host.Json("Competence/GetEmpty")
+        lEmpty("ShortDescription") = "TIT"
+        Dim lSaved = Host.Json("Competence/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)
+        Assert.Null(lSaved("OriginalEntity").Value(Of String))
+        Assert.Equal("TIT", Host.Json($"Competence/GetCompetence?id={lSaved("Entity")("Id")}")("ShortDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ShowsCompetenceTrainings()
+        Assert.Equal({"60", "61"}, Ids(Host.Json("Competence/GetCompetenceTrainings?aCompetenceId=2")))
+        Dim lDetails = Host.Json("Competence/GetCompetenceTrainingsDetails?aCompetenceId=2&aTrainingId=60&aTrainingVersion=1").Single()
+        Assert.Equal({"10", "2"}, {lDetails("SampleType").ToString(), lDetails("Counter").ToString()})
+        Assert.Equal({"60"}, Host.Json("Competence/GetCompetenceAllTrainingsDetails?aCompetenceId=2").Select(Function(d) d("Training").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsContacts()
+        Assert.Equal("Ann Smith", Host.Json("Contact/GetFull?Id=1")("Name").ToString())
+        Dim lEmpty = Host.Json("Contact/GetEmpty")
+        lEmpty("Name") = "Bob Jones"
+        Host.Json("Contact/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})
+        Assert.Equal("Bob Jones", Host.Json("Contact/GetHeaders?$filter=Name eq 'Bob Jones'").Single()("Name").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ViewsAndUploadsContactImages()
+        Assert.Equal("ann.png", Host.Json("Contact/GetDocument/1")("FileName").ToString())
+        Dim lFile As New Net.Http.ByteArrayContent({1, 2, 3})
+        lFile.Headers.ContentType = New Net.Http.Headers.MediaTypeHeaderValue("image/png")
+        Dim lUploaded = JObject.Parse(Host.Send("Contact/PostFileFromCO", New Net.Http.MultipartFormDataContent From {{lFile, "file", "bob.png"}}).Body)
+        Assert.Equal("AQID", Host.Json($"Contact/GetDocument/{lUploaded("Id")}")("Data").ToString())
+        ' A body that is not multipart gives no image.
+        Assert.Equal(JTokenType.Null, Host.Json("Contact/PostFileFromCO", New With {.x = 1}).Type)
+    End Sub
 End Class

@@ -63,7 +63,7 @@ Public Class BackendHost
         lListener.Stop()
     End Function
 
-    ''' Sends a GET, or a POST of aBody as JSON; aLeaveOut names a header not to send.
+    ''' Sends a GET, or a POST of aBody (as JSON unless it is HttpContent); aLeaveOut names a header not to send.
     Public Function Send(aPath As String, Optional aBody As Object = Nothing, Optional aLeaveOut As String = Nothing, Optional aToken As String = Nothing) As (Status As HttpStatusCode, Body As String)
         Dim lRequest As New HttpRequestMessage(If(aBody Is Nothing, HttpMethod.Get, HttpMethod.Post), $"http://127.0.0.1:{mPort}/{If(aPath.StartsWith("odata"), "", "api/")}{aPath}")
         For Each lHeader In {"Database:LIMS", "BrowserGuid:5f0e8f5e-2f64-4a57-9f7a-3a1a1d4c8c11", "Client-TimeZone:W. Europe Standard Time", "UserAppLanguagePref:en-US"}
@@ -71,7 +71,7 @@ Public Class BackendHost
             If lParts(0) <> aLeaveOut Then lRequest.Headers.Add(lParts(0), lParts(1))
         Next
         If aToken IsNot Nothing Then lRequest.Headers.Authorization = New Headers.AuthenticationHeaderValue("Bearer", aToken)
-        If aBody IsNot Nothing Then lRequest.Content = New StringContent(Newtonsoft.Json.JsonConvert.SerializeObject(aBody), Text.Encoding.UTF8, "application/json")
+        If aBody IsNot Nothing Then lRequest.Content = If(TryCast(aBody, HttpContent), New StringContent(Newtonsoft.Json.JsonConvert.SerializeObject(aBody), Text.Encoding.UTF8, "application/json"))
         Dim lResponse = Client.SendAsync(lRequest).Result
         Return (lResponse.StatusCode, lResponse.Content.ReadAsStringAsync().Result)
     End Function

@@ -5,6 +5,7 @@ Imports System.Net
 Imports System.Web.Http
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports System.Net.Http
 Imports RnD.Common.Enums
