@@ -6,12 +6,9 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     Public Class ContactHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Name As String
-        Public Property Company As Decimal?
-        Public Property Email As String
     End Class
 
     Public Class ContactFullDTO : Inherits ContactHeaderDTO
-        Public Property Phone As String
         Public Property Image As Decimal?
     End Class
 

@@ -8,8 +8,6 @@ Imports System.Web.Http.OData.Query
 Namespace RnD.BusinessLayer.Interfaces
     Public Class InterventionDTO : Inherits BaseDTO
         Public Property Id As Decimal?
-        Public Property Equipment As Decimal?
-        Public Property EquipmentVersion As Decimal?
         Public Property Description As String
         Public Property Status As String
         Public Property StartDate As Date?
@@ -40,7 +38,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     Public Class MethodDefinitionFullDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Version As Decimal?
-        Public Property Description As String
         Public Property SOPDocument As DocumentKeyDTO
     End Class
 
@@ -55,8 +52,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     End Class
 
     Public Class EquipmentFullDTO : Inherits EquipmentHeaderDTO
-        Public Property Category As Decimal?
-        Public Property Currency As String
         Public Property SOPDocument As DocumentKeyDTO
         Public Property MethodDefinitions As New List(Of Decimal)
         Public Property MethodCells As New List(Of Decimal)
@@ -66,7 +61,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     Public Class EquipmentTypeHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Description As String
-        Public Property Active As Boolean
     End Class
 
     Public Class EquipmentTypeFullDTO : Inherits EquipmentTypeHeaderDTO
@@ -204,7 +198,7 @@ Namespace RnD.BusinessLayer
             Return CType(aOqo.ApplyTo(All().Cast(Of EquipmentTypeHeaderDTO)().AsQueryable()), IQueryable(Of EquipmentTypeHeaderDTO))
         End Function
         Public Function CreateEquipmentType() As EquipmentTypeFullDTO
-            Return New EquipmentTypeFullDTO With {.Active = True}
+            Return New EquipmentTypeFullDTO
         End Function
         Public Sub UpdateEquipmentType(aType As EquipmentTypeFullDTO, aOriginal As EquipmentTypeFullDTO)
             Save(aType)

@@ -15,7 +15,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     End Class
 
     Public Class LocationFullDTO : Inherits LocationHeaderDTO
-        Public Property Address As String
     End Class
 
     Partial Public Class LocationTypeDTO

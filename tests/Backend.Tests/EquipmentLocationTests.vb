@@ -56,7 +56,7 @@ Public Class EquipmentLocationTests
     <Fact>
     Public Sub StartsValidatesAndInvalidatesInterventions()
         Assert.Equal({"g", "mg"}, Host.Json("Equipment/GetCustomFunctionUnits?functionName=CalibrateBalance")("Units").ToObject(Of String()))
-        Assert.Equal("OK", Host.Json("Intervention/StartIntervention", New With {.Equipment = 8, .EquipmentVersion = 1, .Description = "Cleaning"}).ToString())
+        Assert.Equal("OK", Host.Json("Intervention/StartIntervention", New With {.Description = "Cleaning"}).ToString())
         Dim lStarted = Host.Json("Intervention/GetHeaders?$filter=Description eq 'Cleaning'").Single()
         Assert.Equal("Started", lStarted("Status").ToString())
         Assert.Equal("OK", Host.Json("Equipment/ValidateIntervention", lStarted).ToString())
