@@ -18,6 +18,8 @@ Public Class EquipmentLocationTests
     Public Sub BrowsesEquipment()
         Assert.Equal("Balance BX-200", Host.Json("Equipment/GetFull?id=7&version=1")("Description").ToString())
         Assert.Equal({"8"}, Ids(Host.Json("Equipment/GetHeaders?$filter=EquipmentType eq 3 and Description eq 'Weighing pan'")))
+        ' A filter on attributes reads the headers with their attributes.
+        Assert.Equal({"7"}, Ids(Host.Json("Equipment/GetHeaders?$filter=Attributes/any(a: a/Value eq 'calibrated')")))
         Assert.Equal({"8"}, Ids(Host.Json("Equipment/GetChildEquipments?equipmentId=7&equipmentVersion=1")))
         ' A missing version is a business error.
         Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Equipment/GetFull?id=7&version=9").Status)
