@@ -19,6 +19,7 @@ Namespace RnD.Common.Enums
         SampleEventManager
         MethodCellValidate
         Unknown
+        [Default]
     End Enum
 
     Public Enum NullableBool
