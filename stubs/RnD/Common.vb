@@ -9,6 +9,7 @@ Namespace RnD.Common.Enums
         [ReadOnly]
         Read
         [Default]
+        OnDemandReadOnly
     End Enum
 
     Public Enum EventManagerType
@@ -20,6 +21,8 @@ Namespace RnD.Common.Enums
         MethodCellValidate
         Unknown
         [Default]
+        WorksheetFull_CreateWorksheetFromMethod
+        NotSpecified
     End Enum
 
     Public Enum NullableBool

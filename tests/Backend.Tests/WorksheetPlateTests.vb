@@ -79,4 +79,50 @@ Public Class WorksheetPlateTests
         Host.Json($"WellType/RemoveWellType?aWellType={lId}", New With {.Id = 0})
         Assert.Contains($"Well type {lId} does not exist.", Host.Send($"WellType/GetWellType/{lId}").Body)
     End Sub
+    <Fact>
+    Public Sub CreatesViewsEditsAndCompletesWorksheets()
+        Assert.Equal({"WS-PH-1", "2"}, {Host.Json("Worksheet/GetWorksheetHeader/1")("ShortDescription").ToString(), Host.Json("Worksheet/GetWorksheetHeader/1")("RowCount").ToString()})
+        Assert.Equal("lab", Host.Json("Worksheet/GetWorksheet/1")("Attributes")(0)("Value").ToString())
+        Assert.Contains("RowSeqNumber", Host.Json("Worksheet/GetWorksheetDetailsHeader/1")("Columns").ToObject(Of String()))
+        Dim lPage = Host.Json("Worksheet/GetWorksheetDetailsData/1?aSkip=1&aTake=1")
+        Assert.Equal({"2", "3"}, {lPage("Total").ToString(), lPage("Rows").Single()("SampleId").ToString().Replace(".0", "")})
+        Assert.Empty(Host.Json("Worksheet/GetWorksheetInfoDetailsLazy/1")("InfoCards")(0)("InfoFields"))
+        Assert.Equal(5D, Host.Json("Worksheet/GetWorksheetInfoCards/1").Single()("Id").Value(Of Decimal))
+        Assert.Equal(8D, Host.Json("Worksheet/GetWorksheetInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("Id").Value(Of Decimal))
+        Host.Json("Worksheet/UpdateWorksheetDetails/1", New With {.Rows = {New With {.RowSeqNumber = 2, .Value = "7.1"}}})
+        Assert.Equal("7.1", Host.Json("Worksheet/GetWorksheetDetailsData/1?aSkip=1&aTake=1")("Rows").Single()("Value").ToString())
+        Dim lNew = Host.Json("Worksheet/CreateWorksheet/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Night shift")
+        Assert.Equal($"WS-PH-{lNew("Id").Value(Of Decimal)}", lNew("ShortDescription").ToString())
+        Dim lEdited = lNew.DeepClone()
+        lEdited("Description") = "Day shift"
+        Assert.True(Host.Json("Worksheet/Submit", {New With {.Entity = lEdited, .OriginalEntity = lNew}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("Day shift", Host.Json($"Worksheet/GetWorksheet/{lNew("Id")}")("Description").ToString())
+        ' Completing is licensed: the licence stand-in refuses.
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, Host.Send("Worksheet/CompleteWorksheet/1").Status)
+    End Sub
+
+    <Fact>
+    Public Sub RefusesTheLicensedMethodAndSampleAssignmentsOfWorksheets()
+        Dim lMethods = {New With {.Sample = 2, .MethodId = 40, .MethodNode = 1}}
+        For Each lPath In {"GetWorksheetsForMethodAssignment", "AssignMethodsToWorksheet/1", "CreateWorksheetAndAssignMethods/1?version=1", "RemoveMethod/1", "RemoveSampleFromWorksheet/1"}
+            Assert.Equal(Net.HttpStatusCode.Unauthorized, Host.Send($"Worksheet/{lPath}", If(lPath.StartsWith("Remove"), CObj(lMethods(0)), lMethods)).Status)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ListsAndEditsWorksheetsInTheGrid()
+        Dim lId = Host.Json("Worksheet/CreateWorksheet/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Grid worksheet")("Id").Value(Of Decimal)
+        Dim lRow = Host.Json($"Worksheets/Get?filter[0].Field=Id&filter[0].Value={lId}&expression=grid&$top=10")("Value").Single()
+        Dim lEdited = lRow.DeepClone()
+        lEdited("ShouldSaveChanges") = True
+        lEdited("Attributes") = New JArray(New JObject From {{"Id", 7}, {"Value", "field"}})
+        Assert.True(Host.Json("Worksheets/Submit", {New With {.Entity = lEdited, .OriginalEntity = lRow}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("field", Host.Json($"Worksheet/GetWorksheet/{lId}")("Attributes")(0)("Value").ToString())
+        Dim lOriginal = Host.Json("Worksheets/Get?filter[0].Field=Id&filter[0].Value=1&expression=&$top=10")("Value").Single()
+        lEdited = lOriginal.DeepClone()
+        lEdited("ShouldSaveChanges") = True
+        lEdited("InfoFields") = New JArray(New JObject From {{"Id", 8}, {"InfoCard", 5}, {"InfoCardNodeNumber", 1}, {"Worksheet", 1}, {"InfoFieldValue", "bench 3"}})
+        Host.Json("Worksheets/Submit", {New With {.Entity = lEdited, .OriginalEntity = lOriginal}})
+        Assert.Equal("bench 3", Host.Json("Worksheet/GetWorksheetInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
+    End Sub
 End Class

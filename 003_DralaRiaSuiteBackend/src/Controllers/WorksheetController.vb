@@ -111,7 +111,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     <HttpGet()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("CompleteWorksheet")>
     Public Function CompleteWorksheet(ByVal id As Decimal) As HttpResponseMessage
       Dim transactionId As Decimal
@@ -126,7 +126,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     <HttpPost()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("AssignMethodsToWorksheet")>
     Public Function AssignMethodsToWorksheet(<FromUri()> ByVal id As Decimal, <FromBody()> ByVal aMethods As List(Of MethodKeys)) As HttpResponseMessage
       Dim transactionId As Decimal
@@ -140,7 +140,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     <HttpPost()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("RemoveMethodFromWorksheet")>
     Public Function RemoveMethod(<FromUri()> ByVal id As Decimal, <FromBody()> ByVal aMethod As MethodKeys) As HttpResponseMessage
       Dim transactionId As Decimal
@@ -154,7 +154,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     <HttpPost()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("CreateWorksheetAndAssignMethods")>
     Public Function CreateWorksheetAndAssignMethods(<FromUri()> ByVal id As Decimal, <FromUri()> version As Decimal, <FromBody()> ByVal aMethods As List(Of MethodKeys)) As HttpResponseMessage
       Dim transactionId As Decimal
@@ -238,7 +238,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 
     <HttpPost()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetWorksheetsForMethodAssignment")>
     Public Function GetWorksheetsForMethodAssignment(<FromBody()> methodIdSets As List(Of MethodKeys)) As WorksheetsWorksheetTypes
       Using uow = CreateUnitOfWork()
@@ -250,7 +250,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     ''' method removes rows from worksheet
     ''' </summary>
     <HttpPost()>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("RemoveSampleFromWorksheet")>
     Public Function RemoveSampleFromWorksheet(<FromUri()> ByVal id As Decimal, <FromBody()> ByVal aRowDto As List(Of WorksheetDetailsSavableDataDTO.RowDTO)) As HttpResponseMessage
       Dim transactionId As Decimal

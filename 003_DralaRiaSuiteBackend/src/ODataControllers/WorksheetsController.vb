@@ -7,6 +7,7 @@ Imports Microsoft.Web.Http.Data
 Imports Newtonsoft.Json
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports RnDSuiteBackend.Controllers
 
