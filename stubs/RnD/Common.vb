@@ -23,6 +23,8 @@ Namespace RnD.Common.Enums
         [Default]
         WorksheetFull_CreateWorksheetFromMethod
         NotSpecified
+        Execution
+        Finalization
     End Enum
 
     Public Enum NullableBool

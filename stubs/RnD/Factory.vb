@@ -13,7 +13,7 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property Authorization As Authorization
         ReadOnly Property TimeZoneId As TimeZoneId
         Function GetTranslatedException(aKey As String) As String
-        Sub SaveChanges(Optional aComment As String = Nothing, Optional aForce As Boolean = False)
+        Sub SaveChanges(Optional aComment As String = Nothing, Optional aForce As Boolean = False, Optional saveUnregistered As Boolean = False)
     End Interface
 
     Public Interface IEventAwareObjectFactory
@@ -88,7 +88,7 @@ Namespace RnD.BusinessLayer
             Return If(Table(Of TranslatedText)().Find(aKey)?.Text, aKey)
         End Function
 
-        Public Sub SaveChanges(Optional aComment As String = Nothing, Optional aForce As Boolean = False) Implements Interfaces.Factory.IBusinessObjectFactory.SaveChanges
+        Public Sub SaveChanges(Optional aComment As String = Nothing, Optional aForce As Boolean = False, Optional saveUnregistered As Boolean = False) Implements Interfaces.Factory.IBusinessObjectFactory.SaveChanges
             If mDisposed Then Throw New ObjectDisposedException(NameOf(ObjectFactory))
             SyncLock Store.SyncRoot
                 Pending.ForEach(Sub(w) w(Store))

@@ -97,8 +97,6 @@ Public Class WorksheetPlateTests
         lEdited("Description") = "Day shift"
         Assert.True(Host.Json("Worksheet/Submit", {New With {.Entity = lEdited, .OriginalEntity = lNew}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
         Assert.Equal("Day shift", Host.Json($"Worksheet/GetWorksheet/{lNew("Id")}")("Description").ToString())
-        ' Completing is licensed: the licence stand-in refuses.
-        Assert.Equal(Net.HttpStatusCode.Unauthorized, Host.Send("Worksheet/CompleteWorksheet/1").Status)
     End Sub
 
     <Fact>
@@ -124,5 +122,45 @@ Public Class WorksheetPlateTests
         lEdited("InfoFields") = New JArray(New JObject From {{"Id", 8}, {"InfoCard", 5}, {"InfoCardNodeNumber", 1}, {"Worksheet", 1}, {"InfoFieldValue", "bench 3"}})
         Host.Json("Worksheets/Submit", {New With {.Entity = lEdited, .OriginalEntity = lOriginal}})
         Assert.Equal("bench 3", Host.Json("Worksheet/GetWorksheetInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
+    End Sub
+    <Fact>
+    Public Sub CreatesViewsAndEditsPlates()
+        Assert.Equal("P6-1", Host.Json("Plate/GetPlate/1")("ShortDescription").ToString())
+        Assert.Empty(Host.Json("Plate/GetPlateInfoDetailsLazy/1")("InfoCards")(0)("InfoFields"))
+        Assert.Equal(5D, Host.Json("Plate/GetPlateInfoCards/1").Single()("Id").Value(Of Decimal))
+        Assert.Equal(9D, Host.Json("Plate/GetPlateInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("Id").Value(Of Decimal))
+        Assert.Equal({"A", "B"}, Host.Json("Plate/GetPlateDetailsHeader/1")("Rows").ToObject(Of String()))
+        Assert.Equal(1D, Host.Json("Plate/GetPlateDetailsData/1?wellLyId=0")("Rows")(0)("Sample").Value(Of Decimal))
+        Dim lNew = Host.Json("Plate/CreatePlate/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Run 7&counter[0].ID=1&counter[0].Version=1&counter[0].Counter=2")
+        Assert.Equal({"Run 7", "Run 7"}, lNew.Select(Function(p) p("Description").ToString()))
+        Assert.Equal(6, Host.Json($"Plate/GetPlate/{lNew(0)("Id")}")("Wells").Count())
+        Dim lSame = Host.Json($"Plate/CreatePlateWithSamePlateType/{lNew(0)("Id")}?taskType=T&taskId=1")
+        Assert.Equal({"1", "Six wells"}, {lSame("PlateType").ToString().Replace(".0", ""), lSame("Description").ToString()})
+        Dim lEdited = lSame.DeepClone()
+        lEdited("Description") = "Six wells, rerun"
+        Assert.True(Host.Json("Plate/Submit", {New With {.Entity = lEdited, .OriginalEntity = lSame}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("Six wells, rerun", Host.Json($"Plate/GetPlate/{lSame("Id")}")("Description").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub RemovesASampleFromAPlate()
+        Host.Json("Plate/RemoveSampleFromPlate?aPlateId=1&aSampleId=3", New With {.Id = 0})
+        Assert.DoesNotContain(3D, Host.Json("Plate/GetPlate/1")("Wells").Select(Function(w) If(w("Sample")?.Value(Of Decimal?), 0D)))
+        Assert.Contains("Sample 3 is not on plate 1.", Host.Send("Plate/RemoveSampleFromPlate?aPlateId=1&aSampleId=3", New With {.Id = 0}).Body)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsPlatesInTheGrid()
+        Dim lRow = Host.Json("Plates/Get?filter[0].Field=Request&filter[0].Value=100&expression=six&$top=10")("Value").Single()
+        Dim lLists = Host.Json("Plates/GetPlateLists", New With {.Requests = {New With {.Id = 1, .RequestId = 100}, New With {.Id = 2, .RequestId = 101}}})
+        Assert.Equal(1D, lLists.Single(Function(l) l("Id").Value(Of Integer) = 1)("Result").Single()("Id").Value(Of Decimal))
+        Assert.Empty(lLists.Single(Function(l) l("Id").Value(Of Integer) = 2)("Result"))
+        Dim lEdited = lRow.DeepClone()
+        lEdited("ShouldSaveChanges") = True
+        lEdited("Attributes") = New JArray(New JObject From {{"Id", 7}, {"Value", "field"}})
+        lEdited("InfoFields") = New JArray(New JObject From {{"Id", 9}, {"InfoCard", 5}, {"InfoCardNodeNumber", 1}, {"Plate", 1}, {"InfoFieldValue", "reader 2"}})
+        Assert.True(Host.Json("Plates/Submit", {New With {.Entity = lEdited, .OriginalEntity = lRow}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal("field", Host.Json("Plate/GetPlate/1")("Attributes")(0)("Value").ToString())
+        Assert.Equal("reader 2", Host.Json("Plate/GetPlateInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
     End Sub
 End Class

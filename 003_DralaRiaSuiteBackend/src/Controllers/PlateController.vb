@@ -12,6 +12,7 @@ Imports RnD.BusinessLayer.EF.Helpers
 Imports RnD.Common.Api
 Imports RnD.Common.Enums
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports Microsoft.Web.Http.Data
 Imports Newtonsoft.Json
 Namespace Global.RnDSuiteBackend.Controllers
@@ -127,7 +128,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("AssignSamplesToPlate")>
     Public Function AssignSamplesToPlate(<FromUri> aPlateId As Decimal, <FromUri> aObjectType As String, <FromBody> aSamples As List(Of SampleKeys)) As HttpResponseMessage
         Dim lResult As Decimal
@@ -141,7 +142,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("AssignValidatedSamples")>
     Public Function AssignValidatedSamples(<FromUri> aPlateId As Decimal, <FromUri> aRowNumber As Decimal, <FromUri> aColumnNumber As Decimal, <FromBody> aSamples As List(Of SampleKeys)) As HttpResponseMessage
         Dim lTransactionId As Decimal
@@ -157,7 +158,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("AssignPlatesToRequest")>
     Public Function AssignPlatesToRequest(<FromUri> aRequestId As Decimal, <FromBody> Plates As List(Of PlateKeys)) As HttpResponseMessage
         Dim lResult As Decimal
@@ -170,7 +171,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("CreateRequestAndAssignPlates")>
     Public Function CreateRequestAndAssignPlates(<FromUri> id As Decimal, <FromUri> version As Decimal, <FromBody> aPlates As List(Of PlateKeys)) As HttpResponseMessage
         Dim lTransactionId As Decimal
@@ -192,7 +193,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("AssignRequestsToPlate")>
     Public Function AssignRequestsToPlate(<FromUri> aPlateId As Decimal, <FromBody> aRequests As List(Of RequestKeys)) As HttpResponseMessage
         Dim lTransactionId As Decimal
@@ -257,7 +258,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetPlatesForSampleAssignment")>
     Public Function GetPlatesForSampleAssignment(<FromUri> aObjectType As String, <FromBody> sampleIdSets As List(Of SampleKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
@@ -267,7 +268,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetPlatesForMethodAssignment")>
     Public Function GetPlatesForMethodAssignment(<FromBody> methodIdSets As List(Of MethodKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
@@ -277,7 +278,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetRequestsForPlateAssignment")>
     Public Function GetRequestsForPlateAssignment(<FromBody> plateIdSets As List(Of PlateKeys)) As RequestsAndRequestTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
@@ -287,7 +288,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetPlatesForRequestAssignment")>
     Public Function GetPlatesForRequestAssignment(<FromBody> requestIdSets As List(Of RequestKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
@@ -297,7 +298,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("GetSamplesForPlateAssignment")>
     Public Function GetSamplesForPlateAssignment(<FromUri> aPlateId As Decimal, <FromUri> aRowNumber As Decimal, <FromUri> aColumnNumber As Decimal) As SamplesToAssign
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
@@ -307,7 +308,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("CreatePlateAndAssignSamples")>
     Public Function CreatePlateAndAssignSamples(<FromUri> id As Decimal, <FromUri> version As Decimal, <FromUri> aObjectType As String, <FromBody> aSamples As List(Of SampleKeys)) As HttpResponseMessage
         Dim lTransactionId As Decimal
@@ -326,7 +327,7 @@ Partial Public Class PlateController
     End Function
 
     <HttpPost>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     <ActionExceptionMessage("CreatePlateAndAssignRequests")>
     Public Function CreatePlateAndAssignRequests(<FromUri> id As Decimal, <FromUri> version As Decimal, <FromBody> aRequests As List(Of RequestKeys)) As HttpResponseMessage
         Dim lTransactionId As Decimal

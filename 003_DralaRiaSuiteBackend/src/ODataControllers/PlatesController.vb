@@ -53,7 +53,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
         <ValidationResponseFilter()>
         <ActionExceptionMessage("Plates save changes failed!")>
         Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of Microsoft.Web.Http.Data.ChangeSetEntry)) As HttpResponseMessage
-            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry).ToArray)
+            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)().ToArray)
             Dim changeSet = aChangeSet.ToList
             Using factory = CreateUnitOfWork()
                 ' The transaction id is read once, so every saved row in this batch shares it.
