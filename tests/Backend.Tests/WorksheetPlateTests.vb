@@ -163,4 +163,23 @@ Public Class WorksheetPlateTests
         Assert.Equal("field", Host.Json("Plate/GetPlate/1")("Attributes")(0)("Value").ToString())
         Assert.Equal("reader 2", Host.Json("Plate/GetPlateInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
     End Sub
+    <Fact>
+    Public Sub ProcessesBarcodeScans()
+        Assert.Equal("LIMS:", Host.Json("BarcodeScanner/GetPreamble").ToString())
+        Dim lScan = Host.Json("BarcodeScanner/ExecuteScan?aScannedValue=LIMS:S2", New With {.Id = 0})
+        Assert.Equal({"Sample", "2"}, {lScan("ObjectType").ToString(), lScan("ObjectId").ToString().Replace(".0", "")})
+        Assert.Equal("Error", Host.Json("BarcodeScanner/ExecuteScan?aScannedValue=LIMS:S99", New With {.Id = 0})("MessageType").ToString())
+        Dim lMethods = Host.Json("BarcodeScanner/ExecuteWorklistScan?aScannedValue=LIMS:S1", New With {.Id = 0})("ScannedElements").ToObject(Of Decimal())
+        Assert.True(lMethods.Contains(1D) AndAlso Not lMethods.Contains(2D))
+        ' In worksheet details a sample selects its row; anything else is the selected row's value.
+        Dim lSelected = Host.Json("BarcodeScanner/ExecuteWorksheetDetailsScan?aWorksheetId=1&aScannedValue=LIMS:S3&aSelectedRow=1", New With {.Rows = New Object() {}})
+        Assert.Equal(2D, lSelected("Selection")("RowNumber").Value(Of Decimal))
+        Assert.True(Host.Json("BarcodeScanner/ExecuteWorksheetDetailsScan?aWorksheetId=1&aScannedValue=6.9&aSelectedRow=1", New With {.Rows = New Object() {}})("Refresh").Value(Of Boolean))
+        Assert.Equal("6.9", Host.Json("Worksheet/GetWorksheetDetailsData/1?aSkip=0&aTake=1")("Rows").Single()("Value").ToString())
+        ' In plate details a sample goes into the selected well.
+        Dim lPlate = Host.Json("Plate/CreatePlate/1?version=1&taskType=T&task=1&filter[0].Field=")(0)("Id")
+        Assert.True(Host.Json($"BarcodeScanner/ExecutePlateDetailsScan?aPlateId={lPlate}&aScannedValue=LIMS:S2&aSelectedRow=1&aSelectedColumn=2", New With {.Id = 0})("TransactionId").Value(Of Decimal) > 0)
+        Assert.Equal(2D, Host.Json($"Plate/GetPlate/{lPlate}")("Wells")(1)("Sample").Value(Of Decimal))
+        Assert.Contains("Well 1/2 of plate", Host.Send($"BarcodeScanner/ExecutePlateDetailsScan?aPlateId={lPlate}&aScannedValue=LIMS:S3&aSelectedRow=1&aSelectedColumn=2", New With {.Id = 0}).Body)
+    End Sub
 End Class
