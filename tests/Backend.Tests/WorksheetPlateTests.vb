@@ -108,7 +108,14 @@ Public Class WorksheetPlateTests
     End Sub
 
     <Fact>
-    Public Sub ListsAndEditsWorksheetsInTheGrid()
+    Public Sub ListsWorksheets()
+        Dim lPage = Host.Json("Worksheets/Get?filter[0].Field=WorksheetType&filter[0].Value=1&expression=ph&$top=1")
+        Assert.Equal(1D, lPage("Value").Single()("Id").Value(Of Decimal))
+        Assert.Empty(Host.Json("Worksheets/Get?filter[0].Field=ShortDescription&filter[0].Value=none&expression=&$top=10")("Value"))
+    End Sub
+
+    <Fact>
+    Public Sub SavesEditedWorksheetRows()
         Dim lId = Host.Json("Worksheet/CreateWorksheet/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Grid worksheet")("Id").Value(Of Decimal)
         Dim lRow = Host.Json($"Worksheets/Get?filter[0].Field=Id&filter[0].Value={lId}&expression=grid&$top=10")("Value").Single()
         Dim lEdited = lRow.DeepClone()
@@ -123,6 +130,7 @@ Public Class WorksheetPlateTests
         Host.Json("Worksheets/Submit", {New With {.Entity = lEdited, .OriginalEntity = lOriginal}})
         Assert.Equal("bench 3", Host.Json("Worksheet/GetWorksheetInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("InfoFieldValue").ToString())
     End Sub
+
     <Fact>
     Public Sub CreatesViewsAndEditsPlates()
         Assert.Equal("P6-1", Host.Json("Plate/GetPlate/1")("ShortDescription").ToString())
