@@ -9,6 +9,7 @@ Namespace RnD.Common.Enums
         [ReadOnly]
         Read
         [Default]
+        OnDemandReadOnly
     End Enum
 
     Public Enum EventManagerType
@@ -21,6 +22,11 @@ Namespace RnD.Common.Enums
         MethodCellValidate
         Unknown
         Manual
+        [Default]
+        WorksheetFull_CreateWorksheetFromMethod
+        NotSpecified
+        Execution
+        Finalization
     End Enum
 
     Public Enum NullableBool
