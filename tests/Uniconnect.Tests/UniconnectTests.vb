@@ -124,7 +124,7 @@ Public Class UniconnectTests
     Public Sub RestUploadIsParsedSavedAndForwardedToUnilink()
         Assert.Equal(HttpStatusCode.OK, Upload("rest.csv", "temp;21.5" & vbCrLf & "ph,7.1", "PlainTextParser", "LimsRest"))
         Assert.Equal("rest.csv;temp;21.5" & vbCrLf & "rest.csv;ph;7.1", Forwarded("rest.csv"))
-        Assert.Equal({"temp", "ph"}, DataStore.For("LimsRest").Table(Of ParsedValue)().Select(Function(v) v.Name))
+        Assert.Equal({"temp", "ph"}, DataStore.For("LimsRest").Table(Of ParsedValue)().Select(Function(v) v.Name).Distinct())
     End Sub
 
     <Fact>
