@@ -20,6 +20,7 @@ Namespace RnD.Common.Enums
         SampleEventManager
         MethodCellValidate
         Unknown
+        [Throw]
         Manual
     End Enum
 

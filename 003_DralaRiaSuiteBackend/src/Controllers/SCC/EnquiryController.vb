@@ -15,6 +15,7 @@ Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Business.InvalidOperationExceptions
 Imports RnD.Common.Enums
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Controllers
 Imports RnD.BusinessLayer.Interfaces.Factory
 

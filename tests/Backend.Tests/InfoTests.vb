@@ -1,0 +1,83 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B11: info field definitions, info profiles, info cards and SCC enquiries through the running app.
+<Collection("Backend")>
+Public Class InfoTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    Private Function Ids(aPath As String, Optional aKey As String = "Id") As List(Of Decimal)
+        Return Host.Json(aPath).Select(Function(s) s(aKey).Value(Of Decimal)).ToList()
+    End Function
+
+    Private Shared Function Change(aEntity As Object, aOriginal As Object) As Object
+        Return {New With {.Id = 0, .Operation = 2, .Entity = aEntity, .OriginalEntity = aOriginal}}
+    End Function
+
+    <Fact>
+    Public Sub ListsActiveInfoFieldDefinitions()
+        Dim lPage = Host.Json("InfoFieldDefinitions/Get?aInfoFieldType=1&$top=10")
+        Assert.Equal({500D}, lPage("Value").Select(Function(f) f("Id").Value(Of Decimal)))
+        Dim lFiltered = Host.Json("InfoFieldDefinitions/Get?aInfoFieldType=0&take=10&sort[0].field=ShortDescription&filter.logic=and&filter.filters[0].field=ShortDescription&filter.filters[0].operator=contains&filter.filters[0].value=size")
+        Assert.Equal({501D}, lFiltered("Value").Select(Function(f) f("Id").Value(Of Decimal)))
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesInfoProfiles()
+        Assert.Equal("Appearance", Host.Json("InfoProfile/GetFull/600?version=1")("ShortDescription").ToString())
+        Assert.Equal({600D, 601D, 602D}, Ids("InfoProfile/GetHeaders?$orderby=Id&$filter=Id lt 650"))
+        Assert.Equal({600D}, Ids("InfoProfile/GetHeaders?$infoFieldType=1"))
+        Assert.Equal({600D}, Ids("InfoProfile/GetHeaders?$filter=Attributes/any(a: a/Value eq 'sensory')"))
+        Assert.Equal({600D, 601D}, Ids("InfoProfile/GetEtIpHeaders?$orderby=Id&$filter=Id lt 650"))
+        Assert.Equal({601D}, Host.Json("InfoProfiles/Get?infoFieldType=2&$top=1&$skip=1&filter[0].Field=Active&filter[0].Value=true")("Value").Select(Function(p) p("Id").Value(Of Decimal)))
+        Assert.Contains("InfoProfile 999 version 1 does not exist.", Host.Send("InfoProfile/GetFull/999?version=1").Body)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndEditsInfoProfiles()
+        Dim lEmpty = Host.Json("InfoProfile/GetEmpty")
+        Assert.Equal(1D, lEmpty("Version").Value(Of Decimal))
+        Dim lNew = JObject.FromObject(New With {.Id = 650, .Version = 1, .ShortDescription = "Packaging", .Active = True})
+        Assert.Equal("Packaging", Host.Json("InfoProfile/Submit", Change(lNew, lEmpty))(0)("Entity")("ShortDescription").ToString())
+        Assert.Equal(2D, Host.Json("InfoProfile/CreateNewVersion/650?version=1")("Version").Value(Of Decimal))
+        Assert.Equal(2D, Host.Json("InfoProfile/GetEditableVersion/650")("Version").Value(Of Decimal))
+        lNew("ShortDescription") = ""
+        Dim lRefused = Host.Send("InfoProfile/Submit", Change(lNew, lEmpty))
+        Assert.Equal(HttpStatusCode.BadRequest, lRefused.Status)
+        Assert.Contains("short description", lRefused.Body)
+    End Sub
+
+    <Fact>
+    Public Sub TellsWhereAnInfoProfileIsUsed()
+        Assert.Equal(1D, Host.Json("InfoProfile/GetDependencies/600").Value(Of Decimal))
+        Assert.Equal(2D, Host.Json("InfoProfile/GetDependencies/601").Value(Of Decimal))
+        Assert.Equal(0D, Host.Json("InfoProfile/GetDependencies/602").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub OpensCreatesAndEditsEnquiries()
+        Dim lEnquiry = Host.Json("Enquiry/GetEnquiry?aEnquiryId=700")
+        Assert.Equal("white", lEnquiry("InfoCards")(0)("InfoFields")(0)("InfoFieldValue").ToString())
+        Assert.Empty(Host.Json("Enquiry/GetEnquiryLazy/700")("InfoCards")(0)("InfoFields"))
+        Dim lNew = Host.Json("Enquiry/CreateEnquiry", New With {.Description = "Cheese enquiry", .Customer = "Bree", .InfoProfiles = {New With {.Id = 601, .Version = 1}}})
+        Assert.Equal({501D}, lNew("InfoCards")(0)("InfoFields").Select(Function(f) f("Id").Value(Of Decimal)))
+        Dim lChanged = lNew.DeepClone()
+        lChanged("Customer") = "Brie"
+        Host.Json("Enquiry/Submit", Change(lChanged, lNew))
+        Assert.Equal("Brie", Host.Json($"Enquiry/GetEnquiry?aEnquiryId={lNew("Id")}")("Customer").ToString())
+        Assert.Contains("Enquiry 999 does not exist.", Host.Send("Enquiry/GetEnquiry?aEnquiryId=999").Body)
+    End Sub
+
+    <Fact>
+    Public Sub LazyLoadsEnquiryInfoCardsAndListsEnquiries()
+        Assert.Equal({600D}, Ids("EnquiryInfoCards/GetEnquiryInfoCardsLazy?aEnquiryId=700"))
+        Assert.Equal({"white", "20"}, Host.Json("EnquiryInfoCards/GetEnquiryInfoFieldsLazy?aEnquiryId=700&aInfoCardNodeNumber=1").Select(Function(f) f("InfoFieldValue").ToString()))
+        Dim lPage = Host.Json("Enquirys/Get?filter[0].Field=Customer&filter[0].Value=Acme&$top=5&$includeCount=true")
+        Assert.Equal(1, lPage("Count").Value(Of Integer))
+        Assert.Equal("Yoghurt enquiry", lPage("Value").Single()("Description").ToString())
+    End Sub
+End Class
