@@ -80,4 +80,53 @@ Public Class InfoTests
         Assert.Equal(1, lPage("Count").Value(Of Integer))
         Assert.Equal("Yoghurt enquiry", lPage("Value").Single()("Description").ToString())
     End Sub
+    <Fact>
+    Public Sub BrowsesAndEditsInfoFieldDefinitions()
+        Assert.Equal({500D, 502D}, Ids("InfoField/GetHeaders?$infoFieldType=1&$orderby=Id"))
+        Assert.Equal({501D}, Ids("InfoField/GetHeaders?$filter=Attributes/any(a: a/Value eq 'logistics')"))
+        Assert.Equal("Colour", Host.Json("InfoField/GetHeader/500?version=1")("ShortDescription").ToString())
+        Assert.Equal("Colour of the product", Host.Json("InfoField/GetFull/500?version=1")("Description").ToString())
+        Assert.Equal({"white", "red"}, Host.Json("InfoField/GetValueList/500?version=1&lookupptr=List").Select(Function(v) v("Value").ToString()))
+        Assert.Equal({"RAL9010"}, Host.Json("InfoField/GetValueList/500?version=1&lookupptr=RndtIesql").Select(Function(v) v("Value").ToString()))
+        Dim lEmpty = Host.Json("InfoField/GetEmpty?type=Full")
+        Assert.Equal(1, lEmpty("DisplayType").Value(Of Integer))
+        Dim lNew = JObject.FromObject(New With {.Id = 550, .Version = 1, .ShortDescription = "Shelf life", .InfoFieldType = 4, .Active = True})
+        Assert.Null(Host.Json("InfoField/Submit", Change(lNew, lEmpty))(0)("OriginalEntity").Value(Of String))
+        Assert.Equal(2D, Host.Json("InfoField/CreateNewVersion/550?version=1")("Version").Value(Of Decimal))
+        Assert.Equal(2D, Host.Json("InfoField/GetEditableVersion/550")("Version").Value(Of Decimal))
+        lNew("ShortDescription") = " "
+        Dim lRefused = Host.Send("InfoField/Submit", Change(lNew, lEmpty))
+        Assert.NotEqual(HttpStatusCode.OK, lRefused.Status)
+        Assert.Contains("short description", lRefused.Body)
+    End Sub
+
+    <Fact>
+    Public Sub MaintainsTheSpecificationGridOfInfoFields()
+        Assert.Equal({40D, 41D}, Host.Json("InfoField/GetAssignableSpecsGrid/503?version=1")("Parameters").Select(Function(p) p("Parameter").Value(Of Decimal)))
+        Assert.Equal({41D}, Host.Json("InfoField/GetAssignableSpecsGridSpecial?ieId=503&ieVersion=1&ipId=600&ipVersion=1&sequence=2")("Parameters").Select(Function(p) p("Parameter").Value(Of Decimal)))
+        Assert.Equal(2, Host.Json("InfoField/GetAssignableSpecsGridSpecial?ieId=503&ieVersion=1&ipId=600&ipVersion=1&sequence=3")("Parameters").Count())
+        Assert.Equal({"pH", "Fat"}, Host.Json("InfoField/GetParametersForSpecGrid/503?version=1").Select(Function(p) p("Description").ToString()))
+        Assert.Equal({1D, 3D}, Ids("InfoField/GetSpParametersForSpecGridOpSide?icId=600&icNdNr=1&ieId=503&infoFieldNodeNumber=1&entityId=90&entityVersion=1"))
+        Assert.Equal({2D}, Ids("InfoField/GetRqParametersForSpecGridOpSide?icId=600&icNdNr=1&ieId=503&infoFieldNodeNumber=1&entityId=100"))
+        Assert.Equal({"pH", "-"}, Host.Json("InfoField/GetSpecificationParameterUnits/90?version=1&pr=40").ToObject(Of String()))
+        Assert.Equal(70D, Host.Json("InfoField/GetEmptyParameterForSpecGrid/70?paramId=40")("ParameterProfile").Value(Of Decimal))
+        Assert.Contains("has no specification grid", Host.Send("InfoField/GetAssignableSpecsGrid/500?version=1").Body)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheDefaultLayoutsOfInfoFields()
+        Assert.Equal({"Quantity", "Unit"}, Host.Json("InfoField/GetBomItemLayoutOfInfofield/500?version=1").Select(Function(d) d("Field").ToString()))
+        Assert.Equal({"Plant"}, Host.Json("InfoField/GetBomHeaderLayoutOfInfofield/500?version=1").Select(Function(d) d("Field").ToString()))
+        Assert.Equal(2, Host.Json("InfoField/GetLayoutOfInfofieldComponentList/500?version=1").Count())
+        Assert.Equal(7D, Host.Json("InfoField/GetLayoutIdOfInfoFieldDocumentList/500?version=1").Value(Of Decimal))
+    End Sub
+
+    <Fact>
+    Public Sub RunsInfoFieldPostActions()
+        Dim lCard = New With {.Id = 600, .InfoCardNodeNumber = 1, .InfoFields = {New With {.Id = 500, .InfoFieldValue = "red"}, New With {.Id = 501, .InfoFieldValue = "20"}}}
+        Assert.Equal("10", Host.Json("InfoField/PostAction?aInfoFieldId=500&aInfoFieldNodeNumber=1", lCard)("InfoFields")(1)("InfoFieldValue").ToString())
+        Dim lResults = Host.Json("InfoField/ExecutePostActionCollection", New With {.InfoCard = lCard, .InfoFields = {New With {.Id = 500}}})
+        Assert.Equal({501D}, lResults("ChangedInfoFields").ToObject(Of Decimal()))
+        Assert.Equal("10", lResults("InfoCard")("InfoFields")(1)("InfoFieldValue").ToString())
+    End Sub
 End Class

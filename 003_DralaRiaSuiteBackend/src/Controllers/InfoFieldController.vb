@@ -206,10 +206,10 @@ Namespace Global.RnDSuiteBackend.Controllers
 			Dim lOriginalValue As InfoFieldFullDTO
 
 			For Each lChangeSetEntry In lChangeList
-				lNewValue = Json.JsonConvert.DeserializeObject(Of InfoFieldFullDTO)(lChangeSetEntry.Entity.ToString(), JsonSerializerSettings.Settings)
+				lNewValue = Newtonsoft.Json.JsonConvert.DeserializeObject(Of InfoFieldFullDTO)(lChangeSetEntry.Entity.ToString(), JsonSerializerSettings.Settings)
 				' The new value is deserialised with the validating settings and the original
 				' without them, so only the new value is checked.
-				lOriginalValue = Json.JsonConvert.DeserializeObject(Of InfoFieldFullDTO)(lChangeSetEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
+				lOriginalValue = Newtonsoft.Json.JsonConvert.DeserializeObject(Of InfoFieldFullDTO)(lChangeSetEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
 
 				Using lYawUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
 					lYawUoW.InfoFieldDefinition.UpdateInfoField(lNewValue, lOriginalValue)
