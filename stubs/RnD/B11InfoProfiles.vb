@@ -193,7 +193,7 @@ Namespace RnD.BusinessLayer
     End Class
 
     ' The info cards of an object: each card an info profile with its fields; node numbers run on over the object's cards.
-    Public Class InfoCardList
+    Partial Public Class InfoCardList
         Public Shared Function Configured(aUow As ObjectFactory, aCards As List(Of InfoCardFullDTO)) As List(Of InfoProfileHeaderDTO)
             Return aUow.InfoProfile.Latest().Where(Function(p) p.Active AndAlso Not aCards.Any(Function(c) Equals(c.Id, p.Id))).Select(Function(p) Samples.Copy(Of InfoProfileHeaderDTO)(p)).ToList()
         End Function

@@ -129,4 +129,34 @@ Public Class InfoTests
         Assert.Equal({501D}, lResults("ChangedInfoFields").ToObject(Of Decimal()))
         Assert.Equal("10", lResults("InfoCard")("InfoFields")(1)("InfoFieldValue").ToString())
     End Sub
+    <Fact>
+    Public Sub AssignsAndRemovesInfoCards()
+        Dim lPath = "InfoCard/GetConfiguredInfoProfiles?aId=7100&aVersion=0&aObjectType=Worksheet"
+        Assert.Contains(601D, Ids(lPath))
+        Dim lAdded = Host.Json("InfoCard/AddInfoCards?aId=7100&aVersion=0&aObjectType=Worksheet", {New With {.Id = 601, .Version = 1}})("InfoCards").Single()
+        Assert.Equal(501D, lAdded("InfoFields").Single()("Id").Value(Of Decimal))
+        Assert.DoesNotContain(601D, Ids(lPath))
+        Host.Json("InfoCard/DeleteInfoCard", New With {.Id = 601, .InfoCardNodeNumber = lAdded("InfoCardNodeNumber").Value(Of Decimal), .ObjectType = "WorksheetInfoCard", .ParentID = 7100})
+        Assert.Contains(601D, Ids(lPath))
+        Assert.Contains("Unsupported object type: 'Car'.", Host.Send("InfoCard/GetConfiguredInfoProfiles?aId=1&aVersion=0&aObjectType=Car").Body)
+    End Sub
+
+    <Fact>
+    Public Sub ViewsAndEditsInfoCardsAndTheirFields()
+        Assert.Equal("cold", Host.Json("InfoCard/GetSampleInfoCards/1")(0)("InfoFields")(0)("InfoFieldValue").ToString())
+        Assert.Equal({"4 C", "21 days"}, Host.Json("InfoCard/GetInfoFieldsOfInfoCard?aParentId=500&aParentVersion=1&aInfoCardId=60&aInfoCardNode=1&aObjectType=SpecificationInfoCard").Select(Function(f) f("InfoFieldValue").ToString()))
+        Dim lPlate = "aParentId=7200&aParentVersion=0&aInfoCardId=601&aInfoCardNode=1&aObjectType=PlateInfoCard"
+        Assert.Equal("8", Host.Json($"InfoCard/SaveInfoFieldsOfInfoCard?{lPlate}", {New With {.Id = 501, .InfoFieldValue = "8"}}).Single()("InfoFieldValue").ToString())
+        Assert.Equal("8", Host.Json($"InfoCard/GetInfoFieldsOfInfoCard?{lPlate}").Single()("InfoFieldValue").ToString())
+        Dim lSample = Host.Json("Sample/CopySample/2")("Id").Value(Of Decimal)
+        Dim lCard = Host.Json($"InfoCard/AddInfoCards?aId={lSample}&aVersion=0&aObjectType=Sample", {New With {.Id = 600, .Version = 1}})("InfoCards")(0)
+        lCard("ParentID") = lSample
+        Dim lChanged = lCard.DeepClone()
+        lChanged("InfoFields")(0)("InfoFieldValue") = "yellow"
+        Host.Json("InfoCard/Submit", Change(lChanged, lCard))
+        Assert.Equal("yellow", Host.Json($"InfoCard/GetSampleInfoCards/{lSample}")(0)("InfoFields")(0)("InfoFieldValue").ToString())
+        ' Sample 3's status and life cycle call for a comment.
+        lChanged("ParentID") = 3
+        Assert.Contains("requires a comment", Host.Send("InfoCard/Submit", Change(lChanged, lCard)).Body)
+    End Sub
 End Class

@@ -14,6 +14,7 @@ Imports RnD.Common.Enums
 Imports RnD.Common.Exceptions
 Imports RnD.Common.Interfaces
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports Microsoft.Web.Http.Data
 
