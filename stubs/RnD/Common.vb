@@ -21,6 +21,7 @@ Namespace RnD.Common.Enums
         SampleEventManager
         MethodCellValidate
         Unknown
+        [Throw]
         Manual
         [Default]
         WorksheetFull_CreateWorksheetFromMethod
