@@ -8,6 +8,7 @@ Imports System.Web.Http
 Imports Newtonsoft.Json
 Imports System.Net
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports System.Net.Http
 Imports Microsoft.Web.Http.Data

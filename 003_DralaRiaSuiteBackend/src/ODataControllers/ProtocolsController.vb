@@ -15,7 +15,7 @@ Public Class ProtocolsController
     ''' <summary>
     ''' Provides a list of protocols.
     ''' </summary>
-    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+    <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     Public Function [Get](<FromUriAttribute()> filter As TaskFilterDTO()) As ODataWrapper(Of ProtocolFullDTO)
         Try
             ' Callers need the APPLIC functional right. Paging and ordering come from the query
