@@ -99,7 +99,6 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property EquipmentConstants As EquipmentConstantService
         ReadOnly Property EquipmentInterventions As InterventionService
         ReadOnly Property Document As VersionedTable(Of DocumentDTO)
-        ReadOnly Property MethodDefinition As VersionedTable(Of MethodDefinitionFullDTO)
     End Interface
 End Namespace
 
@@ -128,11 +127,6 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Document As VersionedTable(Of DocumentDTO) Implements Interfaces.Factory.IBusinessObjectFactory.Document
             Get
                 Return New VersionedTable(Of DocumentDTO)(Me)
-            End Get
-        End Property
-        Public ReadOnly Property MethodDefinition As VersionedTable(Of MethodDefinitionFullDTO) Implements Interfaces.Factory.IBusinessObjectFactory.MethodDefinition
-            Get
-                Return New VersionedTable(Of MethodDefinitionFullDTO)(Me)
             End Get
         End Property
     End Class

@@ -53,4 +53,41 @@ Public Class DefinitionsProtocolTests
         Assert.Equal({"Accelerated", "Long term"}, Texts(lMatrix, "ConditionSet"))
         Assert.Equal({"1", "2"}, {lMatrix(0)("T0").ToString(), lMatrix(0)("T3M").ToString()})
     End Sub
+    Private Const Profile As String = "aParameterProfileId=61&aParameterProfileVersion=1&aContext=0&aKey1=&aKey2=&aKey3=&aKey4=&aKey5="
+
+    <Fact>
+    Public Sub BrowsesParameterDefinitions()
+        Assert.Equal({"pH", "Moisture", "Colour (old)"}, Texts(Host.Json("ParameterDefinition/GetHeaders?$filter=Id le 53"), "ShortDescription"))
+        Assert.Equal({"51"}, Texts(Host.Json("ParameterDefinition/GetHeaders?$filter=Attributes/any(a: a/Value eq 'critical')"), "Id"))
+        Assert.DoesNotContain("53", Texts(Host.Json("ParameterDefinition/GetActiveParameters"), "Id"))
+        Assert.Equal("Moisture", Host.Json("ParameterDefinition/GetFull?id=52&version=1")("ShortDescription").ToString())
+        Assert.Equal("pH", Host.Json("ParameterDefinition/GetParameterDefinitionHeader?aParameterDefinitionId=51&aParameterDefinitionVersion=1")("ShortDescription").ToString())
+        Assert.Contains("Colour (old)", Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsFull"), "ShortDescription"))
+        Assert.Equal({"critical"}, Texts(Host.Json("ParameterDefinition/GetParameterDefinitionAttributes?aParameterDefinitionId=51&aParameterDefinitionVersion=1"), "Value"))
+        Assert.Equal({"Potentiometry"}, Texts(Host.Json("ParameterDefinition/GetAssignedMethodDefinitions?id=51&version=1"), "Description"))
+        ' The grid list pages the filtered rows.
+        Dim lPage = Host.Json("ParameterDefinitions/Get?filter[0].Field=Active&filter[0].Value=true&$orderby=ShortDescription&$top=1")
+        Assert.Equal({"Moisture"}, Texts(lPage("Value"), "ShortDescription"))
+    End Sub
+
+    <Fact>
+    Public Sub PicksParameterDefinitionsOfAProfile()
+        Assert.Equal({"<Current>", "<Any>", "/", "pH"}, Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsHeader?aParameterProfileId=61"), "ShortDescription"))
+        Assert.Equal({"51"}, Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsFull?" & Profile), "Id"))
+        Assert.DoesNotContain("51", Texts(Host.Json("ParameterDefinition/GetParameterDefinitions?" & Profile), "Parameter"))
+        ' The parameter's own row is left out of its specifications.
+        Assert.Equal({"6.5 - 7.5"}, Texts(Host.Json("ParameterDefinition/GetSpecsLazy?aParameterProfile=61&aParameterProfileVersion=1&aParameterDefinition=51&aSequence=1&aContext=0&aContextKey1=&aContextKey2=&aContextKey3=&aContextKey4=&aContextKey5="), "Description"))
+        ' Another context has no such profile.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send(("ParameterDefinition/GetParameterDefinitionsFull?" & Profile).Replace("aContext=0", "aContext=3")).Status)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndEditsParameterDefinitions()
+        Assert.Equal("Average", Host.Json("ParameterDefinition/GetParameterCalculationMethods")(0)("Value").ToString())
+        Dim lEmpty = Host.Json("ParameterDefinition/GetEmpty")
+        lEmpty("ShortDescription") = "Viscosity"
+        Dim lId = Host.Json("ParameterDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("2", Host.Json($"ParameterDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
+        Assert.Equal("Viscosity", Host.Json($"ParameterDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
+    End Sub
 End Class

@@ -22,7 +22,7 @@ Public Class ParameterDefinitionController
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetParameterDefinitionsHeader")>
     Public Function GetParameterDefinitionsHeader(ByVal aParameterProfileId As Decimal?) As IEnumerable(Of ParameterDefinitionIODTO)
         ' aParameterProfileId may be Nothing and is passed on unchanged.
-        Dim list As IEnumerable(Of ParameterDefinitionHeaderDTO) = CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetHeaders(aParameterProfileId)
+        Dim list As IEnumerable(Of ParameterDefinitionHeaderDTO) = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetHeaders(aParameterProfileId)
         Dim result = list.Select(Function(mt) New ParameterDefinitionIODTO() With {.ID = mt.ID,
                                                                                    .ShortDescription = mt.ShortDescription})
 
@@ -54,11 +54,11 @@ Public Class ParameterDefinitionController
         If AreAttributesNeeded() Then
             ' The cast only holds while the query keeps ParameterDefinitionFullDTO as its element
             ' type. A $select or $expand projects to wrapper objects, and DirectCast then throws.
-            Return DirectCast(aOqo.ApplyTo(CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetParameterDefinitionHeaderAttribute()), IQueryable(Of ParameterDefinitionFullDTO)).ToList()
+            Return DirectCast(aOqo.ApplyTo(CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetParameterDefinitionHeaderAttribute()), IQueryable(Of ParameterDefinitionFullDTO)).ToList()
         Else
             ' Without attributes, the query options go to the business layer rather than being
             ' applied here.
-            Return CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetHeaders(aOqo).ToList()
+            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetHeaders(aOqo).ToList()
         End If
 
     End Function
@@ -75,7 +75,7 @@ Public Class ParameterDefinitionController
                                          aContextKey4 As String,
                                          aContextKey5 As String) As List(Of SpecSetDTO)
 
-        Dim lUnitOfWork As RnD.BusinessLayer.Interfaces.Factory.IEventAwareObjectFactory = CreateUnitOfWork(Nothing)
+        Dim lUnitOfWork As RnD.BusinessLayer.Interfaces.Factory.IEventAwareObjectFactory = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
 
         ' Null or empty context keys are sent as a single space, so unused key slots never reach
         ' GetHeaders as Nothing or "". The first row that GetHeaders returns is dropped, so a
@@ -98,7 +98,7 @@ Public Class ParameterDefinitionController
 
         ' ToList runs the query here. Anything later composed on the returned IQueryable runs in
         ' memory over the full result.
-        Return CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetActiveParameterDefinitionHeaderAttribute().ToList().AsQueryable
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetActiveParameterDefinitionHeaderAttribute().ToList().AsQueryable
 
     End Function
 
@@ -110,7 +110,7 @@ Public Class ParameterDefinitionController
     <RnDSuiteBackend.Filters.ActionExceptionMessage("CreateNewVersion")>
     Public Function CreateNewVersion(ByVal id As Decimal?, ByVal version As Decimal?) As ParameterDefinitionFullDTO
 
-        Dim lUnitOfWork = CreateUnitOfWork(Nothing)
+        Dim lUnitOfWork = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
 
         Dim lResult = lUnitOfWork.ParameterDefinition.CreateNewVersion(id, version)
         ' Without this save, the returned DTO would describe a version that was never persisted.
@@ -122,7 +122,7 @@ Public Class ParameterDefinitionController
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetEditableVersion")>
     Public Function GetEditableVersion(ByVal id As Decimal?) As ParameterDefinitionFullDTO
 
-        Return CreateUnitOfWork(Nothing).ParameterDefinition.GetEditableVersion(id)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinition.GetEditableVersion(id)
 
     End Function
 
@@ -131,7 +131,7 @@ Public Class ParameterDefinitionController
                                                 aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of MixedParameterDTO)
 
         ' Unlike GetSpecsLazy, empty keys are passed through unchanged.
-        Return CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aParameterProfileId, aParameterProfileVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aParameterProfileId, aParameterProfileVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5)
 
     End Function
 
@@ -140,26 +140,26 @@ Public Class ParameterDefinitionController
                                                 aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of ParameterDefinitionFullDTO)
 
         ' The query is materialised before being wrapped as IQueryable.
-        Return CreateUnitOfWork(Nothing).SampleTypeParameterDefinitions.GetAll(aParameterProfileId, aParameterProfileVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ToList.AsQueryable
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetAll(aParameterProfileId, aParameterProfileVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ToList.AsQueryable
 
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetEmpty")>
     Public Function GetEmpty() As ParameterDefinitionFullDTO
 
-        Return CreateUnitOfWork(Nothing).ParameterDefinition.CreateParameterDefinition()
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinition.CreateParameterDefinition()
 
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetAssignedMethodDefinitionsParameter")>
     Public Function GetAssignedMethodDefinitions(ByVal id As Decimal?, ByVal version As Decimal?) As List(Of MethodDefinitionHeaderDTO)
-        Return CreateUnitOfWork(Nothing).ParameterDefinition.GetAssignedMethodDefinitions(id, version)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinition.GetAssignedMethodDefinitions(id, version)
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetParameterDefinitionHeader")>
     Public Function GetParameterDefinitionHeader(aParameterDefinitionId As Decimal, aParameterDefinitionVersion As Decimal) As ParameterDefinitionHeaderDTO
 
-        Return CreateUnitOfWork(Nothing).SampleTypeParameterDefinition.GetHeader(aParameterDefinitionId, aParameterDefinitionVersion)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinition.GetHeader(aParameterDefinitionId, aParameterDefinitionVersion)
 
     End Function
 
@@ -167,21 +167,21 @@ Public Class ParameterDefinitionController
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetFullParameter")>
     Public Function GetFull(id As Decimal, version As Decimal) As ParameterDefinitionFullDTO
 
-        Return CreateUnitOfWork(Nothing).ParameterDefinition.GetFull(id, version)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinition.GetFull(id, version)
 
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetParameterDefinitionAttributes")>
     Public Function GetParameterDefinitionAttributes(aParameterDefinitionId As Decimal, aParameterDefinitionVersion As Decimal) As IEnumerable(Of AttributeValueListDTO)
 
-        Return CreateUnitOfWork(Nothing).ParameterDefinition.GetParameterDefinitionAttributes(aParameterDefinitionId, aParameterDefinitionVersion)
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinition.GetParameterDefinitionAttributes(aParameterDefinitionId, aParameterDefinitionVersion)
 
     End Function
 
     <RnDSuiteBackend.Filters.ActionExceptionMessage("GetFullParameterDefinition")>
     Public Function GetParameterDefinitionsFull() As IQueryable(Of ParameterDefinitionFullDTO)
 
-        Return CreateUnitOfWork(Nothing).ParameterDefinitions.GetFull().ToList.AsQueryable
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).ParameterDefinitions.GetFull().ToList.AsQueryable
 
     End Function
 
@@ -218,7 +218,7 @@ Public Class ParameterDefinitionController
             lOriginal = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ParameterDefinitionFullDTO)(lChangeSetEntry.OriginalEntity.ToString, JsonSerializerSettings.SettingsWithoutValidation)
             ' Each entry gets its own unit of work and save. If a later entry fails, earlier
             ' entries stay saved.
-            Using lUnitOfWork = CreateUnitOfWork(Nothing)
+            Using lUnitOfWork = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
                 lUnitOfWork.ParameterDefinition.UpdateParameterDefinition(lParameterModified, lOriginal)
                 lUnitOfWork.SaveChanges(Nothing, True)
 
