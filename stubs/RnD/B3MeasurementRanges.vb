@@ -29,14 +29,16 @@ Namespace RnD.BusinessLayer.Interfaces.MeasurementRanges
         Public Property ValidationType As MeasurementRangeValidationType
     End Class
 
-    Public Class ComponentDTO
-        Public Property Id As Decimal?
-        Public Property Description As String
-    End Class
-
     Public Class MeasurementRangesLimitsDTO
         Public Property Limits As List(Of String)
         Public Property ValidationTypes As List(Of String)
+    End Class
+End Namespace
+
+Namespace RnD.BusinessLayer.Interfaces.Model
+    Public Class ComponentDTO
+        Public Property Id As Decimal?
+        Public Property Description As String
     End Class
 End Namespace
 

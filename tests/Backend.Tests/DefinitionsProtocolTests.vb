@@ -64,7 +64,7 @@ Public Class DefinitionsProtocolTests
         Assert.Equal("pH", Host.Json("ParameterDefinition/GetParameterDefinitionHeader?aParameterDefinitionId=51&aParameterDefinitionVersion=1")("ShortDescription").ToString())
         Assert.Contains("Colour (old)", Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsFull"), "ShortDescription"))
         Assert.Equal({"critical"}, Texts(Host.Json("ParameterDefinition/GetParameterDefinitionAttributes?aParameterDefinitionId=51&aParameterDefinitionVersion=1"), "Value"))
-        Assert.Equal({"Potentiometry"}, Texts(Host.Json("ParameterDefinition/GetAssignedMethodDefinitions?id=51&version=1"), "Description"))
+        Assert.Equal({"Potentiometry"}, Texts(Host.Json("ParameterDefinition/GetAssignedMethodDefinitions?id=51&version=1"), "ShortDescription"))
         ' The grid list pages the filtered rows.
         Dim lPage = Host.Json("ParameterDefinitions/Get?filter[0].Field=Active&filter[0].Value=true&$orderby=ShortDescription&$top=1")
         Assert.Equal({"Moisture"}, Texts(lPage("Value"), "ShortDescription"))
@@ -89,5 +89,40 @@ Public Class DefinitionsProtocolTests
         Dim lId = Host.Json("ParameterDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
         Assert.Equal("2", Host.Json($"ParameterDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
         Assert.Equal("Viscosity", Host.Json($"ParameterDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
+    End Sub
+    <Fact>
+    Public Sub BrowsesMethodDefinitions()
+        Assert.Equal("Karl Fischer titration", Host.Json("MethodDefinition/GetFull?id=41&version=1")("ShortDescription").ToString())
+        Assert.Equal({"42"}, Texts(Host.Json("MethodDefinition/GetHeaders?$filter=ShortDescription eq 'Potentiometry'"), "Id"))
+        Assert.Equal({"41", "42"}, Texts(Host.Json("MethodDefinition/GetActiveHeaders?$filter=Id le 42"), "Id"))
+        Assert.Equal({"42"}, Texts(Host.Json("MethodDefinition/GetFilteredHeaders?aChangeSet[0]=42&aChangeSet[1]=99"), "Id"))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesVersionsAndEditsMethodDefinitions()
+        Dim lEmpty = Host.Json("MethodDefinition/GetEmpty")
+        lEmpty("ShortDescription") = "Loss on drying"
+        Dim lId = Host.Json("MethodDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("2", Host.Json($"MethodDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
+        Assert.Equal("Loss on drying", Host.Json($"MethodDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PicksMethodDefinitionsForAParameterOrSampleType()
+        Assert.Equal({"<Current>", "<Any>", "Potentiometry"}, Texts(Host.Json("MethodDefinition/GetMethodDefinitionsHeader?aParameterDefinitionId=51&aParameterDefinitionVersion="), "ShortDescription"))
+        Assert.Equal({"41"}, Texts(Host.Json("MethodDefinition/GetMethodDefinitionsFull?aParameterDefinitionId=52&aParameterDefinitionVersion=1"), "Id"))
+        Assert.DoesNotContain("41", Texts(Host.Json("MethodDefinition/GetMethodDefinitions?aParameterDefinitionId=52&aParameterDefinitionVersion=1"), "MethodId"))
+        ' A tablet's profile lists pH, which is measured by potentiometry.
+        Assert.Equal({"Potentiometry"}, Texts(Host.Json("MethodDefinition/GetSampleTypeMethodDefinition?aSampleTypeId=14&aSampleTypeVersion=1"), "ShortDescription"))
+        Assert.Equal("Potentiometry", Host.Json("MethodDefinition/GetMethodDefinitionHeader?aMethodDefinitionId=42&aMethodDefinitionVersion=1")("ShortDescription").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LooksUpMethodCellsPropertiesAndComponents()
+        Assert.Equal({"1", "2", "3", "4"}, Texts(Host.Json("MethodDefinition/GetMethodMethodCells?aMethodId=41&aVersion=1"), "CellId"))
+        Assert.Contains("Weight after", Texts(Host.Json("MethodDefinition/GetMethodCells"), "ShortDescription"))
+        Assert.Contains("Appearance", Host.Json("MethodDefinition/GetMethodCellsShortDesc").ToObject(Of String()))
+        Assert.Equal("PlanningUser", Host.Json("MethodDefinition/GetMethodProperties")(4)("Value").ToString())
+        Assert.Equal({"Water"}, Texts(Host.Json("MethodDefinition/GetAssignableComponents", New With {.EquipmentTypeIds = {3, 4}}), "Description"))
     End Sub
 End Class
