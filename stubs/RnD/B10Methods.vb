@@ -155,7 +155,7 @@ Namespace RnD.BusinessLayer
         ''' The method definitions of the parameter definitions of the sample type's parameter profiles.
         Public Function GetSampleTypeMethodDefinition(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MethodDefinitionHeaderDTO)
             Dim lProfiles = Uow.SampleType.GetFull(aId, aVersion).ParameterProfiles
-            Dim lDefinitions = Uow.ParameterProfileParameterDefinitionSpecs.All().Where(Function(p) lProfiles.Any(Function(s) Equals(s.ParameterProfile, p.Id) AndAlso Equals(s.ParameterProfileVersion, p.Version))).SelectMany(Function(p) p.ParameterDefinitions).Select(Function(d) d.ParameterDefinition).ToList()
+            Dim lDefinitions = Uow.ParameterProfile.All().Where(Function(p) lProfiles.Any(Function(s) Equals(s.ParameterProfile, p.Id) AndAlso Equals(s.ParameterProfileVersion, p.Version))).SelectMany(Function(p) p.ParameterDefinitions).Select(Function(d) d.ParameterDefinition).ToList()
             Return lDefinitions.Distinct().SelectMany(Function(d) OfParameter(d, -1)).GroupBy(Function(m) m.Id).Select(Function(g) MethodDefinitionService.Header(g.First()))
         End Function
         Public Function GetHeader(aId As Decimal, aVersion As Decimal) As MethodDefinitionHeaderDTO

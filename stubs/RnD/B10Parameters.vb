@@ -47,6 +47,7 @@ Namespace RnD.BusinessLayer.Interfaces.Model
 
     Public Class ParameterProfileFullDTO : Inherits ParameterProfileHeaderDTO
         Public Property ParameterDefinitions As New List(Of ParameterProfileParameterDefinitionFullDTO)
+        Public Property Attributes As List(Of AttributeValueListDTO)
     End Class
 End Namespace
 
@@ -56,6 +57,11 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property ParameterDefinitions As ParameterDefinitionService
         ReadOnly Property SampleTypeParameterDefinition As SampleTypeParameterDefinitions
         ReadOnly Property ParameterProfileParameterDefinitionSpecs As ParameterProfileService
+        ReadOnly Property ParameterProfile As ParameterProfileService
+        ReadOnly Property ParameterProfiles As ParameterProfileService
+        ReadOnly Property ParameterProfileParameterDefinition As ParameterProfileParameterDefinitionService
+        ReadOnly Property SampleTypeParameterProfiles As SampleTypeParameterProfileService
+        ReadOnly Property SampleTypeParameterProfile As SampleTypeParameterProfileService
     End Interface
 End Namespace
 
@@ -71,9 +77,19 @@ Namespace RnD.BusinessLayer
                 Return New SampleTypeParameterDefinitions(Me)
             End Get
         End Property
-        Public ReadOnly Property ParameterProfileParameterDefinitionSpecs As ParameterProfileService Implements Interfaces.Factory.IBusinessObjectFactory.ParameterProfileParameterDefinitionSpecs
+        Public ReadOnly Property ParameterProfile As ParameterProfileService Implements Interfaces.Factory.IBusinessObjectFactory.ParameterProfileParameterDefinitionSpecs, Interfaces.Factory.IBusinessObjectFactory.ParameterProfile, Interfaces.Factory.IBusinessObjectFactory.ParameterProfiles
             Get
                 Return New ParameterProfileService(Me)
+            End Get
+        End Property
+        Public ReadOnly Property ParameterProfileParameterDefinition As ParameterProfileParameterDefinitionService Implements Interfaces.Factory.IBusinessObjectFactory.ParameterProfileParameterDefinition
+            Get
+                Return New ParameterProfileParameterDefinitionService(Me)
+            End Get
+        End Property
+        Public ReadOnly Property SampleTypeParameterProfiles As SampleTypeParameterProfileService Implements Interfaces.Factory.IBusinessObjectFactory.SampleTypeParameterProfiles, Interfaces.Factory.IBusinessObjectFactory.SampleTypeParameterProfile
+            Get
+                Return New SampleTypeParameterProfileService(Me)
             End Get
         End Property
     End Class
@@ -138,7 +154,7 @@ Namespace RnD.BusinessLayer
             Return Definitions.Where(Function(d) d.Active).AsQueryable()
         End Function
         Private Function Profile(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As ParameterProfileFullDTO
-            Return Uow.ParameterProfileParameterDefinitionSpecs.GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
+            Return Uow.ParameterProfile.GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
         End Function
         ''' The active parameter definitions that the profile does not list yet.
         Public Function GetAssignableParameterDefinitions(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of MixedParameterDTO)
@@ -167,11 +183,92 @@ Namespace RnD.BusinessLayer
             If lItem Is Nothing Then Throw New BusinessException($"Parameter profile {aId} version {aVersion} does not exist in context {aContext}.")
             Return lItem
         End Function
+        Private Shared Function Header(aItem As ParameterProfileFullDTO) As ParameterProfileHeaderDTO
+            Return New ParameterProfileHeaderDTO With {.Id = aItem.Id, .Version = aItem.Version, .Context = aItem.Context, .Key1 = aItem.Key1, .Key2 = aItem.Key2, .Key3 = aItem.Key3, .Key4 = aItem.Key4, .Key5 = aItem.Key5, .ShortDescription = aItem.ShortDescription, .IsActive = aItem.IsActive}
+        End Function
+        ' Headers carry neither attributes nor parameter definitions.
+        Private Function Headers() As IQueryable(Of ParameterProfileFullDTO)
+            Dim lHeaders = All().Select(Function(p) Samples.Copy(Of ParameterProfileFullDTO)(p)).ToList()
+            lHeaders.ForEach(Sub(p)
+                                 p.Attributes = Nothing
+                                 p.ParameterDefinitions = Nothing
+                             End Sub)
+            Return lHeaders.AsQueryable()
+        End Function
+        Public Function GetHeadersAttributes() As IQueryable(Of ParameterProfileFullDTO)
+            Dim lRows = Headers().ToList()
+            lRows.ForEach(Sub(p) p.Attributes = Find(p.Id, p.Version).Attributes)
+            Return lRows.AsQueryable()
+        End Function
+        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of ParameterProfileFullDTO)) As IEnumerable(Of ParameterProfileFullDTO)
+            Return CType(aOqo.ApplyTo(Headers()), IQueryable(Of ParameterProfileFullDTO))
+        End Function
+        Public Overloads Function GetHeaders() As IQueryable(Of ParameterProfileHeaderDTO)
+            Return All().Select(AddressOf Header).AsQueryable()
+        End Function
+        Public Function GetHeader() As IEnumerable(Of ParameterProfileHeaderDTO)
+            Return GetHeaders()
+        End Function
+        Public Overloads Function GetFull() As IEnumerable(Of ParameterProfileFullDTO)
+            Return Headers()
+        End Function
+        Public Function GetParameterProfilesParameterDefinitions() As IEnumerable(Of ParameterProfileFullDTO)
+            Return All()
+        End Function
+        Public Function CreateParameterProfile() As ParameterProfileFullDTO
+            Return New ParameterProfileFullDTO With {.Version = 1D, .Context = 0D, .IsActive = True}
+        End Function
+        Public Overloads Function GetEditableVersion(aId As Decimal?, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As ParameterProfileFullDTO
+            Return GetFull(aId, Nothing, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
+        End Function
+        ''' Stores a copy of that version as the next version of the profile in its context.
+        Public Overloads Function CreateNewVersion(aId As Decimal?, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String, aVersion As Decimal?) As ParameterProfileFullDTO
+            Dim lItem = GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
+            lItem.Version = GetEditableVersion(aId, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).Version + 1D
+            Return Save(lItem)
+        End Function
+        Public Sub UpdateParameterProfile(aItem As ParameterProfileFullDTO, aOriginal As ParameterProfileFullDTO)
+            Save(aItem)
+        End Sub
         ''' The parameter definition's own row, then the specifications the profile gives it at that sequence.
         Public Overloads Function GetHeaders(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String, aParameterDefinition As Decimal, aSequence As Decimal) As List(Of SpecSetDTO)
             Dim lRow = GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False).ParameterDefinitions.FirstOrDefault(Function(d) Equals(d.ParameterDefinition, CType(aParameterDefinition, Decimal?)) AndAlso Equals(d.Sequence, CType(aSequence, Decimal?)))
             If lRow Is Nothing Then Throw New BusinessException($"Parameter definition {aParameterDefinition} is not in parameter profile {aId} at sequence {aSequence}.")
             Return {New SpecSetDTO With {.Description = Uow.ParameterDefinition.GetFull(aParameterDefinition, Nothing).ShortDescription}}.Concat(lRow.Specs).ToList()
+        End Function
+    End Class
+
+    Public Class ParameterProfileParameterDefinitionService
+        Inherits ParameterProfileService
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Overloads Function GetFull(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String, aSequence As Decimal) As ParameterProfileParameterDefinitionFullDTO
+            Dim lRow = GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False).ParameterDefinitions.FirstOrDefault(Function(d) Equals(d.Sequence, CType(aSequence, Decimal?)))
+            If lRow Is Nothing Then Throw New BusinessException($"Parameter profile {aId} has no parameter definition at sequence {aSequence}.")
+            Return lRow
+        End Function
+    End Class
+
+    ''' Parameter profiles as sample types list them.
+    Public Class SampleTypeParameterProfileService
+        Inherits Table(Of SampleTypeParameterProfileFullDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        ''' The active parameter profiles passing the task filters, as parameter groups to add to the sample.
+        Public Function GetAssignableParameterProfiles(aSample As Decimal, aFilters As List(Of TaskFilterDTO)) As IEnumerable(Of MixedParameterGroupDTO)
+            Return Uow.ParameterProfile.GetHeaders(aFilters, Nothing, 0, 0).Value.Where(Function(p) p.IsActive).GroupBy(Function(p) p.Id).Select(Function(g) g.OrderBy(Function(p) p.Version).Last()).Select(Function(p) New MixedParameterGroupDTO With {.SampleId = aSample, .ParameterGroup = p.Id, .Description = p.ShortDescription})
+        End Function
+        Public Function GetAll(aSampleType As Decimal, aVersion As Decimal) As IEnumerable(Of ParameterProfileHeaderDTO)
+            Dim lLinks = Uow.SampleType.GetFull(aSampleType, aVersion).ParameterProfiles
+            Return Uow.ParameterProfile.GetHeaders().Where(Function(p) lLinks.Any(Function(l) Equals(l.ParameterProfile, p.Id) AndAlso Equals(l.ParameterProfileVersion, p.Version))).ToList()
+        End Function
+        ''' Numeric context keys, as the profile stores them in text.
+        Public Function GetHeader(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As Decimal, aKey2 As Decimal, aKey3 As Decimal, aKey4 As Decimal, aKey5 As Decimal) As ParameterProfileHeaderDTO
+            Dim lKeys = {aKey1, aKey2, aKey3, aKey4, aKey5}.Select(Function(k) DataStore.KeyText(k)).ToArray()
+            Dim lItem = Uow.ParameterProfile.GetFull(aId, aVersion, aContext, lKeys(0), lKeys(1), lKeys(2), lKeys(3), lKeys(4), False)
+            Return Uow.ParameterProfile.GetHeaders().First(Function(p) Equals(p.Id, lItem.Id) AndAlso Equals(p.Version, lItem.Version) AndAlso Equals(p.Context, lItem.Context) AndAlso p.Key1 = lItem.Key1)
         End Function
     End Class
 End Namespace

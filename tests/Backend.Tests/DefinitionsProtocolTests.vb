@@ -125,4 +125,32 @@ Public Class DefinitionsProtocolTests
         Assert.Equal("PlanningUser", Host.Json("MethodDefinition/GetMethodProperties")(4)("Value").ToString())
         Assert.Equal({"Water"}, Texts(Host.Json("MethodDefinition/GetAssignableComponents", New With {.EquipmentTypeIds = {3, 4}}), "Description"))
     End Sub
+    <Fact>
+    Public Sub BrowsesAndEditsParameterProfiles()
+        Const Keys As String = "context=0&key1=&key2=&key3=&key4=&key5="
+        Assert.Equal({"61"}, Texts(Host.Json("ParameterProfile/GetHeaders?$filter=Attributes/any(a: a/Value eq 'release')"), "Id"))
+        Assert.Null(Host.Json("ParameterProfile/GetHeaders?$filter=Id eq 61")(0)("ParameterDefinitions").Value(Of String))
+        Assert.Equal({"<Current>", "<Any>", "/"}, Texts(Host.Json("ParameterProfile/GetParameterProfileHeaders"), "ShortDescription").Take(3))
+        Assert.DoesNotContain("Tablet stability", Texts(Host.Json("ParameterProfile/GetUniqueHeaders"), "ShortDescription"))
+        Assert.Contains("Tablet stability", Texts(Host.Json("ParameterProfile/GetParameterProfilesFull"), "ShortDescription"))
+        Assert.Equal("51", Host.Json("ParameterProfile/GetParameterProfilesParameterDefinitions").Single(Function(p) p("Id").ToString() = "61")("ParameterDefinitions")(0)("ParameterDefinition").ToString())
+        Assert.Equal("6.5 - 7.5", Host.Json("ParameterProfile/GetParameterProfileParameterDefinitionFull?ppid=61&ppversion=1&" & Keys & "&seq=1")("Specs")(0)("Description").ToString())
+        Assert.Equal("Release tests", Host.Json("ParameterProfile/GetFull?ppid=61&ppversion=1&" & Keys)("ShortDescription").ToString())
+        Dim lEmpty = Host.Json("ParameterProfile/GetEmpty")
+        lEmpty("ShortDescription") = "In-process tests"
+        Dim lId = Host.Json("ParameterProfile/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("2", Host.Json($"ParameterProfile/CreateNewVersion?id={lId}&version=1&" & Keys)("Version").ToString())
+        Assert.Equal("In-process tests", Host.Json($"ParameterProfile/GetEditableVersion?id={lId}&" & Keys)("ShortDescription").ToString())
+        ' The profile is kept per context: in another one it does not exist.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send($"ParameterProfile/GetEditableVersion?id={lId}&" & Keys.Replace("context=0", "context=1")).Status)
+    End Sub
+
+    <Fact>
+    Public Sub ListsAndReadsTheParameterProfilesOfASampleType()
+        Dim lGroups = Host.Json("ParameterProfile/GetMixedParameterProfiles?id=5&taskfilters[0].Field=ShortDescription&taskfilters[0].Operator=startswith&taskfilters[0].Value=Release")
+        Assert.Equal({"61"}, Texts(lGroups, "ParameterGroup"))
+        Assert.Equal("5", lGroups(0)("SampleId").ToString())
+        Assert.Equal({"Release tests"}, Texts(Host.Json("ParameterProfile/GetParameterProfilesFull?aSampleTypeId=14&aSampleTypeVersion=1"), "ShortDescription"))
+        Assert.Equal("Tablet stability", Host.Json("ParameterProfile/GetParameterProfileHeader?aParameterProfileId=62&aParameterProfileVersion=1&aContext=1&aKey1=14&aKey2=1&aKey3=0&aKey4=0&aKey5=0")("ShortDescription").ToString())
+    End Sub
 End Class

@@ -5,6 +5,7 @@ Imports RnD.Common
 Imports RnD.Common.Enums
 Imports RnD.Common.Extensions
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports RnD.Customizations.Interfaces.Repositories
 Imports RnDSuiteBackend.Utils
@@ -18,7 +19,7 @@ Imports Microsoft.Web.Http.Data
 Imports Newtonsoft.Json
 
 Namespace Global.RnDSuiteBackend.Controllers
-  <EnableCors(origins:="*", headers:="*", methods:="*")>
+  <EnableCors("*", "*", "*")>
   Public Class ParameterProfileController : Inherits BaseController
 
 
