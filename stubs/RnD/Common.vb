@@ -9,6 +9,7 @@ Namespace RnD.Common.Enums
         [ReadOnly]
         Read
         [Default]
+        DatabaseToApplication
     End Enum
 
     Public Enum EventManagerType
@@ -21,6 +22,7 @@ Namespace RnD.Common.Enums
         MethodCellValidate
         Unknown
         Manual
+        [Default]
     End Enum
 
     Public Enum NullableBool

@@ -153,4 +153,18 @@ Public Class DefinitionsProtocolTests
         Assert.Equal({"Release tests"}, Texts(Host.Json("ParameterProfile/GetParameterProfilesFull?aSampleTypeId=14&aSampleTypeVersion=1"), "ShortDescription"))
         Assert.Equal("Tablet stability", Host.Json("ParameterProfile/GetParameterProfileHeader?aParameterProfileId=62&aParameterProfileVersion=1&aContext=1&aKey1=14&aKey2=1&aKey3=0&aKey4=0&aKey5=0")("ShortDescription").ToString())
     End Sub
+    <Fact>
+    Public Sub ViewsAndAssignsATestPlan()
+        Const Target As String = "?type=Sample&args=5"
+        Dim lProfile = Host.Json("TestPlan/GetTestPlanParameterProfiles" & Target, New With {.x = 0}).Single(Function(i) i("Id").ToString() = "61")
+        Assert.False(lProfile("Assigned").Value(Of Boolean))
+        Dim lParameter = Host.Json("TestPlan/GetTestPlanParameterDefinitions" & Target, lProfile).Single()
+        Assert.Equal("pH", lParameter("ShortDescription").ToString())
+        Assert.Equal({"Potentiometry"}, Texts(Host.Json("TestPlan/GetTestPlanMethodDefinitions" & Target, lParameter), "ShortDescription"))
+        Assert.Equal("""""", Host.Send("TestPlan/AssignTestPlan" & Target, {lProfile, lParameter}).Body)
+        Assert.Equal({"pH"}, Texts(Host.Json("TestPlan/GetFull" & Target & "&$filter=ItemType eq 'ParameterDefinition'"), "ShortDescription"))
+        Assert.True(Host.Json("TestPlan/GetTestPlanParameterProfiles" & Target, New With {.x = 0}).Single(Function(i) i("Id").ToString() = "61")("Assigned").Value(Of Boolean))
+        ' Another object's test plan stays empty.
+        Assert.Empty(Host.Json("TestPlan/GetFull?type=Request&args=5"))
+    End Sub
 End Class
