@@ -167,4 +167,14 @@ Public Class DefinitionsProtocolTests
         ' Another object's test plan stays empty.
         Assert.Empty(Host.Json("TestPlan/GetFull?type=Request&args=5"))
     End Sub
+    <Fact>
+    Public Sub ReadsParameterSpecificationSets()
+        Dim lCopy = Host.Json("ParameterSpecSet/GetSpecSetCopyOfParameterProfile?id=61&version=1").Single()
+        Assert.Equal({"pH", "6.5 - 7.5", "51"}, {lCopy("Item").ToString(), lCopy("Value").ToString(), lCopy("ParameterDefinition").ToString()})
+        Const Parameter As String = "ParameterSpecSet/GetSpecSetFromParameter?aIcNode=1&aIiNode=2&aParamId=51&aParamVersion=1"
+        ' With an entity version the set is a specification's, without one a request's.
+        Assert.Equal("6.8 - 7.2", Host.Json(Parameter & "&aEntity=100&aEntityVersion=1")("Specs")(0)("Value").ToString())
+        Assert.Equal("6.0 - 8.0", Host.Json(Parameter & "&aEntity=200")("Specs")(0)("Value").ToString())
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send(Parameter & "&aEntity=100").Status)
+    End Sub
 End Class
