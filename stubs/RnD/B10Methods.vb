@@ -134,7 +134,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' Method definitions as parameter definitions and sample types assign them.
     Partial Public Class SampleTypeMethodDefinitions
         ' The method definitions of the parameter definition (any version for -1; of every parameter definition without an id).
         Private Function OfParameter(aId As Decimal?, aVersion As Decimal) As IEnumerable(Of MethodDefinitionFullDTO)
@@ -147,12 +146,10 @@ Namespace RnD.BusinessLayer
         Public Function GetAll(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MethodDefinitionFullDTO)
             Return OfParameter(aId, aVersion)
         End Function
-        ''' The active method definitions that the parameter definition does not use yet.
         Public Function GetAssignableMethodDefinitions(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MixedMethodDTO)
             Dim lAssigned = OfParameter(aId, aVersion).Select(Function(m) m.Id).ToList()
             Return Uow.MethodDefinition.All().Where(Function(m) m.Active AndAlso Not lAssigned.Contains(m.Id)).Select(Function(m) New MixedMethodDTO With {.Id = m.Id, .Parameter = aId, .MethodId = m.Id})
         End Function
-        ''' The method definitions of the parameter definitions of the sample type's parameter profiles.
         Public Function GetSampleTypeMethodDefinition(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MethodDefinitionHeaderDTO)
             Dim lProfiles = Uow.SampleType.GetFull(aId, aVersion).ParameterProfiles
             Dim lDefinitions = Uow.ParameterProfile.All().Where(Function(p) lProfiles.Any(Function(s) Equals(s.ParameterProfile, p.Id) AndAlso Equals(s.ParameterProfileVersion, p.Version))).SelectMany(Function(p) p.ParameterDefinitions).Select(Function(d) d.ParameterDefinition).ToList()
@@ -168,7 +165,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' The components that the given equipment types can measure.
         Public Function GetAssignableComponents(aTypes As EquipmentTypeIdsDTO) As List(Of ComponentDTO)
             Dim lIds = All().Where(Function(l) aTypes.EquipmentTypeIds.Contains(l.EquipmentType.GetValueOrDefault())).Select(Function(l) l.Component).ToList()
             Return Uow.Table(Of ComponentDTO)().All().Where(Function(c) lIds.Contains(c.Id)).ToList()

@@ -117,7 +117,6 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' Parameter definitions as a sample type (or parameter profile) assigns them.
     Partial Public Class SampleTypeParameterDefinitions
         Private ReadOnly Property Definitions As List(Of ParameterDefinitionFullDTO)
             Get
@@ -130,7 +129,7 @@ Namespace RnD.BusinessLayer
         Public Function GetHeader(aId As Decimal, aVersion As Decimal) As ParameterDefinitionHeaderDTO
             Return Header(Uow.ParameterDefinition.GetFull(aId, aVersion))
         End Function
-        ''' Headers of the parameter definitions in the profiles with that id; all of them without one.
+        ' Headers of the parameter definitions in the profiles with that id; all of them without one.
         Public Overloads Function GetHeaders(aParameterProfileId As Decimal?) As IEnumerable(Of ParameterDefinitionHeaderDTO)
             If aParameterProfileId Is Nothing Then Return Definitions.Select(AddressOf Header)
             Dim lIds = Uow.Table(Of ParameterProfileFullDTO)().All().Where(Function(p) Equals(p.Id, aParameterProfileId)).SelectMany(Function(p) p.ParameterDefinitions).Select(Function(d) d.ParameterDefinition).ToList()
@@ -142,7 +141,6 @@ Namespace RnD.BusinessLayer
         Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal()) As ODataWrapper(Of ParameterDefinitionFullDTO)
             Return Uow.ParameterDefinition.GetHeaders(aFilters, aOrderBy, aSkip, aTake)
         End Function
-        ' Headers carry no attributes.
         Private Shared Function Strip(aItem As ParameterDefinitionFullDTO) As ParameterDefinitionFullDTO
             aItem.Attributes = Nothing
             Return aItem
@@ -156,7 +154,6 @@ Namespace RnD.BusinessLayer
         Private Function Profile(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As ParameterProfileFullDTO
             Return Uow.ParameterProfile.GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
         End Function
-        ''' The active parameter definitions that the profile does not list yet.
         Public Function GetAssignableParameterDefinitions(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of MixedParameterDTO)
             Dim lAssigned = Profile(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ParameterDefinitions.Select(Function(d) d.ParameterDefinition).ToList()
             Return Definitions.Where(Function(d) d.Active AndAlso Not lAssigned.Contains(d.Id)).Select(Function(d) New MixedParameterDTO With {.Id = d.Id, .Parameter = d.Id})
@@ -221,7 +218,6 @@ Namespace RnD.BusinessLayer
         Public Overloads Function GetEditableVersion(aId As Decimal?, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As ParameterProfileFullDTO
             Return GetFull(aId, Nothing, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
         End Function
-        ''' Stores a copy of that version as the next version of the profile in its context.
         Public Overloads Function CreateNewVersion(aId As Decimal?, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String, aVersion As Decimal?) As ParameterProfileFullDTO
             Dim lItem = GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False)
             lItem.Version = GetEditableVersion(aId, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).Version + 1D
@@ -230,7 +226,7 @@ Namespace RnD.BusinessLayer
         Public Sub UpdateParameterProfile(aItem As ParameterProfileFullDTO, aOriginal As ParameterProfileFullDTO)
             Save(aItem)
         End Sub
-        ''' The parameter definition's own row, then the specifications the profile gives it at that sequence.
+        ' The parameter definition's own row, then the specifications the profile gives it at that sequence.
         Public Overloads Function GetHeaders(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String, aParameterDefinition As Decimal, aSequence As Decimal) As List(Of SpecSetDTO)
             Dim lRow = GetFull(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5, False).ParameterDefinitions.FirstOrDefault(Function(d) Equals(d.ParameterDefinition, CType(aParameterDefinition, Decimal?)) AndAlso Equals(d.Sequence, CType(aSequence, Decimal?)))
             If lRow Is Nothing Then Throw New BusinessException($"Parameter definition {aParameterDefinition} is not in parameter profile {aId} at sequence {aSequence}.")
@@ -250,13 +246,11 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    ''' Parameter profiles as sample types list them.
     Public Class SampleTypeParameterProfileService
         Inherits Table(Of SampleTypeParameterProfileFullDTO)
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' The active parameter profiles passing the task filters, as parameter groups to add to the sample.
         Public Function GetAssignableParameterProfiles(aSample As Decimal, aFilters As List(Of TaskFilterDTO)) As IEnumerable(Of MixedParameterGroupDTO)
             Return Uow.ParameterProfile.GetHeaders(aFilters, Nothing, 0, 0).Value.Where(Function(p) p.IsActive).GroupBy(Function(p) p.Id).Select(Function(g) g.OrderBy(Function(p) p.Version).Last()).Select(Function(p) New MixedParameterGroupDTO With {.SampleId = aSample, .ParameterGroup = p.Id, .Description = p.ShortDescription})
         End Function
@@ -264,7 +258,7 @@ Namespace RnD.BusinessLayer
             Dim lLinks = Uow.SampleType.GetFull(aSampleType, aVersion).ParameterProfiles
             Return Uow.ParameterProfile.GetHeaders().Where(Function(p) lLinks.Any(Function(l) Equals(l.ParameterProfile, p.Id) AndAlso Equals(l.ParameterProfileVersion, p.Version))).ToList()
         End Function
-        ''' Numeric context keys, as the profile stores them in text.
+        ' Numeric context keys, as the profile stores them in text.
         Public Function GetHeader(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As Decimal, aKey2 As Decimal, aKey3 As Decimal, aKey4 As Decimal, aKey5 As Decimal) As ParameterProfileHeaderDTO
             Dim lKeys = {aKey1, aKey2, aKey3, aKey4, aKey5}.Select(Function(k) DataStore.KeyText(k)).ToArray()
             Dim lItem = Uow.ParameterProfile.GetFull(aId, aVersion, aContext, lKeys(0), lKeys(1), lKeys(2), lKeys(3), lKeys(4), False)

@@ -120,7 +120,6 @@ Namespace RnD.BusinessLayer
         Public Sub UpdateProtocol(aProtocol As ProtocolFullDTO, aOriginal As ProtocolFullDTO)
             Save(aProtocol)
         End Sub
-        ''' One row a time point: its id and description.
         Public Function GetMatrixHeader(aId As Decimal, aVersion As Decimal) As Data.DataTable
             Dim lTable As New Data.DataTable("MatrixHeader")
             lTable.Columns.Add("TimePoint", GetType(Decimal))
@@ -130,7 +129,7 @@ Namespace RnD.BusinessLayer
             Next
             Return lTable
         End Function
-        ''' One row a condition set, one column a time point holding the number of sample types of that cell.
+        ' One row a condition set, one column a time point holding the number of sample types of that cell.
         Public Function GetMatrix(aId As Decimal, aVersion As Decimal) As Data.DataTable
             Dim lProtocol = GetFull(aId, aVersion)
             Dim lTable As New Data.DataTable("Matrix")

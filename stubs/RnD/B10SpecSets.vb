@@ -11,7 +11,7 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Sequence As Decimal?
     End Class
 
-    ''' The specification set of a parameter in an info field; EntityVersion is empty for a request.
+    ' The specification set of a parameter in an info field; EntityVersion is empty for a request.
     Public Class ParameterPPSGFullDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Entity As Decimal?
@@ -43,7 +43,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        ''' One new row a specification of each parameter definition of the profile.
         Public Function GetSpecSetCopyOfParameterProfile(id As Decimal, version As Decimal) As IQueryable(Of ParameterPPSGSpecificationDTO)
             Dim lProfile = Uow.ParameterProfile.Find(id, version)
             If lProfile Is Nothing Then Throw New BusinessException($"Parameter profile {id} version {version} does not exist.")

@@ -23,7 +23,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Assigned As Boolean
     End Class
 
-    ''' An item of the test plan of one object.
     Public Class TestPlanAssignmentDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property ObjectType As ObjectType
@@ -55,7 +54,6 @@ Namespace RnD.BusinessLayer
         Private Function Plan(aType As ObjectType, aArgs As String) As List(Of TestPlanAssignmentDTO)
             Return All().Where(Function(a) a.ObjectType = aType AndAlso a.Args = aArgs).ToList()
         End Function
-        ' The item, marked as assigned when the object's test plan holds it.
         Private Function Item(aType As ObjectType, aArgs As String, aItemType As String, aId As Decimal?, aVersion As Decimal?, aText As String, aParent As Decimal?) As ITestPlanItem
             Return New TestPlanItemDTO With {.Id = aId, .Version = aVersion, .ItemType = aItemType, .ShortDescription = aText, .ParentId = aParent, .Assigned = Plan(aType, aArgs).Any(Function(a) a.Item.ItemType = aItemType AndAlso Equals(a.Item.Id, aId) AndAlso Equals(a.Item.ParentId, aParent))}
         End Function
@@ -63,7 +61,6 @@ Namespace RnD.BusinessLayer
             Dim lItems = Plan(aType, aArgs).Select(Function(a) CType(a.Item, ITestPlanItem)).AsQueryable()
             Return If(aFilter Is Nothing, lItems, CType(aFilter.ApplyTo(lItems), IQueryable(Of ITestPlanItem))).ToList()
         End Function
-        ''' The latest version of each active parameter profile.
         Public Function GetAssignableParameterProfiles(aType As ObjectType, aArgs As String) As List(Of ITestPlanItem)
             Return Uow.ParameterProfile.GetHeaders().ToList().Where(Function(p) p.IsActive).GroupBy(Function(p) p.Id).Select(Function(g) g.OrderBy(Function(p) p.Version).Last()).Select(Function(p) Item(aType, aArgs, "ParameterProfile", p.Id, p.Version, p.ShortDescription, Nothing)).ToList()
         End Function
@@ -74,7 +71,6 @@ Namespace RnD.BusinessLayer
         Public Function GetChildMethodDefinitions(aParent As TestPlanItemDTO, aType As ObjectType, aArgs As String) As List(Of ITestPlanItem)
             Return Uow.SampleTypeMethodDefinitions.GetAll(aParent.Id, aParent.Version).Select(Function(m) Item(aType, aArgs, "MethodDefinition", m.Id, m.Version, m.ShortDescription, aParent.Id)).ToList()
         End Function
-        ''' The given items become the object's test plan.
         Public Sub AssignTestPlan(aType As ObjectType, aArgs As String, aItems As List(Of ITestPlanItem))
             Plan(aType, aArgs).ForEach(AddressOf Delete)
             For Each lItem As TestPlanItemDTO In aItems
