@@ -37,17 +37,17 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Parameters As New List(Of ParameterPPSGFullDTO)
     End Class
 
-    Public Class ParameterPPSGFullDTO : Inherits BaseDTO
-        Public Property Id As Decimal?
+    Partial Public Class ParameterDefinitionFullDTO
+        Public Property Description As String
+    End Class
+
+    Partial Public Class ParameterPPSGFullDTO
         Public Property Side As String
-        Public Property Entity As Decimal?
-        Public Property EntityVersion As Decimal?
         Public Property InfoCard As Decimal?
         Public Property InfoCardNodeNumber As Decimal?
         Public Property InfoField As Decimal?
         Public Property InfoFieldNodeNumber As Decimal?
         Public Property ParameterProfile As Decimal?
-        Public Property Parameter As Decimal?
         Public Property Description As String
         Public Property Unit As String
         Public Property Low As Decimal?
@@ -94,18 +94,8 @@ Namespace RnD.BusinessLayer
         End Property
     End Class
 
-    Partial Public Class InterspecServices
-        Public ReadOnly Property InfoFieldParameterSpecSet As InfoFieldParameterSpecSetService
-            Get
-                Return New InfoFieldParameterSpecSetService(mUow, "Specification")
-            End Get
-        End Property
-    End Class
-
     ' The specification grid of an info field (per info profile and sequence, else its own), and the grid values filled in on specifications or requests (Side).
-    Public Class InfoFieldParameterSpecSetService
-        Inherits Table(Of ParameterPPSGFullDTO)
-        Private ReadOnly mSide As String
+    Partial Public Class InfoFieldParameterSpecSetService
         Public Sub New(aUow As ObjectFactory, aSide As String)
             MyBase.New(aUow)
             mSide = aSide

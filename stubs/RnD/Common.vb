@@ -10,6 +10,7 @@ Namespace RnD.Common.Enums
         Read
         [Default]
         OnDemandReadOnly
+        DatabaseToApplication
     End Enum
 
     Public Enum EventManagerType
