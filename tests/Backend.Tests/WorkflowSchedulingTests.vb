@@ -1,0 +1,34 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+' B12: workflows, statuses, life cycles and scheduling through the running app.
+<Collection("Backend")>
+Public Class WorkflowSchedulingTests
+    Private ReadOnly Host As BackendHost
+    Public Sub New(aHost As BackendHost)
+        Host = aHost
+    End Sub
+
+    Private Shared Function Ids(aRows As JToken) As String()
+        Return aRows.Select(Function(r) r("Id").ToString()).ToArray()
+    End Function
+
+    ' Browses, creates, versions and edits templates of one kind (event, scheduler, workflow, life cycle templates).
+    Private Sub EditsVersionedTemplates(aController As String, aFirstId As String)
+        Assert.Equal({aFirstId}, Ids(Host.Json($"{aController}/GetHeaders?$filter=Id eq {aFirstId}")))
+        Dim lEmpty = Host.Json($"{aController}/GetEmpty")
+        lEmpty("Description") = "New " & aController
+        Dim lId = Host.Json($"{aController}/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal("New " & aController, Host.Json($"{aController}/GetFull?id={lId}&version=1")("Description").ToString())
+        Assert.Equal(2D, Host.Json($"{aController}/CreateNewVersion?id={lId}&version=1")("Version").Value(Of Decimal))
+        Assert.Equal(2D, Host.Json($"{aController}/GetEditableVersion?id={lId}")("Version").Value(Of Decimal))
+        ' A missing version is a business error.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send($"{aController}/GetFull?id={lId}&version=9").Status)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsEventTemplates()
+        EditsVersionedTemplates("EventTemplate", "1")
+    End Sub
+End Class
