@@ -31,4 +31,9 @@ Public Class WorkflowSchedulingTests
     Public Sub BrowsesAndEditsEventTemplates()
         EditsVersionedTemplates("EventTemplate", "1")
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsSchedulerTemplates()
+        EditsVersionedTemplates("SchedulerTemplate", "2")
+    End Sub
 End Class
