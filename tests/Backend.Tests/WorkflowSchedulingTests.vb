@@ -36,4 +36,11 @@ Public Class WorkflowSchedulingTests
     Public Sub BrowsesAndEditsSchedulerTemplates()
         EditsVersionedTemplates("SchedulerTemplate", "2")
     End Sub
+
+    <Fact>
+    Public Sub ListsSchedulerTemplatesInATaskGrid()
+        Dim lPage = Host.Json("SchedulerTemplates/Get?filter[0].Field=Active&filter[0].Value=true&expression=stability&$top=5")
+        Assert.Equal({"2"}, Ids(lPage("Value")))
+        Assert.Equal(1, lPage("Count").Value(Of Integer))
+    End Sub
 End Class
