@@ -17,6 +17,18 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Description As String
         Public Property Active As Boolean
     End Class
+
+    Public Class WorkflowTemplateHeaderDTO : Inherits BaseDTO
+        Public Property Id As Decimal?
+        Public Property Version As Decimal?
+        Public Property Description As String
+        Public Property Active As Boolean
+    End Class
+
+    Public Class WorkflowTemplateFullDTO : Inherits WorkflowTemplateHeaderDTO
+        Public Property Steps As New List(Of String)
+        Public Property Attributes As New List(Of AttributeDTO)
+    End Class
 End Namespace
 
 Namespace RnD.BusinessLayer.Interfaces.Factory
@@ -25,6 +37,8 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property EventTemplates As EventTemplateService
         ReadOnly Property SchedulerTemplate As SchedulerTemplateService
         ReadOnly Property SchedulerTemplates As SchedulerTemplateService
+        ReadOnly Property WorkflowTemplate As WorkflowTemplateService
+        ReadOnly Property WorkflowTemplates As WorkflowTemplateService
     End Interface
 End Namespace
 
@@ -38,6 +52,11 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property SchedulerTemplate As SchedulerTemplateService Implements Interfaces.Factory.IBusinessObjectFactory.SchedulerTemplate, Interfaces.Factory.IBusinessObjectFactory.SchedulerTemplates
             Get
                 Return New SchedulerTemplateService(Me)
+            End Get
+        End Property
+        Public ReadOnly Property WorkflowTemplate As WorkflowTemplateService Implements Interfaces.Factory.IBusinessObjectFactory.WorkflowTemplate, Interfaces.Factory.IBusinessObjectFactory.WorkflowTemplates
+            Get
+                Return New WorkflowTemplateService(Me)
             End Get
         End Property
     End Class
@@ -73,6 +92,28 @@ Namespace RnD.BusinessLayer
             Return New SchedulerTemplateFullDTO With {.Version = 1D, .Active = True}
         End Function
         Public Sub UpdateSchedulerTemplate(aTemplate As SchedulerTemplateFullDTO, aOriginal As SchedulerTemplateFullDTO)
+            Save(aTemplate)
+        End Sub
+    End Class
+
+    Public Class WorkflowTemplateService
+        Inherits VersionedTable(Of WorkflowTemplateFullDTO)
+        Public Sub New(aUow As ObjectFactory)
+            MyBase.New(aUow)
+        End Sub
+        Public Function GetActiveHeaders(aFilters As List(Of TaskFilterDTO), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal()) As ODataWrapper(Of WorkflowTemplateHeaderDTO)
+            Return AsHeaders(Of WorkflowTemplateHeaderDTO)(GetHeaders(aFilters, aOrderBy, aSkip, aTake, aScanned, Nothing, Function(t) t.Active))
+        End Function
+        Public Function GetHeadersWithAttributes() As IQueryable(Of WorkflowTemplateFullDTO)
+            Return All().AsQueryable()
+        End Function
+        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of WorkflowTemplateFullDTO)) As IQueryable(Of WorkflowTemplateFullDTO)
+            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of WorkflowTemplateFullDTO))
+        End Function
+        Public Function CreateWorkflowTemplate() As WorkflowTemplateFullDTO
+            Return New WorkflowTemplateFullDTO With {.Version = 1D, .Active = True}
+        End Function
+        Public Sub UpdateWorkflowTemplate(aTemplate As WorkflowTemplateFullDTO, aOriginal As WorkflowTemplateFullDTO)
             Save(aTemplate)
         End Sub
     End Class

@@ -38,6 +38,14 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub BrowsesAndEditsWorkflowTemplates()
+        EditsVersionedTemplates("WorkflowTemplate", "2")
+        Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplate/GetHeaders?$filter=Attributes/any(a: a/Value eq 'QA')")))
+        ' Only active templates are offered.
+        Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplate/GetWorkflowTemplates?filter[0].Field=Description&filter[0].Operator=contains&filter[0].Value=release&$top=10")))
+    End Sub
+
+    <Fact>
     Public Sub ListsSchedulerTemplatesInATaskGrid()
         Dim lPage = Host.Json("SchedulerTemplates/Get?filter[0].Field=Active&filter[0].Value=true&expression=stability&$top=5")
         Assert.Equal({"2"}, Ids(lPage("Value")))
