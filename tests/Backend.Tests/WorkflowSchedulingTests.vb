@@ -46,6 +46,11 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub ListsActiveWorkflowTemplates()
+        Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplates/Get?filter[0].Field=Version&filter[0].Value=1&scannedElements=1&scannedElements=2&$top=10")("Value")))
+    End Sub
+
+    <Fact>
     Public Sub ListsSchedulerTemplatesInATaskGrid()
         Dim lPage = Host.Json("SchedulerTemplates/Get?filter[0].Field=Active&filter[0].Value=true&expression=stability&$top=5")
         Assert.Equal({"2"}, Ids(lPage("Value")))
