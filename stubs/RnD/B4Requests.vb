@@ -212,8 +212,6 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property RequestTemplateSampleTypes As RequestTemplateSampleTypes
         ReadOnly Property RequestTemplateInfoProfile As RequestTemplateInfoProfiles
         ReadOnly Property RequestTemplateInfoProfiles As RequestTemplateInfoProfiles
-        ReadOnly Property LifeCycles As RequestClassFollowers
-        ReadOnly Property LifeCycle As RequestClassFollowers
         ReadOnly Property TaskTypes As RequestClassFollowers
         ReadOnly Property Launchpad As RequestClassFollowers
         ReadOnly Property SampleType As SampleTypeService
@@ -280,7 +278,7 @@ Namespace RnD.BusinessLayer
                 Return New RequestTemplateInfoProfiles(Me)
             End Get
         End Property
-        Public ReadOnly Property RequestClassFollowers As RequestClassFollowers Implements Interfaces.Factory.IBusinessObjectFactory.LifeCycles, Interfaces.Factory.IBusinessObjectFactory.LifeCycle, Interfaces.Factory.IBusinessObjectFactory.TaskTypes, Interfaces.Factory.IBusinessObjectFactory.Launchpad
+        Public ReadOnly Property RequestClassFollowers As RequestClassFollowers Implements Interfaces.Factory.IBusinessObjectFactory.TaskTypes, Interfaces.Factory.IBusinessObjectFactory.Launchpad
             Get
                 Return New RequestClassFollowers(Me)
             End Get

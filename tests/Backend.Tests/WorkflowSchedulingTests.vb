@@ -46,6 +46,14 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub BrowsesAndEditsLifeCycles()
+        EditsVersionedTemplates("LifeCycle", "1")
+        Assert.Equal({"2"}, Ids(Host.Json("LifeCycle/GetLifeCycles?type=Request")))
+        Assert.Equal("Sample", Host.Json("LifeCycle/GetLifeCycle?id=1&version=1")("LifeCycleType").ToString())
+        Assert.Equal({"Request"}, Ids(Host.Json("LifeCycle/GetLifeCycleTypes?$filter=startswith(Description, 'Req')")))
+    End Sub
+
+    <Fact>
     Public Sub ListsActiveWorkflowTemplates()
         Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplates/Get?filter[0].Field=Version&filter[0].Value=1&scannedElements=1&scannedElements=2&$top=10")("Value")))
     End Sub

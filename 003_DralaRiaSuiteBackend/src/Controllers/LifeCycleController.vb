@@ -5,6 +5,7 @@ Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports System.Web.Http
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnDSuiteBackend.Filters
 Imports RnD.Common.Enums
 Imports System.Web.Http.OData.Query
