@@ -4,10 +4,13 @@ Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Interfaces
 
 Namespace RnD.BusinessLayer.Interfaces.Model
-    Public Class EventTemplateFullDTO : Inherits BaseDTO
+    Public Class EventTemplateHeaderDTO : Inherits BaseDTO
         Public Property Id As Decimal?
         Public Property Version As Decimal?
         Public Property Description As String
+    End Class
+
+    Public Class EventTemplateFullDTO : Inherits EventTemplateHeaderDTO
         Public Property Active As Boolean
     End Class
 
@@ -16,6 +19,7 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Version As Decimal?
         Public Property Description As String
         Public Property Active As Boolean
+        Public Property EventTemplates As New List(Of Decimal)
     End Class
 
     Public Class WorkflowTemplateHeaderDTO : Inherits BaseDTO

@@ -59,6 +59,22 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub CreatesViewsAndSavesSchedulers()
+        Dim lScheduler = Host.Json("Scheduler/CreateScheduler?id=1&version=1")
+        Dim lId = lScheduler("Id").Value(Of Decimal)
+        Assert.Equal("Lab calendar", Host.Json($"Scheduler/GetSchedulerLazy?id={lId}")("Description").ToString())
+        ' The event templates offered are those the scheduler's template assigns.
+        Assert.Equal({"1", "2"}, Ids(Host.Json($"Scheduler/GetPossibleEventTemplates?ID={lId}")))
+        Assert.Equal({"Equipment/7", "Request/5"}, Host.Json("Scheduler/GetSchedulerEventListTaskKeys?ID=1").Select(Function(k) $"{k("TaskType")}/{k("Task")}"))
+        Assert.Equal({"1", "2"}, Ids(Host.Json("Scheduler/GetSchedulerGroups")))
+        Dim lEdited = lScheduler.DeepClone()
+        lEdited("SchedulerGroup") = 2
+        Host.Json("Scheduler/Submit", {New With {.Entity = lEdited, .OriginalEntity = lScheduler}})
+        Assert.Equal(2, Host.Json($"Scheduler/GetSchedulerLazy?id={lId}")("SchedulerGroup").Value(Of Integer))
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Scheduler/GetSchedulerLazy?id=999").Status)
+    End Sub
+
+    <Fact>
     Public Sub ListsSchedulerTemplatesInATaskGrid()
         Dim lPage = Host.Json("SchedulerTemplates/Get?filter[0].Field=Active&filter[0].Value=true&expression=stability&$top=5")
         Assert.Equal({"2"}, Ids(lPage("Value")))

@@ -10,6 +10,7 @@ Imports RnDSuiteBackend.Filters
 Imports RnD.BusinessLayer.Interfaces.Factory
 Imports RnDSuiteBackend.Controllers
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 
 Namespace Global.RnDSuiteBackend.Controllers
 ''' <summary>
