@@ -75,6 +75,11 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub ListsSchedulersOfWorkspaces()
+        Assert.Equal({"2"}, Ids(Host.Json("Schedulers/Get?filter[0].Field=SchedulerGroup&filter[0].Value=2&workspaceIds=2&expression=calendar&$top=10")("Value")))
+    End Sub
+
+    <Fact>
     Public Sub ListsSchedulerTemplatesInATaskGrid()
         Dim lPage = Host.Json("SchedulerTemplates/Get?filter[0].Field=Active&filter[0].Value=true&expression=stability&$top=5")
         Assert.Equal({"2"}, Ids(lPage("Value")))
