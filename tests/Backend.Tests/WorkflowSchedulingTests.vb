@@ -74,6 +74,36 @@ Public Class WorkflowSchedulingTests
         Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Scheduler/GetSchedulerLazy?id=999").Status)
     End Sub
 
+    Private Shared Function Utc(aDate As JToken) As String
+        Return aDate.Value(Of Date).ToUniversalTime().ToString("yyyy-MM-dd HH:mm")
+    End Function
+
+    <Fact>
+    Public Sub ViewsSchedulerEventsOfAPeriod()
+        Dim lJanuary = "StartDate=2027-01-01T00:00:00Z&EndDate=2027-02-01T00:00:00Z"
+        Assert.Equal({"1", "2"}, Host.Json($"SchedulerEvents/GetSchedulerEvents?SchedulerId=1&{lJanuary}&Filter[0].Field=TaskType&Filter[0].Value=Equipment").Select(Function(e) e("ID").ToString()))
+        Assert.Equal("Audit", Host.Json("SchedulerEvents/GetSchedulerEventLazy?id=3")("Title").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub CreatesMovesAndDeletesSchedulerEventsWithExceptionsOfRecurrences()
+        Dim lEmpty = Host.Json("SchedulerEvents/GetEmptySchedulerEvent?schedulerId=2&id=1&startDate=2027-05-03T08:00:00Z&endDate=2027-05-03T09:00:00Z")
+        Assert.Equal("Weekly calibration", lEmpty("Title").ToString())
+        lEmpty("RecurrenceRule") = "FREQ=WEEKLY"
+        Dim lId = Host.Json("SchedulerEvents/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("ID").Value(Of Decimal)
+        Dim lMoved = Host.Json($"SchedulerEvents/UpdateEventDates?ID={lId}&StartDate=2027-05-04T08:00:00Z&EndDate=2027-05-04T10:00:00Z&RecurrenceException=")
+        Assert.Equal("2027-05-04 10:00", Utc(lMoved("End")))
+        ' A copied occurrence is not stored; an exception of the recurrence is, and the series leaves the occurrence out.
+        Dim lCopy = Host.Json($"SchedulerEvents/GetCopiedOccurence?eventToCopy={lId}&StartDate=2027-05-11T08:00:00Z&EndDate=2027-05-11T10:00:00Z")
+        Assert.Equal(lId, lCopy("RecurrenceId").Value(Of Decimal))
+        Assert.Null(lCopy("ID").Value(Of Decimal?))
+        Dim lException = Host.Json($"SchedulerEvents/CreateExceptionOfRecurrence?RecurrenceId={lId}&StartDate=2027-05-18T09:00:00Z&EndDate=2027-05-18T10:00:00Z")
+        Assert.Equal("20270518T090000Z", Host.Json($"SchedulerEvents/GetSchedulerEventLazy?id={lId}")("RecurrenceException").ToString())
+        ' Deleting the series deletes its exceptions.
+        Assert.True(Host.Json($"SchedulerEvents/DeleteEvent?ID={lId}").Value(Of Boolean))
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send($"SchedulerEvents/GetSchedulerEventLazy?id={lException("ID")}").Status)
+    End Sub
+
     <Fact>
     Public Sub ListsSchedulersOfWorkspaces()
         Assert.Equal({"2"}, Ids(Host.Json("Schedulers/Get?filter[0].Field=SchedulerGroup&filter[0].Value=2&workspaceIds=2&expression=calendar&$top=10")("Value")))
