@@ -10,6 +10,7 @@ Namespace RnD.Common.Enums
         Read
         [Default]
         OnDemandReadOnly
+        DatabaseToApplication
     End Enum
 
     Public Enum EventManagerType
@@ -28,6 +29,7 @@ Namespace RnD.Common.Enums
         Execution
         Finalization
         System
+        ProcessOnly
     End Enum
 
     Public Enum NullableBool

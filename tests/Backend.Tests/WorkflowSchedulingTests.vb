@@ -54,6 +54,72 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub ViewsRunningWorkflows()
+        Assert.Equal({"Register", "Analyse", "Release"}, Host.Json("Workflow/GetWorkflow?aWorkflowId=1")("Steps").ToObject(Of String()))
+        Assert.Contains("1", Ids(Host.Json("Workflow/GetWorkflows")))
+        Assert.Equal("Release batch 7", Host.Json("Workflow/GetWorkflowHeader?aWorkflowId=1")("Description").ToString())
+        ' The lazy workflow and its cards come without fields; the fields are read per card.
+        Assert.Empty(Host.Json("Workflow/GetWorkflowLazy/1")("InfoCards")(0)("InfoFields"))
+        Assert.Equal({"5"}, Ids(Host.Json("Workflow/GetWorkflowInfoCardsLazy/1")))
+        Assert.Equal("Batch 7", Host.Json("Workflow/GetWorkflowInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1")(0)("InfoFieldValue").ToString())
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Workflow/GetWorkflow?aWorkflowId=99").Status)
+    End Sub
+
+    <Fact>
+    Public Sub CreatesEditsAndCompletesWorkflows()
+        Dim lWorkflow = Host.Json("Workflow/CreateWorkflow", New With {.WorkflowTemplate = 1, .WorkflowTemplateVersion = 1})
+        Dim lId = lWorkflow("Id").Value(Of Decimal)
+        Assert.Equal("Sample release", lWorkflow("Description").ToString())
+        Dim lEdited = lWorkflow.DeepClone()
+        lEdited("Description") = "Release batch 9"
+        Assert.True(Host.Json("Workflow/Submit", {New With {.Entity = lEdited, .OriginalEntity = lWorkflow}})(0)("Entity")("TransactionId").Value(Of Decimal) > 0)
+        For lStep = 1 To 3
+            Assert.Equal("Success", Host.Json($"Workflow/CompleteStep/{lId}").ToString())
+        Next
+        Dim lDone = Host.Json($"Workflow/GetWorkflowHeader?aWorkflowId={lId}")
+        Assert.Equal("Release batch 9", lDone("Description").ToString())
+        Assert.True(lDone("Completed").Value(Of Boolean))
+        ' A completed workflow has no step left.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send($"Workflow/CompleteStep/{lId}").Status)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsesStatuses()
+        Assert.Equal("Approved", Host.Json("Status/GetStatus?id=3")("Description").ToString())
+        Assert.Equal({"2", "3"}, Ids(Host.Json("Status/GetStatuses?$filter=Id gt 1 and Id lt 4")))
+        ' Possible statuses are those that life cycles use.
+        Assert.Equal({"1", "2", "3"}, Ids(Host.Json("Status/GetPossibleStatuses")))
+        Assert.Equal({"1", "3"}, Ids(Host.Json("Status/GetPossibleStatusesByTaskType?aTaskType=Request")))
+        Assert.Equal({"3"}, Ids(Host.Json("Status/GetStatusesForApproval")))
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Status/GetStatus?id=99").Status)
+    End Sub
+
+    <Fact>
+    Public Sub MaintainsStatusDefinitions()
+        Dim lStatus = Host.Json("Status/GetEmpty")
+        lStatus("Description") = "On hold"
+        Dim lId = Host.Json("Status/Save", lStatus)("Id").Value(Of Decimal)
+        lStatus("Id") = lId
+        Dim lEdited = lStatus.DeepClone()
+        lEdited("Description") = "Paused"
+        Host.Json("Status/Submit", {New With {.Entity = lEdited, .OriginalEntity = lStatus}})
+        Assert.Equal("Paused", Host.Json($"Status/GetStatus?id={lId}")("Description").ToString())
+        Host.Json("Status/Delete", lEdited)
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send($"Status/GetStatus?id={lId}").Status)
+    End Sub
+
+    <Fact>
+    Public Sub ChangesTheStatusOfItemsAlongTheirLifeCycle()
+        Dim lItem = New With {.ObjectType = "Workflow", .Id = 2, .LifeCycleID = 1, .LifeCycleVersion = 1, .StatusFrom = 1}
+        ' Only a manual transition from the item's status may be taken.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Status/ChangeStatusOfEntities", New With {.Items = {lItem}, .StatusTo = 3}).Status)
+        Host.Json("Status/ChangeStatusOfEntities", New With {.Items = {lItem}, .StatusTo = 2, .Comment = "start"})
+        Assert.Equal(2, Host.Json("Workflow/GetWorkflowHeader?aWorkflowId=2")("Status").Value(Of Integer))
+        Host.Json("Status/ApproveRejectEntities", New With {.Items = {New With {lItem.ObjectType, lItem.Id, lItem.LifeCycleID, lItem.LifeCycleVersion, .StatusFrom = 2}}, .StatusTo = 3})
+        Assert.Equal(3, Host.Json("Workflow/GetWorkflowHeader?aWorkflowId=2")("Status").Value(Of Integer))
+    End Sub
+
+    <Fact>
     Public Sub ListsActiveWorkflowTemplates()
         Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplates/Get?filter[0].Field=Version&filter[0].Value=1&scannedElements=1&scannedElements=2&$top=10")("Value")))
     End Sub
