@@ -120,6 +120,29 @@ Public Class WorkflowSchedulingTests
     End Sub
 
     <Fact>
+    Public Sub OffersTheNextStatusTransitions()
+        Assert.Equal({"2", "3"}, Ids(Host.Json("StatusTransition/GetStatusTransitions?id=1&statusFrom=2")))
+        Dim lHelper = New With {.Items = {New With {.LifeCycleID = 1, .LifeCycleVersion = 1, .StatusFrom = 2}}}
+        Assert.Equal({"2"}, Ids(Host.Json("StatusTransition/GetAvailableManualStatusTransitions", lHelper)))
+        Assert.Equal({"3"}, Ids(Host.Json("StatusTransition/GetApproveRejectTransitions", lHelper)))
+        ' For several objects only the target statuses that all of them can reach are offered.
+        Dim lForm As New Net.Http.FormUrlEncodedContent({New KeyValuePair(Of String, String)("ids", "[1,2]"), New KeyValuePair(Of String, String)("statusesFrom", "[2,1]")})
+        Assert.Equal({"3"}, Ids(Host.Json("StatusTransition/GetStatusTransitionsForAll", lForm)))
+        Assert.Equal({"2", "3"}, Ids(Host.Json("StatusTransition/GetPossibleLifeCycleTransitions", {New With {.LifeCycleID = 1, .LifeCycleVersion = 1, .StatusFrom = 1}, New With {.LifeCycleID = 2, .LifeCycleVersion = 1, .StatusFrom = 1}})))
+    End Sub
+
+    <Fact>
+    Public Sub MaintainsLifeCycleStatusTransitions()
+        Assert.Equal({"AllResultsEntered", "NoOpenMethods"}, Host.Json("StatusTransition/GetAllStatusTransitionConditions").ToObject(Of String()))
+        Assert.Equal({"IsReviewer"}, Host.Json("StatusTransition/GetAuthorizationFunctions").ToObject(Of String()))
+        Dim lSaved = Host.Json("StatusTransition/Save", New With {.LifeCycle = 2, .LifeCycleVersion = 1, .StatusFrom = 3, .StatusTo = 1, .Manual = True})
+        Assert.Equal({"4", lSaved("Id").ToString()}, Ids(Host.Json("StatusTransition/GetLifeCycleTransitions?id=2")))
+        Assert.Contains(lSaved("Id").ToString(), Ids(Host.Json("StatusTransition/GetStatusTransitions")))
+        Host.Json("StatusTransition/Delete", lSaved)
+        Assert.Equal({"4"}, Ids(Host.Json("StatusTransition/GetLifeCycleTransitions?id=2")))
+    End Sub
+
+    <Fact>
     Public Sub ListsActiveWorkflowTemplates()
         Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplates/Get?filter[0].Field=Version&filter[0].Value=1&scannedElements=1&scannedElements=2&$top=10")("Value")))
     End Sub

@@ -160,7 +160,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
       Using lUow As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
 
-        Return lUow.Statuses.GetHeaders().Where(Function(i) possibleStatusIDs.FirstOrDefault(Function(j) j.Value = i.ID) <> Nothing).ToList()
+        Return lUow.Statuses.GetHeaders().Where(Function(i) possibleStatusIDs.FirstOrDefault(Function(j) j.Value = i.ID) IsNot Nothing).ToList()
       End Using
 
     End Function
