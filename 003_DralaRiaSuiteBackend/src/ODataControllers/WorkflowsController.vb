@@ -37,7 +37,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
         <ValidationResponseFilter()>
         Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of Microsoft.Web.Http.Data.ChangeSetEntry)) As HttpResponseMessage
             ' A missing body gets an empty entry array with status OK.
-            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry).ToArray)
+            If aChangeSet Is Nothing Then Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)().ToArray)
             Dim changeSet = aChangeSet.ToList
             Using factory = CreateUnitOfWork
                 Dim transactionId = factory.FactorySession.TransactionId
