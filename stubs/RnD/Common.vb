@@ -29,6 +29,8 @@ Namespace RnD.Common.Enums
         NotSpecified
         Execution
         Finalization
+        System
+        ProcessOnly
     End Enum
 
     Public Enum NullableBool
