@@ -24,4 +24,30 @@ Public Class UserAccessTests
         Dim lSaved = Host.Json("UserProfile/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)
         Assert.Equal("Auditor", Host.Json($"UserProfile/GetFull?id={lSaved("Entity")("Id")}&version=1")("Description").ToString())
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsUsers()
+        Dim lUsers = Host.Json("User/GetUsers")
+        Assert.Equal("Ann Smith", lUsers.Children().First(Function(u) u("Name").ToString() = "ASMITH")("ContactName").ToString())
+        Assert.Equal(Ids(lUsers), Ids(Host.Json("User/GetHeaders")))
+        Assert.Equal({"1"}, Ids(Host.Json("User/GetUserProfiles?aUserId=1")))
+        Assert.Equal({"1"}, Ids(Host.Json("User/GetUsersByUserProfile?aUserProfile=1&aUserProfileVersion=1")))
+        Assert.Contains("Lab manager", Host.Json("User/GetUserProfilesAndUsers")("UserProfiles").Select(Function(p) p("Description").ToString()))
+        Dim lEmpty = Host.Json("User/GetEmpty")
+        lEmpty("Name") = "BJONES"
+        lEmpty("UserProfiles") = JArray.Parse("[{""UserProfile"": 2, ""UserProfileVersion"": 1}]")
+        ' Submit answers 200 without a body.
+        Assert.Equal(HttpStatusCode.OK, Host.Send("User/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}}).Status)
+        Dim lId = Host.Json("User/GetUsersByUserProfile?aUserProfile=2&aUserProfileVersion=1").Single()("Id")
+        Assert.Equal("BJONES", Host.Json($"User/GetFull?Id={lId}")("Name").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LooksUpWindowsAccounts()
+        Assert.Equal({"LAB", "OFFICE"}, Host.Json("User/GetAllDomainsFromCurrentForest").Select(Function(d) d.ToString()))
+        ' Paging comes from the action's own skip and take.
+        Assert.Equal({"bjones"}, Host.Json("User/GetAllUsersFromDomain?domain=LAB&filter=b&skip=1&take=5").Select(Function(a) a("AccountName").ToString()))
+        Assert.Equal("Carl Diaz", Host.Json("User/GetActiveDirectoryUserDetails?aDomainName=office&aAccountName=cdiaz")("Name").ToString())
+        Assert.Equal({"labadmin"}, Host.Json("User/GetAllUsersFromLocalMachine").Select(Function(a) a("AccountName").ToString()))
+    End Sub
 End Class

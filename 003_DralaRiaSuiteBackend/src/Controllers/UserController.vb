@@ -4,6 +4,7 @@ Imports System.Web.Http
 Imports System.Net.Http
 Imports Newtonsoft.Json
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports System.Net
 Imports Microsoft.Web.Http.Data
 Imports System.Web.Http.OData
