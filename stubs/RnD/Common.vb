@@ -28,6 +28,7 @@ Namespace RnD.Common.Enums
         NotSpecified
         Execution
         Finalization
+        [System]
     End Enum
 
     Public Enum NullableBool

@@ -50,4 +50,37 @@ Public Class UserAccessTests
         Assert.Equal("Carl Diaz", Host.Json("User/GetActiveDirectoryUserDetails?aDomainName=office&aAccountName=cdiaz")("Name").ToString())
         Assert.Equal({"labadmin"}, Host.Json("User/GetAllUsersFromLocalMachine").Select(Function(a) a("AccountName").ToString()))
     End Sub
+
+    <Fact>
+    Public Sub BrowsesAndEditsWorkspaces()
+        Assert.Equal({"3", "6"}, Ids(Host.Json("Workspace/GetHeaders")))
+        Assert.Equal({"3", "6", "7"}, Ids(Host.Json("Workspace/GetAllHeaders")))
+        Assert.Equal({"6"}, Ids(Host.Json("Workspace/GetHeadersContentSearch?aDescription=quality")))
+        Assert.Equal("OTHER", Host.Json("Workspace/GetFull?id=6")("Users")(0).ToString())
+        Dim lEmpty = Host.Json("Workspace/GetEmpty")
+        lEmpty("Description") = "Pilot plant"
+        Dim lId = Host.Json("Workspace/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id")
+        Assert.Equal("Pilot plant", Host.Json($"Workspace/GetFull?id={lId}")("Description").ToString())
+        Host.Json($"Workspace/DeactivateWorkspace?aWorkspace={lId}")
+        Assert.DoesNotContain(lId.ToString(), Ids(Host.Json("Workspace/GetHeaders")))
+        Host.Json($"Workspace/ReactivateWorkspace?aWorkspace={lId}")
+        Assert.True(Host.Json($"Workspace/GetFull?id={lId}")("Active").Value(Of Boolean))
+    End Sub
+
+    <Fact>
+    Public Sub MovesObjectsBetweenWorkspaces()
+        ' Workspace 6 lists only another user; the inactive 7 is left out.
+        Dim lOpen = Ids(Host.Json("Workspace/GetWorkspacesDropdownData"))
+        Assert.Contains("3", lOpen)
+        Assert.DoesNotContain("6", lOpen)
+        Assert.DoesNotContain("7", lOpen)
+        ' Unknown objects are reported after the others are saved.
+        Assert.Equal(HttpStatusCode.InternalServerError, Host.Send("Workspace/AssignToWorkspace?aWorkspaceId=6", {"Sample:901", "Sample:999999"}).Status)
+        Assert.Equal("6", Host.Json("Sample/GetSample?id=901")("Workspace").ToString())
+        Host.Json("Workspace/RemoveFromWorkspace?aWorkspaceId=6", {"Sample:901"})
+        Assert.Equal(JTokenType.Null, Host.Json("Sample/GetSample?id=901")("Workspace").Type)
+        Host.Json("Workspace/AssignToWorkspace?aWorkspaceId=7", {"Sample:901"})
+        Host.Json("Workspace/TransferEntities?aWorkspace=7", New String() {})
+        Assert.Equal(JTokenType.Null, Host.Json("Sample/GetSample?id=901")("Workspace").Type)
+    End Sub
 End Class
