@@ -83,4 +83,17 @@ Public Class UserAccessTests
         Host.Json("Workspace/TransferEntities?aWorkspace=7", New String() {})
         Assert.Equal(JTokenType.Null, Host.Json("Sample/GetSample?id=901")("Workspace").Type)
     End Sub
+
+    <Fact>
+    Public Sub ShowsAccessRightsOfObjects()
+        Dim lRights = Function(aPath As String) Host.Json("AccessRight/" & aPath).Select(Function(r) r("UserProfile").ToString() & r("AccessRight").ToString()).ToArray()
+        Assert.Equal({"1W", "2R"}, lRights("GetSampleAccessRights?aSampleId=1"))
+        Assert.Equal({"1R"}, lRights("GetParameterAccessRights?aSampleId=1&aParameterGroup=2&aParameterGroupNode=1&aParameter=3&aParameterNode=1"))
+        Assert.Empty(lRights("GetMethodAccessRights?aSampleId=1&aParameterGroup=2&aParameterGroupNode=1&aParameter=3&aParameterNode=1&aMethod=4&aMethodNode=1"))
+        Assert.Equal({"2W"}, lRights("GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=SC"))
+        Assert.Equal({"1W"}, lRights("GetSpecificationAccessRights?aId=40&aVersion=2"))
+        Assert.Equal({"1R"}, lRights("GetParameterProfileAccessRights?aParameterProfileId=7&aVersion=1&aContext=2&aContextKey1=A&aContextKey2=&aContextKey3=&aContextKey4=&aContextKey5="))
+        ' An info card parent type other than SC, RQ, WS, PL or WF gives a null body.
+        Assert.Equal(JTokenType.Null, Host.Json("AccessRight/GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=XX").Type)
+    End Sub
 End Class
