@@ -96,4 +96,52 @@ Public Class UserAccessTests
         ' An info card parent type other than SC, RQ, WS, PL or WF gives a null body.
         Assert.Equal(JTokenType.Null, Host.Json("AccessRight/GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=XX").Type)
     End Sub
+
+    <Fact>
+    Public Sub OpensAndCustomisesOwnLaunchpad()
+        Host.Json("Launchpad/SetLaunchpadPref?id=0", "")
+        Assert.Equal(1, Host.Json("Launchpad/GetLaunchpadAssigned").Value(Of Decimal))
+        Assert.Equal({"11", "12"}, Ids(Host.Json("Launchpad/GetLaunchpad")("Widgets")))
+        Assert.Equal({"11"}, Ids(Host.Json("Launchpad/GetSidePanelWidgets?id=1")))
+        Assert.Equal("MySamples", Host.Json("Launchpad/GetShortcutsAdditionalProperties?ids=11&ids=12")("12")("Task").ToString())
+        Host.Json("Launchpad/SetActiveLaunchpad?id=2", "")
+        Assert.Equal("Quality", Host.Json("Launchpad/GetLaunchpad")("Description").ToString())
+        Host.Json("Launchpad/SaveTaskShortcutWidget", New With {.Launchpad = 2, .Title = "My requests", .Task = "MyRequests", .TaskType = "Request"})
+        Dim lWidget = Host.Json("Launchpad/GetLaunchpadById?id=2")("Widgets").Single()
+        Host.Json("Launchpad/DeleteWidget", lWidget)
+        Dim lQuality = Host.Json("Launchpad/GetLaunchpadById?id=2")
+        Assert.Empty(lQuality("Widgets"))
+        lQuality("Description") = "Quality control"
+        Host.Json("Launchpad/Submit", {New With {.Entity = lQuality, .OriginalEntity = lQuality}})
+        Assert.Equal("Quality control", Host.Json("Launchpad/GetLaunchpadById?id=2")("Description").ToString())
+        ' The personal launchpad opens once the preference asks for it.
+        Host.Json("Launchpad/CreateCustomLaunchpad", New With {.Description = "Mine", .Widgets = {New With {.Title = "Notes", .SidePanel = True}}})
+        Dim lPersonal = Host.Json("Launchpad/GetLaunchpadPersonal").Value(Of Decimal)
+        Assert.Equal({"Notes"}, Host.Json($"Launchpad/GetSidePanelWidgets?id={lPersonal}").Select(Function(w) w("Title").ToString()))
+        Assert.Equal("Quality control", Host.Json("Launchpad/GetLaunchpad")("Description").ToString())
+        Host.Json("Launchpad/SetLaunchpadPref?id=1", "")
+        Assert.Equal(1, Host.Json("Launchpad/GetLaunchpadPref").Value(Of Integer))
+        Assert.Equal("Mine", Host.Json("Launchpad/GetLaunchpad")("Description").ToString())
+        Host.Json("Launchpad/DiscardCustomLaunchpad", "")
+        Assert.Equal(0, Host.Json("Launchpad/GetLaunchpadPersonal").Value(Of Decimal))
+        Host.Json("Launchpad/SetLaunchpadPref?id=0", "")
+    End Sub
+
+    <Fact>
+    Public Sub ManagesGlobalLaunchpads()
+        Dim lId = Host.Json("Launchpad/CreateGlobalLaunchpad", New With {.Description = "Pilot plant"})("Id").Value(Of Decimal)
+        Assert.Contains(lId.ToString(), Ids(Host.Json("Launchpad/GetGlobalLaunchpads")))
+        Host.Json($"Launchpad/SetAssignedUsLp?id={lId}", New With {.Assigned = {1, 2}})
+        Assert.Equal(lId, Host.Json("Launchpad/GetLaunchpadAssigned").Value(Of Decimal))
+        Host.Json("Launchpad/SetLaunchpadUsPref?id=1", {2})
+        Assert.Equal(1, Host.Json("Launchpad/GetLaunchpadPref").Value(Of Integer))
+        Host.Json("Launchpad/SetLaunchpadUsPref?id=0", {2})
+        ' Discarding a launchpad unassigns it.
+        Host.Json($"Launchpad/DiscardGlobalLaunchpad?id={lId}", "")
+        Assert.DoesNotContain(lId.ToString(), Ids(Host.Json("Launchpad/GetGlobalLaunchpads")))
+        Assert.Equal(0, Host.Json("Launchpad/GetLaunchpadAssigned").Value(Of Decimal))
+        Host.Json("Launchpad/SetAssignedUsLp?id=1", New With {.Assigned = {2}})
+        ' System launchpads (ids from 1000000) cannot be discarded.
+        Assert.Equal(HttpStatusCode.Forbidden, Host.Send("Launchpad/DiscardGlobalLaunchpad?id=1000000", "").Status)
+    End Sub
 End Class
