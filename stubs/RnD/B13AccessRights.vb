@@ -167,7 +167,6 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
             mKind = aKind
         End Sub
-        ''' The rights on the object with these key values, in the order its key lists them.
         Public Overloads Function GetHeaders(ParamArray aKey As Object()) As IEnumerable(Of AccessRightDTO)
             Dim lKey = String.Join(",", aKey.Select(AddressOf DataStore.KeyText))
             Return All().Where(Function(r) r.Kind = mKind AndAlso r.ObjectKey = lKey).OrderBy(Function(r) r.UserProfile)

@@ -1,4 +1,4 @@
-' Stand-in for the LIMS business layer's launchpads: global and personal launchpads, their widgets and task shortcuts, and each user's launchpad choice.
+' Stand-in for the LIMS business layer's launchpads (on the class the factory's Launchpad property gives, see B4Requests.vb): global and personal launchpads, widgets, task shortcuts, each user's choice (Preference 1 opens the personal launchpad, else the active or the assigned one).
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.BusinessLayer.Interfaces.Model.Launchpad
 Imports RnD.Common.Exceptions
@@ -8,7 +8,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model.Launchpad
         Public Property Id As Decimal?
         Public Property Description As String
         Public Property IsGlobal As Boolean
-        Public Property Owner As String
         Public Property Widgets As List(Of WidgetDTO)
     End Class
 
@@ -35,7 +34,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model.Launchpad
         Public Property Unassigned As New List(Of Decimal)
     End Class
 
-    ' One user's launchpad choice: Preference 1 opens the personal launchpad, any other the active or else the assigned one.
     Public Class LaunchpadUserDTO
         Public Property Id As Decimal?
         Public Property Preference As Integer
@@ -46,7 +44,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model.Launchpad
 End Namespace
 
 Namespace RnD.BusinessLayer
-    ' The factory's Launchpad property (declared in B4Requests.vb) gives this class.
     Partial Public Class RequestClassFollowers
         Private ReadOnly Property Launchpads As Table(Of LaunchpadDTO)
             Get
@@ -62,7 +59,6 @@ Namespace RnD.BusinessLayer
         Private Function UserChoice(aUserId As Decimal) As LaunchpadUserDTO
             Return If(Uow.Table(Of LaunchpadUserDTO)().Find(aUserId), New LaunchpadUserDTO With {.Id = aUserId})
         End Function
-        ' The signed-in user's choice; the user is the one named as the database user.
         Private Function MyChoice() As LaunchpadUserDTO
             Dim lUser = Uow.Table(Of UserFullDTO)().All().FirstOrDefault(Function(u) String.Equals(u.Name, Uow.User.DatabaseUser, StringComparison.OrdinalIgnoreCase))
             If lUser Is Nothing Then Throw New BusinessException($"{Uow.User.DatabaseUser} is not a user.")
@@ -102,7 +98,6 @@ Namespace RnD.BusinessLayer
             Return Widgets.All().Where(Function(w) If(aIds, {}).Contains(CDec(w.Id)) AndAlso w.Task IsNot Nothing).ToDictionary(Function(w) CDec(w.Id), Function(w) New ShortcutPropertiesDTO With {.Launchpad = w.Launchpad, .Task = w.Task, .TaskType = w.TaskType})
         End Function
 
-        ' Stores the launchpad without its widgets and its widgets on their own.
         Private Sub Store(aLaunchpad As LaunchpadDTO)
             Dim lLaunchpad = Launchpads.Save(Samples.Copy(Of LaunchpadDTO)(aLaunchpad))
             aLaunchpad.Id = lLaunchpad.Id
@@ -141,7 +136,6 @@ Namespace RnD.BusinessLayer
             If lChoice.Personal IsNot Nothing Then Discard(lChoice.Personal)
             aLaunchpad.Id = Nothing
             aLaunchpad.IsGlobal = False
-            aLaunchpad.Owner = Uow.User.DatabaseUser
             Store(aLaunchpad)
             lChoice.Personal = aLaunchpad.Id
             SaveChoice(lChoice)

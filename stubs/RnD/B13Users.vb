@@ -1,4 +1,4 @@
-' Stand-in for the LIMS business layer's users, user profiles and the Windows accounts users are created from.
+' Stand-in for the LIMS business layer's users, user profiles and the Windows accounts users are created from (a WindowsAccountDTO row without Domain is a local machine account).
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Interfaces
 Imports System.Web.Http.OData.Query
@@ -8,7 +8,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Id As Decimal?
         Public Property Version As Decimal?
         Public Property Description As String
-        Public Property Active As Boolean
     End Class
 
     Public Class UserProfileFullDTO : Inherits UserProfileHeaderDTO
@@ -36,7 +35,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Users As List(Of UserHeaderDTO)
     End Class
 
-    ' A Windows account of a domain, or of the local machine when Domain is empty.
     Public Class WindowsAccountDTO : Inherits ContactFullDTO
         Public Property Domain As String
         Public Property AccountName As String
@@ -70,7 +68,7 @@ Namespace RnD.BusinessLayer
             Return All().Where(Function(p) String.IsNullOrEmpty(aFilter) OrElse If(p.Description, "").IndexOf(aFilter, StringComparison.OrdinalIgnoreCase) >= 0).OrderBy(Function(p) p.Description).Skip(aSkip).Take(aTake)
         End Function
         Public Function CreateUserProfile() As UserProfileFullDTO
-            Return New UserProfileFullDTO With {.Version = 1D, .Active = True}
+            Return New UserProfileFullDTO With {.Version = 1D}
         End Function
         Public Sub SubmitUserProfile(aUserProfile As UserProfileFullDTO, aOriginal As UserProfileFullDTO)
             Save(aUserProfile)

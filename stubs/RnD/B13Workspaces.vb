@@ -1,4 +1,4 @@
-' Stand-in for the LIMS business layer's workspaces and the objects (samples, requests, specifications, materials...) assigned to them.
+' Stand-in for the LIMS business layer's workspaces and the objects assigned to them, each named "Kind:Id" (e.g. "Sample:12") after a stand-in DTO KindFullDTO or KindDTO with a Workspace property.
 Imports System.Reflection
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Exceptions
@@ -45,7 +45,6 @@ Namespace RnD.BusinessLayer
         End Property
     End Class
 
-    ''' An object is named "Kind:Id" (e.g. "Sample:12"); its kind is the stand-in DTO KindFullDTO or KindDTO with a Workspace property.
     Public Class WorkspaceService
         Inherits Table(Of WorkspaceFullDTO)
         Public Sub New(aUow As ObjectFactory)
@@ -82,7 +81,6 @@ Namespace RnD.BusinessLayer
         Public Sub ReactivateWorkspace(aId As Decimal)
             SetActive(aId, True)
         End Sub
-        ''' Active workspaces open to the signed-in user (those listing no users are open to all).
         Public Function GetAvailableWorkspaceDropdownElements() As List(Of WorkspaceDropdownObjectDTO)
             Return All().Where(Function(w) w.Active AndAlso (w.Users.Count = 0 OrElse w.Users.Contains(Uow.User.DatabaseUser, StringComparer.OrdinalIgnoreCase))).
                 Select(Function(w) New WorkspaceDropdownObjectDTO With {.Id = w.Id, .Description = w.Description}).ToList()
@@ -92,7 +90,6 @@ Namespace RnD.BusinessLayer
             Return {aKind & "FullDTO", aKind & "DTO"}.Select(Function(n) GetType(WorkspaceService).Assembly.GetTypes().FirstOrDefault(Function(t) t.Name.Equals(n, StringComparison.OrdinalIgnoreCase))).
                 FirstOrDefault(Function(t) t IsNot Nothing AndAlso t.GetProperty("Workspace")?.PropertyType Is GetType(Decimal?))
         End Function
-        ' Every stored row (each version) of every kind with a Workspace property.
         Private Function Rows(aType As Type) As IEnumerable(Of Object)
             Dim lTable = GetType(ObjectFactory).GetMethod("Table").MakeGenericMethod(aType).Invoke(Uow, Nothing)
             Return CType(lTable.GetType().GetMethod("All").Invoke(lTable, Nothing), IEnumerable).Cast(Of Object)()
@@ -127,7 +124,6 @@ Namespace RnD.BusinessLayer
             Dim lType = If(lParts.Length = 2, KindType(lParts(0)), Nothing)
             Return lType IsNot Nothing AndAlso Rows(lType).Any(Function(r) DataStore.KeyText(DataStore.KeyOf(r)(0)) = lParts(1).Trim() AndAlso Equals(lType.GetProperty("Workspace").GetValue(r), CType(aWorkspaceId, Decimal?)))
         End Function
-        ''' Releases every object of the workspace, of every kind, to no workspace.
         Public Sub TransferEntities(aWorkspaceId As Decimal)
             For Each lType In GetType(WorkspaceService).Assembly.GetTypes().Where(Function(t) t.Name.EndsWith("DTO") AndAlso Not t.IsAbstract AndAlso t.GetProperty("Workspace")?.PropertyType Is GetType(Decimal?))
                 For Each lRow In Rows(lType).Where(Function(r) r.GetType() Is lType AndAlso Equals(lType.GetProperty("Workspace").GetValue(r), CType(aWorkspaceId, Decimal?)))
