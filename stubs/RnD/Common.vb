@@ -29,7 +29,7 @@ Namespace RnD.Common.Enums
         NotSpecified
         Execution
         Finalization
-        System
+        [System]
         ProcessOnly
     End Enum
 
