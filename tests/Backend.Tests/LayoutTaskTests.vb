@@ -50,4 +50,58 @@ Public Class LayoutTaskTests
         Assert.Equal({"Id", "Description"}, Host.Json("MultiColumn/GetFilteredMultiColumnMetadata", New With {.columnType = "ContextDTO", .columnID = "Id, Description"})("Columns").Select(Function(c) c.ToString()))
         Assert.Equal(2, Host.Json("MultiColumn/GetFilteredMultiColumnExistingMetadata", New With {.columnType = "ContextDTO", .columnID = "Id"})("Total").Value(Of Integer))
     End Sub
+
+    Private Shared Function Change(aEntity As Object, aOriginal As Object) As Object
+        Return {New With {.Id = 0, .Operation = 2, .Entity = aEntity, .OriginalEntity = aOriginal}}
+    End Function
+
+    <Fact>
+    Public Sub BrowsesAndEditsLayouts()
+        Dim lEmpty = Host.Json("LayoutDefinition/GetEmpty")
+        Assert.Equal(1D, lEmpty("Version").Value(Of Decimal))
+        Assert.Contains("Request overview", Texts("LayoutDefinition/GetHeaders", "ShortDescription"))
+        Assert.Equal({"Id"}, Host.Json("LayoutDefinition/GetFull/1404?version=1")("Details").Select(Function(d) d("Field").ToString()))
+        Assert.Equal(2D, Host.Json("LayoutDefinition/CreateNewVersion/1404?version=1")("Version").Value(Of Decimal))
+        Dim lEditable = Host.Json("LayoutDefinition/GetEditableVersion/1404")
+        Assert.Equal(2D, lEditable("Version").Value(Of Decimal))
+        lEditable("ShortDescription") = "Request list"
+        Assert.Equal("Request list", Host.Json("LayoutDefinition/Submit", Change(lEditable, lEditable))(0)("Entity")("ShortDescription").ToString())
+        Assert.Equal("Request list", Host.Json("LayoutType/GetFull/1404?version=2")("ShortDescription").ToString())
+        lEditable("ShortDescription") = ""
+        Dim lRefused = Host.Send("LayoutDefinition/Submit", Change(lEditable, lEditable))
+        Assert.Equal(HttpStatusCode.BadRequest, lRefused.Status)
+        Assert.Contains("short description", lRefused.Body)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsLayoutTypeMetadata()
+        Assert.Contains("BomItem", Texts("LayoutDefinition/GetLayoutTypes", "Description"))
+        Assert.Equal({"Sample", "Method", "SpecSet"}, Host.Json("LayoutDefinition/GetLayoutTypeConfiguration?type=Sample")("ColumnKinds").Select(Function(k) k.ToString()))
+        Assert.Equal(120D, Host.Json("LayoutDefinition/GetBomHeaderLayoutWidth?aLayoutTypeId=1403&aLayoutTypeVersion=1").Value(Of Decimal))
+        Assert.Equal({"Description"}, Texts("LayoutDefinition/GetSamplePropertiesForLayoutType?type=Sample", "Name"))
+        Assert.Empty(Host.Json("LayoutDefinition/GetButtonsForLayoutType?type=Sample"))
+        Assert.Equal({"Lab"}, Texts("LayoutDefinition/GetSpecSetsForLayoutType?layoutType=Sample&specSetType=Specification", "Name"))
+        Assert.Equal({"Colour"}, Texts("LayoutDefinition/GetInfoFieldsForLayoutType?type=Sample", "Description"))
+        Assert.Equal({"Compact", "Wide"}, Host.Json("LayoutDefinition/GetLayoutPreferenceConfiguration?type=Task")("Preferences").Select(Function(p) p.ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub LoadsTheColumnLayoutOfAScreenOrTask()
+        Assert.Equal({"Id", "Description"}, Texts("LayoutType/GetLayoutType?ID=Sample%20overview&type=Sample", "Field"))
+        Assert.Equal({"Context", "Colour"}, Texts("LayoutType/GetLayoutDetails/1401?version=2", "Field"))
+        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=SampleTask&shortDescription=Samples%20by%20context&preference=Compact", "Field"))
+        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=SampleTask&taskId=1400&preference=", "Field"))
+        Assert.Contains("There is no active Task layout Nothing", Host.Send("LayoutType/GetLayoutForTaskType?type=SampleTask&shortDescription=Nothing&preference=").Body)
+    End Sub
+
+    <Fact>
+    Public Sub ListsAndPicksLayouts()
+        Assert.Equal({"1401"}, Texts("LayoutType/GetLayoutsByType?aLayoutType=Task&aActive=false", "Id"))
+        Assert.Equal({"Plate wells"}, Texts("LayoutType/GetPlateTypeLayoutsByPref?aPref=96", "ShortDescription"))
+        Assert.Equal({"1401", "1401"}, Texts("LayoutType/GetLayouts?filter=context&layoutTypes=Task&layoutTypes=Sample&$top=5", "Id"))
+        Assert.Equal({"Sample overview"}, Texts("LayoutType/GetActiveLayouts?filter=&layoutTypes=Sample&layoutTypes=Task&$top=1", "ShortDescription"))
+        Assert.Contains("Plate wells", Texts("LayoutType/GetHeaders", "ShortDescription"))
+        Assert.Equal("Sample overview", Host.Json("LayoutType/GetFull/1400?version=1")("ShortDescription").ToString())
+        Assert.Equal({"Bom item columns"}, Texts("LayoutType/GetLayoutsOfBomHeaderItems?aBomHeader=" & Uri.EscapeDataString("{""Specification"":1400,""SpecificationVersion"":1}"), "ShortDescription"))
+    End Sub
 End Class

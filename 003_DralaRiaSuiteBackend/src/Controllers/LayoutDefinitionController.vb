@@ -6,6 +6,7 @@ Imports System.Web.Http.Controllers
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports Newtonsoft.Json
 Imports RnD.Common.Serialization
+Imports JsonSerializerSettings = RnD.Common.Serialization.JsonSerializerSettings
 Imports RnD.Common.Enums
 Imports RnD.Common.Exceptions
 Imports RnD.BusinessLayer.Interfaces.Factory
