@@ -67,7 +67,7 @@ Namespace RnD.BusinessLayer
     End Class
 
     ' Value lists of existing task keys: the key (task, version, sequence) names the column type and columns.
-    Public Class TaskKeyService
+    Partial Public Class TaskKeyService
         Private ReadOnly Uow As ObjectFactory
         Public Sub New(aUow As ObjectFactory)
             Uow = aUow

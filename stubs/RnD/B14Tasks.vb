@@ -69,7 +69,7 @@ Namespace RnD.BusinessLayer
         End Property
     End Class
 
-    Public Class TaskDefinitionService
+    Partial Public Class TaskDefinitionService
         Inherits Table(Of TaskDefinitionFullDTO)
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)

@@ -89,9 +89,9 @@ Public Class LayoutTaskTests
     Public Sub LoadsTheColumnLayoutOfAScreenOrTask()
         Assert.Equal({"Id", "Description"}, Texts("LayoutType/GetLayoutType?ID=Sample%20overview&type=Sample", "Field"))
         Assert.Equal({"Context", "Colour"}, Texts("LayoutType/GetLayoutDetails/1401?version=2", "Field"))
-        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=SampleTask&shortDescription=Samples%20by%20context&preference=Compact", "Field"))
-        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=SampleTask&taskId=1400&preference=", "Field"))
-        Assert.Contains("There is no active Task layout Nothing", Host.Send("LayoutType/GetLayoutForTaskType?type=SampleTask&shortDescription=Nothing&preference=").Body)
+        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=Sample&shortDescription=Samples%20by%20context&preference=Compact", "Field"))
+        Assert.Equal({"Context"}, Texts("LayoutType/GetLayoutForTaskType?type=Sample&taskId=1400&preference=", "Field"))
+        Assert.Contains("There is no active Task layout Nothing", Host.Send("LayoutType/GetLayoutForTaskType?type=Sample&shortDescription=Nothing&preference=").Body)
     End Sub
 
     <Fact>
@@ -103,5 +103,60 @@ Public Class LayoutTaskTests
         Assert.Contains("Plate wells", Texts("LayoutType/GetHeaders", "ShortDescription"))
         Assert.Equal("Sample overview", Host.Json("LayoutType/GetFull/1400?version=1")("ShortDescription").ToString())
         Assert.Equal({"Bom item columns"}, Texts("LayoutType/GetLayoutsOfBomHeaderItems?aBomHeader=" & Uri.EscapeDataString("{""Specification"":1400,""SpecificationVersion"":1}"), "ShortDescription"))
+    End Sub
+
+    <Fact>
+    Public Sub OpensATask()
+        Assert.Equal({"Samples by context"}, Texts("TaskDefinition/GetTaskIdsOfType/Sample", "ShortDescription"))
+        Assert.Contains("No access right on Plate tasks", Host.Send("TaskDefinition/GetTaskIdsOfType/Plate").Body)
+        Assert.Equal("Context", Host.Json("TaskDefinition/GetTaskDefinition/1400?type=Sample")("TaskKeys")(0)("Description").ToString())
+        Assert.Equal("Description", Host.Json("TaskDefinition/GetTaskKeyConfiguration?type=Sample&sqlvalue=")("Columns")(0)("ColumnId").ToString())
+        Assert.Contains("Get task preference configuration failed.", Host.Send("TaskDefinition/GetTaskPreferenceConfiguration?type=Plate").Body)
+        Assert.Equal(JTokenType.Null, Host.Json("TaskDefinition/GetUserTaskPreferenceConfiguration?type=Request&taskId=1402&preferenceName=Columns")("Value").Type)
+    End Sub
+
+    <Fact>
+    Public Sub FillsValueListsAndDefaultsOfTaskKeys()
+        Dim lKey = Host.Json("TaskDefinition/GetValuesForKey/Sample?taskID=1400&taskVersion=1&columnType=ContextDTO&columnID=Description&Sequence=1&valueListType=Distinct&SkipElements=0&TakeElements=1")
+        Assert.Equal(2, lKey("Total").Value(Of Integer))
+        Assert.Single(lKey("Values"))
+        Assert.Equal({"Request"}, Host.Json("TaskDefinition/GetValuesForColumn?columnType=ContextDTO&columnID=Description&filter=req&$top=5")("Values").Select(Function(v) v.ToString()))
+        Assert.Equal(2, Host.Json("TaskDefinition/GetAllValuesForColumn?columnType=ContextDTO&columnID=Description")("Values").Count())
+        Assert.Equal({"Sample"}, Host.Json("TaskDefinition/GetValuesForSqlQuery?sqlQuery=" & Uri.EscapeDataString("SELECT Description FROM ContextDTO") & "&filter=sam&$top=5")("Values").Select(Function(v) v.ToString()))
+        Assert.Equal(Date.Today.ToString("yyyy-MM-dd"), Host.Json("TaskDefinition/ExecuteDefaultValueFunction?aFunctionName=Today").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ConfiguresTaskDefinitions()
+        Assert.Equal({"Nightly requests"}, Texts("TaskDefinition/GetHeaders?$filter=TaskType eq 'Request'", "ShortDescription"))
+        Assert.Equal({"1402"}, Texts("TaskDefinition/GetSchedulerEventTaskHeaders", "Id"))
+        Assert.Equal({"Sample", "Request"}, Texts("TaskDefinition/GetTaskTypes", "TaskType"))
+        Assert.Equal(1D, Host.Json("TaskDefinition/GetEmpty")("Version").Value(Of Decimal))
+        Assert.Equal("Nightly requests", Host.Json("TaskDefinition/GetTaskDefinition/1402?version=1")("ShortDescription").ToString())
+        Assert.Equal(2D, Host.Json("TaskDefinition/CreateNewVersion/1402?version=1")("Version").Value(Of Decimal))
+        Dim lEditable = Host.Json("TaskDefinition/GetEditableVersion/1402")
+        lEditable("TaskKeys") = New JArray(Host.Json("TaskDefinition/GetEmptyTaskKey"))
+        lEditable("TaskKeys")(0)("ColumnId") = "Description"
+        Dim lSaved = Host.Json("TaskDefinition/Submit", Change(lEditable, lEditable))(0)("Entity")
+        Assert.Equal(JTokenType.Null, lSaved("TaskKeys")(0)("ColumnId").Type)
+        lEditable("ShortDescription") = ""
+        Assert.Equal(HttpStatusCode.BadRequest, Host.Send("TaskDefinition/Submit", Change(lEditable, lEditable)).Status)
+        Assert.Contains("Today", Texts("TaskDefinition/GetDefaultValueFunctions", "Name"))
+        Assert.Contains("Shelf life", Texts("TaskDefinition/GetAttributeHeadersForTaskKeys", "ShortDescription"))
+        Assert.Equal(HttpStatusCode.OK, Host.Send("TaskDefinition/GetInfoFieldHeadersForTaskKeys").Status)
+        Assert.Equal(HttpStatusCode.OK, Host.Send("TaskDefinition/GetLocationTypesForTaskKeys").Status)
+    End Sub
+
+    <Fact>
+    Public Sub KeepsPersonalTasksAndTaskPreferences()
+        Host.Json("TaskDefinition/SaveUserTaskPreference", New With {.TaskType = "Sample", .TaskId = 1400, .PreferenceName = "Columns", .Value = "Context"})
+        Assert.Equal("Context", Host.Json("TaskDefinition/GetUserTaskPreferenceConfiguration?type=Sample&taskId=1400&preferenceName=Columns")("Value").ToString())
+        Assert.Equal({"Columns"}, Host.Json("TaskDefinition/GetTaskPreferenceConfiguration?type=Sample")("Preferences").Select(Function(p) p.ToString()))
+        Dim lId = Host.Json("TaskDefinition/SaveAsPersonalTask", New With {.ShortDescription = "My samples", .TaskType = "Sample", .TaskKeys = {Host.Json("TaskDefinition/GetEmptyTaskKeyForPersonalTask")}}).Value(Of Decimal)
+        Assert.True(Host.Json("TaskDefinition/TaskHasShortcuts?aTaskId=1400").Value(Of Boolean))
+        Assert.False(Host.Json("TaskDefinition/TaskHasShortcuts?aTaskId=" & lId).Value(Of Boolean))
+        Assert.Contains("Today", Texts("TaskDefinition/GetDefaultValueFunctionsForPersonalTask", "Name"))
+        Assert.Equal(HttpStatusCode.OK, Host.Send("TaskDefinition/DeletePersonalTask?aTaskId=" & lId, New With {.Id = lId}).Status)
+        Assert.Contains("is not a personal task", Host.Send("TaskDefinition/DeletePersonalTask?aTaskId=1400", New With {.Id = 1400}).Body)
     End Sub
 End Class
