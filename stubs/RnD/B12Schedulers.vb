@@ -19,7 +19,7 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Description As String
     End Class
 
-    Public Class TaskKeyDTO : Inherits BaseDTO
+    Partial Public Class TaskKeyDTO : Inherits BaseDTO
         Public Property TaskType As String
         Public Property Task As Decimal?
     End Class
