@@ -16,6 +16,7 @@ Namespace RnD.Common.Enums
         ParameterGroup
         Parameter
         Method
+        Specification
     End Enum
 End Namespace
 
