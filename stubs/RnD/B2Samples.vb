@@ -17,6 +17,7 @@ Namespace RnD.Common.Enums
         Parameter
         Method
         Specification
+        Plate
     End Enum
 End Namespace
 

@@ -50,9 +50,17 @@ Namespace RnD.Common.Enums
         End Enum
         Public Enum FEATURE
             None
+            Request
+            Sample
+            Plate
+            Specification
         End Enum
         Public Enum TOPIC
             None
+            Request
+            Sample
+            Plate
+            Specification
         End Enum
     End Class
 End Namespace

@@ -2,7 +2,7 @@ Imports System.Net
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
-' B16: attribute definitions, stored versions, custom action-bar buttons through the running app.
+' B16: attribute definitions, object hierarchies, stored versions, custom action-bar buttons through the running app.
 <Collection("Backend")>
 Public Class AttributeHierarchyCountTests
     Private ReadOnly Host As BackendHost
@@ -15,6 +15,24 @@ Public Class AttributeHierarchyCountTests
         Dim lPage = Host.Json("Attributes/Get?filter[0].Field=ShortDescription&filter[0].Value=Colour&$top=1&$includeCount=true")
         Assert.Equal(2, lPage("Count").Value(Of Integer))
         Assert.Equal({"1601:1"}, lPage("Value").Select(Function(a) $"{a("Id")}:{a("Version")}"))
+    End Sub
+
+    Private Function Nodes(aAction As String, aId As Integer, aVersion As Integer, aType As String) As List(Of String)
+        Return Host.Json($"Hierarchy/{aAction}?aObjectId={aId}&aObjectVersion={aVersion}&aObjectType={aType}").Select(Function(n) $"{n("TypeName")}:{n("Id")}").ToList()
+    End Function
+
+    <Fact>
+    Public Sub NavigatesChildrenAndParentsOfAnObject()
+        Dim lChildren = Nodes("GetChildObjects", 100, 0, "Request")
+        Assert.Subset(lChildren.ToHashSet(), New HashSet(Of String) From {"RequestFullDTO:101", "SampleFullDTO:1", "SampleFullDTO:2", "AssignedSpecificationDTO:90", "PlateFullDTO:1"})
+        Assert.Contains(lChildren, Function(n) n.StartsWith("InfoCardFullDTO:"))
+        Assert.Equal({"RequestHeaderDTO:100"}, Nodes("GetParentObjects", 101, 0, "Request"))
+        Assert.Equal({"RequestHeaderDTO:100", "SampleHeaderDTO:1"}, Nodes("GetParentObjects", 2, 0, "Sample"))
+        Assert.Contains("SampleHeaderDTO:2", Nodes("GetChildObjects", 1, 0, "Sample"))
+        Assert.Equal({"RequestHeaderDTO:100"}, Nodes("GetParentObjects", 90, 1, "Specification"))
+        Assert.Equal(2, Nodes("GetChildObjects", 500, 1, "Specification").Count)
+        ' Without the functional access right of the object's kind the hierarchy stays empty.
+        Assert.Empty(Nodes("GetParentObjects", 1, 0, "Plate"))
     End Sub
 
     <Fact>

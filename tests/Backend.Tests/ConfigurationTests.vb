@@ -36,7 +36,7 @@ Public Class ConfigurationTests
     Public Sub IdentifiesTheUserAndTheirAccessRights()
         Assert.Equal("lims", Host.Json("Configuration/GetCurrentUser").ToString())
         Assert.Equal("Lab Manager", Host.Json("Configuration/GetCurrentUsername").ToString())
-        Assert.Equal(2, Host.Json("Configuration/GetUserFars").Count())
+        Assert.Equal(6, Host.Json("Configuration/GetUserFars").Count())
         Dim lFar = Host.Json("Configuration/GetUserFAR?application=InterLimsClient&feature=Sample")
         Assert.True(lFar("Create").Value(Of Boolean))
         Assert.False(lFar("Delete").Value(Of Boolean))
