@@ -54,6 +54,7 @@ Namespace RnD.Common.Enums
             Sample
             Plate
             Specification
+            GlossarySynchronization
         End Enum
         Public Enum TOPIC
             None
@@ -61,6 +62,7 @@ Namespace RnD.Common.Enums
             Sample
             Plate
             Specification
+            GlossarySynchronization
         End Enum
     End Class
 End Namespace

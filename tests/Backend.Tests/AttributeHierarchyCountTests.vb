@@ -2,7 +2,7 @@ Imports System.Net
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
-' B16: attribute definitions, object hierarchies, stored versions, custom action-bar buttons through the running app.
+' B16: attribute definitions, object hierarchies, glossary synchronisation, stored versions, custom action-bar buttons through the running app.
 <Collection("Backend")>
 Public Class AttributeHierarchyCountTests
     Private ReadOnly Host As BackendHost
@@ -33,6 +33,25 @@ Public Class AttributeHierarchyCountTests
         Assert.Equal(2, Nodes("GetChildObjects", 500, 1, "Specification").Count)
         ' Without the functional access right of the object's kind the hierarchy stays empty.
         Assert.Empty(Nodes("GetParentObjects", 1, 0, "Plate"))
+    End Sub
+
+    <Fact>
+    Public Sub SynchronisesGlossaryObjectsToATargetDatabase()
+        Assert.Equal({"GSM"}, Host.Json("GlossarySync/GetTargetDatabases").Select(Function(d) d.ToString()))
+        Assert.Equal({True, False}, {Host.Json("GlossarySync/CheckLicense?aTargetDatabaseConnectionName=GSM").Value(Of Boolean), Host.Json("GlossarySync/CheckLicense?aTargetDatabaseConnectionName=LIMS").Value(Of Boolean)})
+        Dim lAttribute = {New With {.ObjectType = "AttributeDTO", .Id = 1602, .Version = 1}}
+        Dim lSpecification = {New With {.ObjectType = "SpecificationFullDTO", .Id = 500, .Version = 1}}
+        Dim lNeeded = Function(aObjects As Object) Host.Json("GlossarySync/CheckIfSynchronizationIsNeeded?aTargetDatabaseConnectionName=GSM&aSourceDatabaseConnectionName=LIMS", aObjects)(0)("SynchronizationNeeded").Value(Of Boolean)
+        Assert.True(lNeeded(lAttribute))
+        Host.Json("GlossarySync/SynchronizeObjects?aTargetDatabaseConnectionName=GSM", lAttribute)
+        Assert.False(lNeeded(lAttribute))
+        ' Workspace objects go over only from their own workspace.
+        Assert.NotEqual(HttpStatusCode.OK, Host.Send("GlossarySync/SynchronizeWorkspaceObjects?aWorkspaceId=4&aTargetDatabaseConnectionName=GSM", lSpecification).Status)
+        Assert.True(lNeeded(lSpecification))
+        Host.Json("GlossarySync/SynchronizeWorkspaceObjects?aWorkspaceId=3&aTargetDatabaseConnectionName=GSM", lSpecification)
+        Assert.False(lNeeded(lSpecification))
+        ' A target without the glossary licence refuses.
+        Assert.NotEqual(HttpStatusCode.OK, Host.Send("GlossarySync/SynchronizeObjects?aTargetDatabaseConnectionName=LIMS", lAttribute).Status)
     End Sub
 
     <Fact>
