@@ -48,6 +48,7 @@ Namespace RnD.Common.Enums
             READ
             Write
         End Enum
+        Public Const APPLIC_INTERSPEC As APPLIC = APPLIC.InterSpecApplication
         Public Enum FEATURE
             None
             Request

@@ -11,6 +11,27 @@ Public Class AttributeHierarchyCountTests
     End Sub
 
     <Fact>
+    Public Sub BrowsesAndEditsAttributeDefinitions()
+        Assert.Equal({"1601:1", "1601:2"}, Host.Json("Attribute/GetAttributes?filter=colour&$top=10").Select(Function(a) $"{a("Id")}:{a("Version")}"))
+        Assert.DoesNotContain("Odour", Host.Json("Attribute/GetActiveAttributes?$top=50").Select(Function(a) a("ShortDescription").ToString()))
+        Assert.Equal(2, Host.Json("Attribute/GetAttribute?id=1601&version=2")("ValueList").Count())
+        Assert.Equal(JTokenType.Null, Host.Json("Attribute/GetAttributeWithoutValueList?id=1601&version=2")("ValueList").Type)
+        Assert.Equal({"red", "green"}, Host.Json("Attribute/GetValueListForAttribute?aId=1601&aVersion=2")("Values").Select(Function(v) v("Value").ToString()))
+        Assert.Equal({"2", "1"}, Host.Json("Attribute/GetAttributeList?ids=1601&ids=1602").Select(Function(a) a("Version").ToString()))
+        Assert.Equal("2", Host.Json("Attribute/CreateNewVersion?id=1602&version=1")("Version").ToString())
+        Assert.Equal("2", Host.Json("Attribute/GetEditableVersion?id=1602")("Version").ToString())
+        Dim lNew = CType(Host.Json("Attribute/GetEmpty"), JObject)
+        Assert.Equal("1", lNew("Version").ToString())
+        lNew("ShortDescription") = "Texture"
+        Dim lSaved = Host.Json("Attribute/Submit", {New With {.Id = 0, .Operation = 1, .Entity = lNew, .OriginalEntity = lNew}})(0)("Entity")
+        Assert.Equal("Texture", Host.Json($"Attribute/GetAttribute?id={lSaved("Id")}&version=1")("ShortDescription").ToString())
+        ' An attribute without a short description is refused; reading a record's attributes needs a user licence.
+        lNew("ShortDescription") = ""
+        Assert.NotEqual(HttpStatusCode.OK, Host.Send("Attribute/Submit", {New With {.Id = 0, .Operation = 1, .Entity = lNew, .OriginalEntity = lNew}}).Status)
+        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Attribute/GetSampleAttributes?aSampleId=1").Status)
+    End Sub
+
+    <Fact>
     Public Sub ListsAttributesForTheGrid()
         Dim lPage = Host.Json("Attributes/Get?filter[0].Field=ShortDescription&filter[0].Value=Colour&$top=1&$includeCount=true")
         Assert.Equal(2, lPage("Count").Value(Of Integer))

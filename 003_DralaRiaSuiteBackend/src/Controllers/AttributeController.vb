@@ -124,7 +124,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' Requires the APPLIC functional access right.
         ''' </summary>
         <ActionExceptionMessage("GetSampleAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetSampleAttributes(aSampleId As Decimal) As List(Of AttributeDTO)
             ' ToList runs inside the Using, so the headers are read before the factory is disposed
             ' on return. The attribute getters below follow the same pattern.
@@ -134,7 +134,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetPriceAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterSpecApplication)>
         Public Function GetPriceAttributes(aPriceId As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.PriceAttributes.GetHeaders(aPriceId).ToList()
@@ -142,7 +142,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetPlateAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetPlateAttributes(aPlateId As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.PlateAttributes.GetHeaders(aPlateId).ToList()
@@ -150,7 +150,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <ActionExceptionMessage("GetRequestAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetRequestAttributes(aRequestId As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.RequestAttributes.GetHeaders(aRequestId).ToList()
@@ -191,14 +191,14 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' not GetHeaders.
         ''' </summary>
         <ActionExceptionMessage("GetParameterGroupAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetParameterGroupAttributes(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.SampleParameterGroupAttributes.GetAll(aSampleId, aParameterGroup, aParameterGroupNode).ToList()
             End Using
         End Function
         <ActionExceptionMessage("GetInfoCardAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetInfoCardAttributes(aParentId As Decimal, aInfoCardId As Decimal, aInfoCardNodeNumber As Decimal, aParentType As String) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 ' Only the codes SC, RQ, WS and PL are handled. Each return runs ToList before the
@@ -233,7 +233,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' The key extends the parameter group key with the parameter and its node.
         ''' </summary>
         <ActionExceptionMessage("GetParameterAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetParameterAttributes(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal, aParameter As Decimal, aParameterNode As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.SampleParameterAttributes.GetAll(aSampleId, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode).ToList()
@@ -243,7 +243,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' The key extends the parameter key with the method and its node.
         ''' </summary>
         <ActionExceptionMessage("GetMethodAttributes failed! ")>
-        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC)>
+        <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
         Public Function GetMethodAttributes(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal, aParameter As Decimal, aParameterNode As Decimal, aMethod As Decimal, aMethodNode As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                 Return lEventAwareObjectFactory.SampleParameterMethodAttributes.GetAll(aSampleId, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode, aMethod, aMethodNode).ToList()
