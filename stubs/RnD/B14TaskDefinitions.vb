@@ -111,7 +111,6 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
     Partial Public Interface IBusinessObjectFactory
         ReadOnly Property TaskDefinitions As TaskDefinitionService
         ReadOnly Property TaskKey As TaskKeyService
-        ReadOnly Property Attributes As AttributeService
     End Interface
 End Namespace
 
@@ -125,11 +124,6 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property TaskKey As TaskKeyService Implements Interfaces.Factory.IBusinessObjectFactory.TaskKey
             Get
                 Return TaskKeys
-            End Get
-        End Property
-        Public ReadOnly Property Attributes As AttributeService Implements Interfaces.Factory.IBusinessObjectFactory.Attributes
-            Get
-                Return New AttributeService(Me)
             End Get
         End Property
     End Class
@@ -255,11 +249,7 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    Public Class AttributeService
-        Private ReadOnly Uow As ObjectFactory
-        Public Sub New(aUow As ObjectFactory)
-            Uow = aUow
-        End Sub
+    Partial Public Class AttributeService
         Public Function GetHeadersForTaskKeys() As IQueryable(Of AttributeForTaskKeysDTO)
             Return Uow.Table(Of AttributeForTaskKeysDTO)().All().AsQueryable()
         End Function

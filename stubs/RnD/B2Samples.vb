@@ -16,6 +16,8 @@ Namespace RnD.Common.Enums
         ParameterGroup
         Parameter
         Method
+        Specification
+        Plate
     End Enum
 End Namespace
 

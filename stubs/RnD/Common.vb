@@ -50,11 +50,22 @@ Namespace RnD.Common.Enums
             READ
             Write
         End Enum
+        Public Const APPLIC_INTERSPEC As APPLIC = APPLIC.InterSpecApplication
         Public Enum FEATURE
             None
+            Request
+            Sample
+            Plate
+            Specification
+            GlossarySynchronization
         End Enum
         Public Enum TOPIC
             None
+            Request
+            Sample
+            Plate
+            Specification
+            GlossarySynchronization
         End Enum
     End Class
 End Namespace
