@@ -1,4 +1,4 @@
-' Stand-in for RDnL.Logger: ILog and LogManager handing on to log4net.
+' Stand-in for RDnL.Logger: ILog and LogManager handing on to log4net (configured from the application's log4net config section).
 Namespace RDnL.Logger
     Public Interface ILog
         Sub [Error](aMessage As Object, Optional aException As Exception = Nothing)
@@ -6,6 +6,15 @@ Namespace RDnL.Logger
     End Interface
 
     Public Class LogManager
+        Shared Sub New()
+            log4net.Config.XmlConfigurator.Configure()
+        End Sub
+
+        ' The files of the configured log4net file appenders.
+        Public Shared Function GetLogFilePaths() As List(Of String)
+            Return log4net.LogManager.GetAllRepositories().SelectMany(Function(r) r.GetAppenders()).OfType(Of log4net.Appender.FileAppender)().Select(Function(a) a.File).ToList()
+        End Function
+
         Public Shared Function GetLogger(aType As Type) As ILog
             Return New Log4NetLog(log4net.LogManager.GetLogger(aType))
         End Function

@@ -60,7 +60,7 @@ Public Class UtilitiesController
     <Filters.ActionExceptionMessage("ExtractLogContext")>
     Public Function ExtractLogDirectory() As String
         Dim logPath As String = LogManager.GetLogFilePaths().FirstOrDefault()
-        logPath = logPath.Substring(0, InStrRev(logPath, "\"))
+        logPath = logPath.Substring(0, InStrRev(logPath, Path.DirectorySeparatorChar))
         Return logPath
     End Function
 
