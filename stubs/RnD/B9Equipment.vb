@@ -26,8 +26,6 @@ Namespace RnD.BusinessLayer.Interfaces.Model
     End Class
 
     Partial Public Class DocumentDTO
-        Public Property Version As Decimal?
-        Public Property Description As String
         Public Property Data As Byte()
     End Class
 
@@ -98,7 +96,7 @@ Namespace RnD.BusinessLayer.Interfaces.Factory
         ReadOnly Property EquipmentTypes As EquipmentTypeService
         ReadOnly Property EquipmentConstants As EquipmentConstantService
         ReadOnly Property EquipmentInterventions As InterventionService
-        ReadOnly Property Document As VersionedTable(Of DocumentDTO)
+        ReadOnly Property Document As DocumentService
     End Interface
 End Namespace
 
@@ -124,9 +122,9 @@ Namespace RnD.BusinessLayer
                 Return New InterventionService(Me)
             End Get
         End Property
-        Public ReadOnly Property Document As VersionedTable(Of DocumentDTO) Implements Interfaces.Factory.IBusinessObjectFactory.Document
+        Public ReadOnly Property Document As DocumentService Implements Interfaces.Factory.IBusinessObjectFactory.Document
             Get
-                Return New VersionedTable(Of DocumentDTO)(Me)
+                Return New DocumentService(Me)
             End Get
         End Property
     End Class

@@ -4,7 +4,6 @@ Imports RnD.Common.Enums
 
 Namespace RnD.BusinessLayer.Interfaces.Model
     Public Class AttributeDTO : Inherits BaseDTO : Public Property Id As Decimal? : End Class
-    Public Class DocumentDTO : Inherits BaseDTO : Public Property Id As Decimal? : End Class
     Public Class WorksheetTypeHeaderDTO : Inherits BaseDTO : Public Property Id As Decimal? : End Class
     Public Class WorksheetHeaderDTO : Inherits BaseDTO : Public Property Id As Decimal? : End Class
     Public Class RequestHeaderDTO : Inherits BaseDTO : Public Property Id As Decimal? : End Class
