@@ -163,7 +163,6 @@ Namespace RnD.BusinessLayer
             Return Uow.Table(Of DocumentLinkDTO)().All().Where(Function(l) l.ObjectType = aObjectType AndAlso Equals(l.ObjectId, CType(aId, Decimal?)) AndAlso Equals(l.ObjectVersion, CType(aVersion, Decimal?))).Select(Function(l) GetFull(l.Document, l.DocumentVersion)).ToList()
         End Function
 
-        ' A new version is a phantom until it is submitted.
         Public Function CreateNewDocument(aName As String, aData As Byte(), aMimeType As String, aDocumentType As Decimal?, aFileType As Decimal?) As DocumentDTO
             Return Save(New DocumentDTO With {.Version = 1, .Name = aName, .Description = aName, .ShortDescription = aName, .Data = aData, .ToolTip = aMimeType, .DocumentType = aDocumentType, .FileTypeId = aFileType})
         End Function
@@ -178,6 +177,7 @@ Namespace RnD.BusinessLayer
             aDocument.Phantom = False
             Save(aDocument)
         End Sub
+        ' A new version is a phantom until it is submitted.
         Public Overloads Function CreateNewVersion(aId As Decimal, aVersion As Decimal) As DocumentDTO
             Dim lDocument = MyBase.CreateNewVersion(aId, aVersion)
             lDocument.Phantom = True
