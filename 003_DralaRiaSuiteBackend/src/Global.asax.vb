@@ -48,7 +48,7 @@ Public Class WebApiApplication
     End Sub
 
     Protected Sub Application_EndRequest(aSender As Object, aEventArgs As EventArgs)
-        Dim lUoW As BusinessLayer.Interfaces.Factory.IBusinessObjectFactory = HttpContext.Current.Items("UnitOfWork")
+        Dim lUoW As BusinessLayer.Interfaces.Factory.IBusinessObjectFactory = Context.Items("UnitOfWork")
         If (lUoW IsNot Nothing) Then
             lUoW.Dispose()
         End If

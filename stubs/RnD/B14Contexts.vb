@@ -20,7 +20,6 @@ End Namespace
 Namespace RnD.BusinessLayer.Interfaces.Factory
     Partial Public Interface IBusinessObjectFactory
         ReadOnly Property Context As ContextService
-        ReadOnly Property SqlQueryMethods As SqlQueryMethods
     End Interface
 End Namespace
 
@@ -29,11 +28,6 @@ Namespace RnD.BusinessLayer
         Public ReadOnly Property Context As ContextService Implements Interfaces.Factory.IBusinessObjectFactory.Context
             Get
                 Return New ContextService(Me)
-            End Get
-        End Property
-        Public ReadOnly Property SqlQueryMethods As SqlQueryMethods Implements Interfaces.Factory.IBusinessObjectFactory.SqlQueryMethods
-            Get
-                Return New SqlQueryMethods()
             End Get
         End Property
     End Class
@@ -52,15 +46,5 @@ Namespace RnD.BusinessLayer
         Public Function GetContextDetails(aContextId As Decimal, aNullables As Boolean) As IQueryable(Of ContextKeyDTO)
             Return Uow.Table(Of ContextKeyDTO)().All().Where(Function(k) k.Context = aContextId AndAlso (aNullables OrElse Not k.IsNullable)).AsQueryable()
         End Function
-    End Class
-
-    Public Class SqlQueryMethods
-        ' A query is valid when it is one SELECT ... FROM statement.
-        Public Sub ValidateQuery(aQuery As String)
-            Dim lText = If(aQuery, "").Trim().TrimEnd(";"c)
-            If Not lText.StartsWith("SELECT ", StringComparison.OrdinalIgnoreCase) OrElse lText.IndexOf(" FROM ", StringComparison.OrdinalIgnoreCase) < 0 OrElse lText.Contains(";") Then
-                Throw New BusinessException("The query must be one SELECT statement.")
-            End If
-        End Sub
     End Class
 End Namespace

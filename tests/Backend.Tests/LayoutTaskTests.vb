@@ -26,7 +26,7 @@ Public Class LayoutTaskTests
         Assert.Equal(HttpStatusCode.OK, Host.Send("Context/ValidateQuery?aQuery=" & Uri.EscapeDataString("SELECT id FROM sample")).Status)
         Dim lRefused = Host.Send("Context/ValidateQuery?aQuery=" & Uri.EscapeDataString("DELETE FROM sample"))
         Assert.Equal(HttpStatusCode.InternalServerError, lRefused.Status)
-        Assert.Contains("one SELECT statement", lRefused.Body)
+        Assert.Contains("not a valid SELECT statement", lRefused.Body)
     End Sub
 
     <Fact>
