@@ -32,7 +32,7 @@ Public Class ServiceLocator
         Return sInstance
     End Function
 
-    Public Function GetFactory(aConnectionName As String, aDatabaseAccessMode As DatabaseAccessMode, Optional aEventManagerType As EventManagerType = EventManagerType.NoEventManagement, Optional aTask As String = "", Optional aTaskType As String = "",
+    Public Function GetFactory(aConnectionName As String, Optional aDatabaseAccessMode As DatabaseAccessMode = DatabaseAccessMode.Default, Optional aEventManagerType As EventManagerType = EventManagerType.NoEventManagement, Optional aTask As String = "", Optional aTaskType As String = "",
                                Optional aBrowserGuid As Guid = Nothing, Optional aUseDataLanguagePref As NullableBool = NullableBool.Null, Optional aDataLanguage As String = Nothing, Optional aUserAppLanguagePref As String = Nothing, Optional aClientTimeZoneId As TimeZoneId = Nothing, Optional aIsGsmSession As Boolean = False, Optional aSourceConnectionName As String = Nothing) As IEventAwareObjectFactory
         Return mKernel.Get(Of IEventAwareObjectFactory)(New ConstructorArgument("aConnectionName", aConnectionName), New ConstructorArgument("aDatabaseAccessMode", aDatabaseAccessMode), New ConstructorArgument("aEventManagerType", aEventManagerType),
                                                         New ConstructorArgument("aTask", aTask), New ConstructorArgument("aTaskType", aTaskType), New ConstructorArgument("aBrowserGuid", aBrowserGuid),
