@@ -16,11 +16,11 @@ Public Class PlanningServicesTests
     Private Const ReferenceDateXml = "<aReferenceDate xmlns:a=""http://schemas.datacontract.org/2004/07/System""><a:DateTime>2030-05-01T00:00:00Z</a:DateTime><a:OffsetMinutes>0</a:OffsetMinutes></aReferenceDate>"
 
     ' Calls an operation of a service with its arguments (XML of the parameters) and gives the answer's body; "api/../" leads Host.Send to the app root.
-    Private Function Soap(aService As String, aOperation As String, aArguments As String) As XElement
+    Private Function Soap(aService As String, aOperation As String, aArguments As String, Optional aExpected As HttpStatusCode = HttpStatusCode.OK) As XElement
         Dim lContent As New StringContent($"<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/""><s:Body><{aOperation} xmlns=""http://tempuri.org/""><aDatabase>LIMS</aDatabase>{aArguments}</{aOperation}></s:Body></s:Envelope>", Text.Encoding.UTF8, "text/xml")
         lContent.Headers.Add("SOAPAction", $"""http://tempuri.org/I{aService}/{aOperation}""")
         Dim lAnswer = Host.Send($"../{aService}.svc", lContent)
-        Assert.True(lAnswer.Status = HttpStatusCode.OK, $"{aService}.{aOperation}: {lAnswer.Status} {lAnswer.Body}")
+        Assert.True(lAnswer.Status = aExpected, $"{aService}.{aOperation}: {lAnswer.Status} {lAnswer.Body}")
         Return XDocument.Parse(lAnswer.Body).Descendants().First(Function(e) e.Name.LocalName = "Body")
     End Function
 
@@ -39,6 +39,8 @@ Public Class PlanningServicesTests
         Next
         Dim lRequests = Ids(Soap("Planner", "PlanRequest", $"<aRequestTemplateId>60</aRequestTemplateId><aRequestTemplateVersion>1</aRequestTemplateVersion>{ReferenceDateXml}<aNumberOfRequests>1</aNumberOfRequests>{TaskXml}"), "RequestFullDTO")
         Assert.Equal(60D, Host.Json($"Request/GetRequest/{CDec(lRequests.Single())}")("RequestTemplate").Value(Of Decimal))
+        ' A failure reaches the caller as a fault.
+        Assert.NotEmpty(Soap("Planner", "PlanRequest", $"<aRequestTemplateId>999</aRequestTemplateId><aRequestTemplateVersion>1</aRequestTemplateVersion>{ReferenceDateXml}<aNumberOfRequests>1</aNumberOfRequests>{TaskXml}", HttpStatusCode.InternalServerError).Elements().Where(Function(e) e.Name.LocalName = "Fault"))
     End Sub
 
     <Fact>
