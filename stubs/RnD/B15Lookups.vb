@@ -125,21 +125,9 @@ Namespace RnD.BusinessLayer
         End Function
     End Class
 
-    Partial Public Class InterspecServices
-        Public ReadOnly Property SpecificationMaintainer As SpecificationMaintainer
-            Get
-                Return New SpecificationMaintainer(mUow)
-            End Get
-        End Property
-    End Class
-
-    Public Class SpecificationMaintainer
-        Inherits Table(Of PEDJobRun)
-        Public Sub New(aUow As ObjectFactory)
-            MyBase.New(aUow)
-        End Sub
+    Partial Public Class SpecificationMaintainerService
         Public Function PEDJobCheck() As Boolean
-            Return All().Any(Function(r) r.RunDate.Date = Date.Today)
+            Return Uow.Table(Of PEDJobRun)().All().Any(Function(r) r.RunDate.Date = Date.Today)
         End Function
     End Class
 

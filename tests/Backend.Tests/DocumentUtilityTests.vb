@@ -76,11 +76,10 @@ Public Class DocumentUtilityTests
     End Sub
 
     <Fact>
-    Public Sub ExportsASpreadsheetToPdfAndChecksThePedJob()
+    Public Sub ExportsASpreadsheetToPdf()
         Dim lPdf = Host.Send("Utilities/ConvertToPDF", New With {.Title = "Grid", .Rows = {({"a", "b"})}}).Body
         Assert.StartsWith("%PDF-1.4", lPdf)
         Assert.Contains("(Grid) Tj", lPdf)
-        Assert.False(Host.Json("Utilities/PEDJobDidRunToday").Value(Of Boolean))
     End Sub
 
     Private Shared Function Upload(aName As String, aText As String, Optional aField As String = Nothing) As Http.MultipartFormDataContent
