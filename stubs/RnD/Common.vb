@@ -16,6 +16,7 @@ Namespace RnD.Common.Enums
     Public Enum EventManagerType
         None
         NoEventManagement = None
+        [Nothing] = None
         EntityManager
         SuiteEventManager
         StudyEventManager
