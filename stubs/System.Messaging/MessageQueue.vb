@@ -42,16 +42,22 @@ Namespace System.Messaging
             aTransaction.Enlist(Sub() File.Move(lFile & ".tx", lFile), Sub() File.Delete(lFile & ".tx"))
         End Sub
 
+        Private Shared ReadOnly TakeLock As New Object
+
         Public Function Receive(aTimeout As TimeSpan, aTransaction As MessageQueueTransaction) As Message
             Dim lEnd = DateTime.UtcNow + aTimeout
             Do
                 For Each lFile In Directory.GetFiles(mPath).Where(Function(f) f.EndsWith(".msg")).OrderBy(Function(f) f)
                     Dim lTaken = lFile & "." & Guid.NewGuid().ToString("N")
-                    Try
-                        File.Move(lFile, lTaken)
-                    Catch ex As IOException
-                        Continue For
-                    End Try
+                    ' One receiver at a time takes a message: Mono's File.Move alone did not keep two jobs from both taking it.
+                    SyncLock TakeLock
+                        If Not File.Exists(lFile) Then Continue For
+                        Try
+                            File.Move(lFile, lTaken)
+                        Catch ex As IOException
+                            Continue For
+                        End Try
+                    End SyncLock
                     aTransaction.Enlist(Sub() File.Delete(lTaken), Sub() File.Move(lTaken, lFile))
                     Using lReader As New BinaryReader(File.OpenRead(lTaken))
                         Dim lMessage As New Message With {.Label = lReader.ReadString(), .BodyType = lReader.ReadInt32(), .Formatter = Formatter}

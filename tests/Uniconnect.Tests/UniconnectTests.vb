@@ -78,6 +78,8 @@ Public Class UniconnectTests
 
     Private Shared Function Send(aPath As String, aContent As HttpContent, aUser As String, Optional aSoapAction As String = Nothing) As HttpResponseMessage
         Using lClient As New HttpClient()
+            ' A fresh connection each call: a request on a kept-alive connection that the listener dropped may be sent again.
+            lClient.DefaultRequestHeaders.ConnectionClose = True
             If aUser IsNot Nothing Then lClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(aUser)))
             If aSoapAction IsNot Nothing Then aContent.Headers.Add("SOAPAction", $"""{aSoapAction}""")
             Return If(aContent Is Nothing, lClient.GetAsync(Services.Url & aPath), lClient.PostAsync(Services.Url & aPath, aContent)).Result
@@ -124,7 +126,7 @@ Public Class UniconnectTests
     Public Sub RestUploadIsParsedSavedAndForwardedToUnilink()
         Assert.Equal(HttpStatusCode.OK, Upload("rest.csv", "temp;21.5" & vbCrLf & "ph,7.1", "PlainTextParser", "LimsRest"))
         Assert.Equal("rest.csv;temp;21.5" & vbCrLf & "rest.csv;ph;7.1", Forwarded("rest.csv"))
-        Assert.Equal({"temp", "ph"}, DataStore.For("LimsRest").Table(Of ParsedValue)().Select(Function(v) v.Name).Distinct())
+        Assert.Equal({"temp", "ph"}, DataStore.For("LimsRest").Table(Of ParsedValue)().Select(Function(v) v.Name))
     End Sub
 
     <Fact>
