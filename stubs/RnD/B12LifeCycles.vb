@@ -10,11 +10,11 @@ Namespace RnD.BusinessLayer.Interfaces.Model
         Public Property Description As String
         Public Property LifeCycleType As String
         Public Property Active As Boolean
+        Public Property Attributes As New List(Of AttributeDTO)
     End Class
 
     Public Class LifeCycleFullDTO : Inherits LifeCycleDTO
         Public Property Statuses As New List(Of Decimal)
-        Public Property Attributes As New List(Of AttributeDTO)
     End Class
 
     Public Class LifeCycleTypeDTO : Inherits BaseDTO

@@ -7,16 +7,17 @@ Imports System.Web.Http.Metadata
 Namespace System.Web.Http.OData.Query
     <QueryOptionsBinding>
     Public Class ODataQueryOptions(Of TEntity)
-        Private ReadOnly mOptions As Microsoft.AspNet.OData.Query.ODataQueryOptions(Of TEntity)
+        Inherits Microsoft.AspNet.OData.Query.ODataQueryOptions(Of TEntity)
 
+        ' Being the library's type, an action that takes it applies the options itself: the global query filter leaves that action out.
         Public Sub New(aRequest As HttpRequestMessage)
-            Dim lBuilder As New Microsoft.AspNet.OData.Builder.ODataConventionModelBuilder(aRequest.GetConfiguration(), True)
-            lBuilder.AddEntitySet(GetType(TEntity).Name, lBuilder.AddEntityType(GetType(TEntity)))
-            mOptions = New Microsoft.AspNet.OData.Query.ODataQueryOptions(Of TEntity)(New Microsoft.AspNet.OData.ODataQueryContext(lBuilder.GetEdmModel(), GetType(TEntity), Nothing), aRequest)
+            MyBase.New(Context(aRequest), aRequest)
         End Sub
 
-        Public Function ApplyTo(aQuery As IQueryable) As IQueryable
-            Return mOptions.ApplyTo(aQuery)
+        Private Shared Function Context(aRequest As HttpRequestMessage) As Microsoft.AspNet.OData.ODataQueryContext
+            Dim lBuilder As New Microsoft.AspNet.OData.Builder.ODataConventionModelBuilder(aRequest.GetConfiguration(), True)
+            lBuilder.AddEntitySet(GetType(TEntity).Name, lBuilder.AddEntityType(GetType(TEntity)))
+            Return New Microsoft.AspNet.OData.ODataQueryContext(lBuilder.GetEdmModel(), GetType(TEntity), Nothing)
         End Function
     End Class
 

@@ -51,6 +51,7 @@ Public Class WorkflowSchedulingTests
         Assert.Equal({"2"}, Ids(Host.Json("LifeCycle/GetLifeCycles?type=Request")))
         Assert.Equal("Sample", Host.Json("LifeCycle/GetLifeCycle?id=1&version=1")("LifeCycleType").ToString())
         Assert.Equal({"Request"}, Ids(Host.Json("LifeCycle/GetLifeCycleTypes?$filter=startswith(Description, 'Req')")))
+        Assert.Equal({"1"}, Ids(Host.Json("LifeCycle/GetHeaders?$filter=Attributes/any(a: a/Id eq 1601)")))
     End Sub
 
     <Fact>
@@ -96,6 +97,8 @@ Public Class WorkflowSchedulingTests
     Public Sub BrowsesStatuses()
         Assert.Equal("Approved", Host.Json("Status/GetStatus?id=3")("Description").ToString())
         Assert.Equal({"2", "3"}, Ids(Host.Json("Status/GetStatuses?$filter=Id gt 1 and Id lt 4")))
+        ' The action applies the query options itself: one page, not paged twice.
+        Assert.Equal({"2", "3"}, Ids(Host.Json("Status/GetStatuses?$orderby=Id&$skip=1&$top=2")))
         ' Possible statuses are those that life cycles use.
         Assert.Equal({"1", "2", "3"}, Ids(Host.Json("Status/GetPossibleStatuses")))
         Assert.Equal({"1", "3"}, Ids(Host.Json("Status/GetPossibleStatusesByTaskType?aTaskType=Request")))
