@@ -70,7 +70,7 @@ Public Class EquipmentLocationTests
 
     <Fact>
     Public Sub ListingEquipmentForTheOpenWizardNeedsALicence()
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Equipments/Get?filter[0].Field=EquipmentType&filter[0].Value=3&expression=").Status)
+        Host.LicenceRefuses("Equipments/Get?filter[0].Field=EquipmentType&filter[0].Value=3&expression=")
     End Sub
 
     <Fact>

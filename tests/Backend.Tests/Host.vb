@@ -82,6 +82,12 @@ Public Class BackendHost
         Return If(lAnswer.Body = "", JValue.CreateNull(), JToken.Parse(lAnswer.Body))
     End Function
 
+    ''' Asserts that aPath (a POST of aBody when given) is refused with the licence stand-in's message.
+    Public Sub LicenceRefuses(aPath As String, Optional aBody As Object = Nothing)
+        Dim lAnswer = Send(aPath, aBody)
+        Assert.True(lAnswer.Status = HttpStatusCode.Unauthorized AndAlso lAnswer.Body.Contains("No user license available for"), $"{aPath}: {lAnswer.Status} {lAnswer.Body}")
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Run("stop")
         If mAppRoot IsNot Nothing Then Directory.Delete(mAppRoot, True)

@@ -73,9 +73,9 @@ Public Class MethodsResultsChartsTests
     <Fact>
     Public Sub LicensedActionsOfTheGroupAreRefused()
         For Each lPath In {"Charts/Get?expression=", "Chart/CanMergeCharts?aChartShortDescriptions=PH-XBAR", "Chart/GetChartsForParameterWithActiveDatapoints?aSample=1&aParameterGroup=&aParameterGroupNode=&aParameter=&aParameterNode="}
-            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
+            Host.LicenceRefuses(lPath)
         Next
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Method/LogAuditForTrainigMode?" & OvenDrying, New Object).Status)
+        Host.LicenceRefuses("Method/LogAuditForTrainigMode?" & OvenDrying, New Object)
     End Sub
 
     Private Const OvenDrying As String = "aSampleId=3&aParameterGroup=21&aParameterGroupNode=1&aParameter=31&aParameterNode=1&aMethodID=41&aMethodNode=1"

@@ -81,11 +81,29 @@ Public Class SpecificationTests
 
     <Fact>
     Public Sub LicensedActionsOfTheGroupAreRefused()
-        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1", "Specifications/Get?take=10&expression=", "Specification/GetSpecification?aSpecId=500&aVersion=1", "Specification/GetSpecificationTypes"}
-            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath).Status)
+        For Each lPath In {"SpecificationInfoCards/GetSpecificationBomInfoFields?aSpecValue=500&aVersion=1", "Specifications/Get?take=10&expression=", "Specification/GetSpecification?aSpecId=500&aVersion=1", "Specification/GetSpecificationTypes",
+                           "Specification/GetEmptyBomHeader?id=500&version=1&aInfoCardId=1&aInfoCardNode=1&aInfoField=1&aInfoFieldNode=1&plantId=1",
+                           "Specification/GetEmptyBomItems",
+                           "Specification/GetSpecificationAndAttributes?aSpecificationId=500&aSpecificationVersion=1",
+                           "Specification/CompareSpecificationProperties?aOriginalSpecId=500&aOriginalSpecVersion=1&aComnparedSpecId=501&aComparedSpecVersion=1",
+                           "Specification/CompareSpecificationInfoFields?aOriginalSpecId=500&aOriginalSpecVersion=1&aComnparedSpecId=501&aComparedSpecVersion=1&aOriginalInfoCardNodeNumber=1&aComparedInfoCardNodeNumber=1",
+                           "Specification/GetChildSpecifications/500?version=1"}
+            Host.LicenceRefuses(lPath)
         Next
-        For Each lPath In {"Specifications/Submit", "Specification/Submit", "Specification/DeleteSpecifications"}
-            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lPath, New Object() {}).Status)
+        For Each lPath In {"Specifications/Submit", "Specification/Submit", "Specification/DeleteSpecifications",
+                           "Specification/BomExplosion",
+                           "Specification/NutritionalCalculation",
+                           "Specification/ComponentDeclaration",
+                           "Specification/GetComponentDeclarationBillOfMaterial",
+                           "Specification/GetComponentDeclarationFromBillOfMaterial",
+                           "Specification/RecalculateComponents?format=",
+                           "Specification/GetComponentHeaders",
+                           "Specification/GetMaterialValues",
+                           "Specification/GetMaterialAttributeValues",
+                           "Specification/AssignObjectToSpecification?aId=500&aVersion=1",
+                           "Specification/AssignPhantomObjectToSpecification?aId=500&aVersion=1",
+                           "Specification/RemoveAssignedSpec?parentId=500&parentVersion=1&childId=501&childVersion=1&aDescription=Milk"}
+            Host.LicenceRefuses(lPath, New Object() {})
         Next
     End Sub
 End Class

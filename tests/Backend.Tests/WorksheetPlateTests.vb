@@ -100,11 +100,24 @@ Public Class WorksheetPlateTests
     End Sub
 
     <Fact>
-    Public Sub RefusesTheLicensedMethodAndSampleAssignmentsOfWorksheets()
+    Public Sub LicensedActionsOfTheGroupAreRefused()
         Dim lMethods = {New With {.Sample = 2, .MethodId = 40, .MethodNode = 1}}
-        For Each lPath In {"GetWorksheetsForMethodAssignment", "AssignMethodsToWorksheet/1", "CreateWorksheetAndAssignMethods/1?version=1", "RemoveMethod/1", "RemoveSampleFromWorksheet/1"}
-            Assert.Equal(Net.HttpStatusCode.Unauthorized, Host.Send($"Worksheet/{lPath}", If(lPath.StartsWith("Remove"), CObj(lMethods(0)), lMethods)).Status)
+        For Each lPath In {"Worksheet/GetWorksheetsForMethodAssignment", "Worksheet/AssignMethodsToWorksheet/1", "Worksheet/CreateWorksheetAndAssignMethods/1?version=1", "Worksheet/RemoveMethod/1", "Worksheet/RemoveSampleFromWorksheet/1",
+                           "Plate/GetPlatesForSampleAssignment?aObjectType=Sample",
+                           "Plate/GetPlatesForMethodAssignment",
+                           "Plate/GetRequestsForPlateAssignment",
+                           "Plate/GetPlatesForRequestAssignment",
+                           "Plate/GetSamplesForPlateAssignment?aPlateId=1&aRowNumber=1&aColumnNumber=1",
+                           "Plate/AssignSamplesToPlate?aPlateId=1&aObjectType=Sample",
+                           "Plate/AssignValidatedSamples?aPlateId=1&aRowNumber=1&aColumnNumber=1",
+                           "Plate/AssignPlatesToRequest?aRequestId=100",
+                           "Plate/AssignRequestsToPlate?aPlateId=1",
+                           "Plate/CreateRequestAndAssignPlates/1?version=1",
+                           "Plate/CreatePlateAndAssignSamples/1?version=1&aObjectType=Sample",
+                           "Plate/CreatePlateAndAssignRequests/1?version=1"}
+            Host.LicenceRefuses(lPath, If(lPath.StartsWith("Worksheet/Remove"), CObj(lMethods(0)), lMethods))
         Next
+        Host.LicenceRefuses("Worksheet/CompleteWorksheet/1")
     End Sub
 
     <Fact>
