@@ -153,6 +153,10 @@ Namespace RnD.BusinessLayer
         Private Function Columns(aKind As String, aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
             Return Uow.Table(Of PropertyMetadataDTO)().All().Where(Function(p) p.Kind = aKind AndAlso p.LayoutType = aType).AsQueryable()
         End Function
+        ' Columns named by rows the store holds, offered to layouts of the one type that shows them.
+        Private Shared Function Columns(aKind As String, aType As LayoutType, aShownOn As LayoutType, aNames As IEnumerable(Of String)) As IQueryable(Of PropertyMetadataDTO)
+            Return aNames.Where(Function(n) aType = aShownOn).Distinct().Select(Function(n) New PropertyMetadataDTO With {.Name = n, .Kind = aKind, .LayoutType = aType}).AsQueryable()
+        End Function
         Public Function GetLayoutTypeConfiguration(aType As LayoutType) As LayoutConfigurationDTO
             Return New LayoutConfigurationDTO With {.LayoutType = aType, .ColumnKinds = Uow.Table(Of PropertyMetadataDTO)().All().Where(Function(p) p.LayoutType = aType).Select(Function(p) p.Kind).Distinct().ToList()}
         End Function
@@ -163,31 +167,31 @@ Namespace RnD.BusinessLayer
             Return Columns("Method", aType)
         End Function
         Public Function GetAttributesForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("Attribute", aType)
+            Return Columns("Attribute", aType, LayoutType.Sample, Uow.Attributes.GetActiveHeaders().Select(Function(a) a.ShortDescription))
         End Function
         Public Function GetDynamicAttributesForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
             Return Columns("DynamicAttribute", aType)
         End Function
         Public Function GetLocationsForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("Location", aType)
+            Return Columns("Location", aType, LayoutType.Sample, Uow.LocationType.GetActiveHeaders().Select(Function(t) t.Description))
         End Function
         Public Function GetSpecSetsForLayoutType(aType As LayoutType, aSpecSetType As SpecSetType) As IQueryable(Of PropertyMetadataDTO)
             Return Columns("SpecSet", aType).Where(Function(p) p.SpecSetType = aSpecSetType)
         End Function
         Public Function GetMethodCellsForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("MethodCell", aType)
+            Return Columns("MethodCell", aType, LayoutType.Sample, Uow.Table(Of MethodCellDefinition)().All().Select(Function(c) c.Description))
         End Function
         Public Function GetButtonsForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("Button", aType)
+            Return Columns("Button", aType, LayoutType.Sample, Uow.ActionBar.GetCustomActionBarButtons().Select(Function(b) b.ShortDescription))
         End Function
         Public Function GetPlantsForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("Plant", aType)
+            Return Columns("Plant", aType, LayoutType.Material, Uow.Location.GetPlants().Where(Function(l) l.Active).Select(Function(l) l.ShortDescription))
         End Function
         Public Function GetMaterialPropertiesForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("Material", aType)
+            Return Columns("Material", aType, LayoutType.Material, GetType(Interfaces.Interspec.Model.MaterialDTO).GetProperties(Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance).Select(Function(p) p.Name))
         End Function
         Public Function GetMaterialAttributesForLayoutType(aType As LayoutType) As IQueryable(Of PropertyMetadataDTO)
-            Return Columns("MaterialAttribute", aType)
+            Return Columns("MaterialAttribute", aType, LayoutType.Material, Uow.Attributes.GetActiveHeaders().Select(Function(a) a.ShortDescription))
         End Function
         Public Function GetInfoFieldsForLayoutType(aType As LayoutType) As IQueryable(Of InfoFieldMetadataDTO)
             Return Uow.Table(Of InfoFieldMetadataDTO)().All().Where(Function(f) f.LayoutType = aType).AsQueryable()

@@ -251,7 +251,7 @@ Namespace RnD.BusinessLayer
 
     Partial Public Class AttributeService
         Public Function GetHeadersForTaskKeys() As IQueryable(Of AttributeForTaskKeysDTO)
-            Return Uow.Table(Of AttributeForTaskKeysDTO)().All().AsQueryable()
+            Return GetActiveHeaders().GroupBy(Function(a) a.Id).Select(Function(g) New AttributeForTaskKeysDTO With {.Id = g.Key, .ShortDescription = g.Last().ShortDescription}).AsQueryable()
         End Function
     End Class
 

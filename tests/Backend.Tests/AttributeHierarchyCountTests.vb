@@ -29,6 +29,18 @@ Public Class AttributeHierarchyCountTests
         lNew("ShortDescription") = ""
         Assert.NotEqual(HttpStatusCode.OK, Host.Send("Attribute/Submit", {New With {.Id = 0, .Operation = 1, .Entity = lNew, .OriginalEntity = lNew}}).Status)
         Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Attribute/GetSampleAttributes?aSampleId=1").Status)
+        ' Workflows, documents, types, templates and profiles carry the attributes attached under their own keys.
+        Dim lContext = "aContext=0&aContextKey1=&aContextKey2=&aContextKey3=&aContextKey4=&aContextKey5="
+        For Each lPath In {"WorkflowAttributes?aId=1", "DocumentAttributes?aId=1510&aVersion=2", "SampleTypeAttributes?aSampleTypeId=10&aVersion=1", "SchedulerTemplateAttributes?aSchedulerTemplateId=2&aVersion=1",
+                           "WorksheetTypeAttributes?aWorksheetTypeId=1&aVersion=1", "PlateTypeAttributes?aPlateTypeId=1&aVersion=1", "WorkflowTemplateAttributes?aWorkflowTemplateId=1&aVersion=1",
+                           $"ParameterProfileAttributes?aParameterProfileId=61&aVersion=1&{lContext}", $"ParameterProfileParameterDefinitionAttributes?aParameterProfileId=61&aVersion=1&{lContext}&aParamDefId=51&aParamDefVersion=1&aSeq=1",
+                           "SampleTypeParameterProfileAttributes?aSampleTypeId=14&aVersion=1&aParameterProfileId=62&aParameterProfileVersion=1&aContext=1&aContextKey1=14&aContextKey2=1&aContextKey3=0&aContextKey4=0&aContextKey5=0&aSeq=1",
+                           "SampleTypeInfoProfileAttributes?aSampleTypeId=10&aVersion=1&aIp=600&aIpVersion=1&aSequence=1", "RequestTemplateInfoProfileAttributes?aRequestTemplateId=60&aVersion=1&aIp=80&aIpVersion=1&aSequence=1",
+                           "WorksheetTypeInfoProfileAttributes?aWorksheetTypeId=1&aVersion=1&aIp=601&aIpVersion=1&aSequence=1", "PlateTypeInfoProfileAttributes?aPlateTypeId=1&aVersion=1&aIp=601&aIpVersion=1&aSequence=1",
+                           "WorkflowTemplateInfoProfileAttributes?aWorkflowTemplateId=1&aVersion=1&aIp=600&aIpVersion=1&aSequence=1"}
+            Assert.Equal({"Colour=red"}, Host.Json("Attribute/Get" & lPath).Select(Function(a) $"{a("ShortDescription")}={a("Value")}"))
+        Next
+        Assert.Empty(Host.Json("Attribute/GetDocumentAttributes?aId=1510&aVersion=1"))
     End Sub
 
     <Fact>

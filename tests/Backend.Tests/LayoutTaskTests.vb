@@ -76,10 +76,20 @@ Public Class LayoutTaskTests
     <Fact>
     Public Sub ReadsLayoutTypeMetadata()
         Assert.Contains("BomItem", Texts("LayoutDefinition/GetLayoutTypes", "Description"))
-        Assert.Equal({"Sample", "Method", "SpecSet"}, Host.Json("LayoutDefinition/GetLayoutTypeConfiguration?type=Sample")("ColumnKinds").Select(Function(k) k.ToString()))
+        Assert.Equal({"Sample", "Method", "SpecSet", "DynamicAttribute"}, Host.Json("LayoutDefinition/GetLayoutTypeConfiguration?type=Sample")("ColumnKinds").Select(Function(k) k.ToString()))
         Assert.Equal(120D, Host.Json("LayoutDefinition/GetBomHeaderLayoutWidth?aLayoutTypeId=1403&aLayoutTypeVersion=1").Value(Of Decimal))
         Assert.Equal({"Description"}, Texts("LayoutDefinition/GetSamplePropertiesForLayoutType?type=Sample", "Name"))
-        Assert.Empty(Host.Json("LayoutDefinition/GetButtonsForLayoutType?type=Sample"))
+        ' Attributes, location types, method cells and action-bar buttons of the store are columns of sample layouts; plants, material properties and attributes of material layouts.
+        Dim lNames = Function(aKind As String, aType As String) Texts($"LayoutDefinition/Get{aKind}ForLayoutType?type={aType}", "Name")
+        Assert.Equal({"Days since sampling"}, lNames("DynamicAttributes", "Sample"))
+        Assert.Equal({"Weight before", "Weight after", "Appearance", "Loss %"}, lNames("MethodCells", "Sample"))
+        Assert.Equal({"CancelMethods"}, lNames("Buttons", "Sample"))
+        Assert.Contains("Colour", lNames("Attributes", "Sample"))
+        Assert.Contains("Storage room", lNames("Locations", "Sample"))
+        Assert.Equal({"P03", "P01"}, lNames("Plants", "Material"))
+        Assert.Contains("MaterialValue", lNames("MaterialProperties", "Material"))
+        Assert.Contains("Colour", lNames("MaterialAttributes", "Material"))
+        Assert.Empty(lNames("Attributes", "Material").Concat(lNames("Plants", "Sample")))
         Assert.Equal({"Lab"}, Texts("LayoutDefinition/GetSpecSetsForLayoutType?layoutType=Sample&specSetType=Specification", "Name"))
         Assert.Equal({"Colour"}, Texts("LayoutDefinition/GetInfoFieldsForLayoutType?type=Sample", "Description"))
         Assert.Equal({"Compact", "Wide"}, Host.Json("LayoutDefinition/GetLayoutPreferenceConfiguration?type=Task")("Preferences").Select(Function(p) p.ToString()))
@@ -142,9 +152,10 @@ Public Class LayoutTaskTests
         lEditable("ShortDescription") = ""
         Assert.Equal(HttpStatusCode.BadRequest, Host.Send("TaskDefinition/Submit", Change(lEditable, lEditable)).Status)
         Assert.Contains("Today", Texts("TaskDefinition/GetDefaultValueFunctions", "Name"))
-        Assert.Contains("Shelf life", Texts("TaskDefinition/GetAttributeHeadersForTaskKeys", "ShortDescription"))
-        Assert.Equal(HttpStatusCode.OK, Host.Send("TaskDefinition/GetInfoFieldHeadersForTaskKeys").Status)
-        Assert.Equal(HttpStatusCode.OK, Host.Send("TaskDefinition/GetLocationTypesForTaskKeys").Status)
+        ' Keys filter on the active attribute definitions (once each), info fields and location types.
+        Assert.Equal({"Colour"}, Texts("TaskDefinition/GetAttributeHeadersForTaskKeys", "ShortDescription").Where(Function(a) a <> "Texture"))
+        Assert.Contains("Batch size", Texts("TaskDefinition/GetInfoFieldHeadersForTaskKeys", "ShortDescription"))
+        Assert.Contains("Storage room", Texts("TaskDefinition/GetLocationTypesForTaskKeys", "Description"))
     End Sub
 
     <Fact>

@@ -89,10 +89,20 @@ Public Class UserAccessTests
         Dim lRights = Function(aPath As String) Host.Json("AccessRight/" & aPath).Select(Function(r) r("UserProfile").ToString() & r("AccessRight").ToString()).ToArray()
         Assert.Equal({"1W", "2R"}, lRights("GetSampleAccessRights?aSampleId=1"))
         Assert.Equal({"1R"}, lRights("GetParameterAccessRights?aSampleId=1&aParameterGroup=2&aParameterGroupNode=1&aParameter=3&aParameterNode=1"))
-        Assert.Empty(lRights("GetMethodAccessRights?aSampleId=1&aParameterGroup=2&aParameterGroupNode=1&aParameter=3&aParameterNode=1&aMethod=4&aMethodNode=1"))
+        Assert.Equal({"2R"}, lRights("GetMethodAccessRights?aSampleId=1&aParameterGroup=2&aParameterGroupNode=1&aParameter=3&aParameterNode=1&aMethod=4&aMethodNode=1"))
         Assert.Equal({"2W"}, lRights("GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=SC"))
         Assert.Equal({"1W"}, lRights("GetSpecificationAccessRights?aId=40&aVersion=2"))
         Assert.Equal({"1R"}, lRights("GetParameterProfileAccessRights?aParameterProfileId=7&aVersion=1&aContext=2&aContextKey1=A&aContextKey2=&aContextKey3=&aContextKey4=&aContextKey5="))
+        For Each lPath In {"GetPlateAccessRights?aPlateId=1", "GetWorkflowAccessRights?aWorkflowId=1", "GetRequestAccessRights?aRequestId=100", "GetSchedulerAccessRights?aSchedulerId=1",
+                           "GetParameterGroupAccessRights?aSampleId=1&aParameterGroup=20&aParameterGroupNode=1", "GetSpecificationInfoCardAccessRights?aParentId=500&aParentVersion=1&aInfoCardId=60&aInfoCardNodeNumber=1",
+                           "GetInfoCardAccessRights?aParentId=100&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=RQ", "GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=WS",
+                           "GetInfoCardAccessRights?aParentId=7200&aInfoCardId=601&aInfoCardNodeNumber=1&aParentType=PL", "GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=WF",
+                           "GetSampleTypeAccessRights?aSampleTypeId=10&aVersion=1", "GetSchedulerTemplateAccessRights?aSchedulerTemplateId=2&aVersion=1", "GetWorksheetTypeAccessRights?aWorksheetTypeId=1&aVersion=1",
+                           "GetPlateTypeAccessRights?aPlateTypeId=1&aVersion=1", "GetWorkflowTemplateAccessRights?aWorkflowTemplateId=1&aVersion=1", "GetRequestTemplateAccessRights?aRequestTemplateId=60&aVersion=1",
+                           "GetDocumentAccessRights?aDocumentId=1510&aDocumentVersion=2"}
+            Assert.Equal({"2R"}, lRights(lPath))
+        Next
+        Assert.Empty(lRights("GetDocumentAccessRights?aDocumentId=1510&aDocumentVersion=1"))
         ' An info card parent type other than SC, RQ, WS, PL or WF gives a null body.
         Assert.Equal(JTokenType.Null, Host.Json("AccessRight/GetInfoCardAccessRights?aParentId=1&aInfoCardId=5&aInfoCardNodeNumber=1&aParentType=XX").Type)
     End Sub

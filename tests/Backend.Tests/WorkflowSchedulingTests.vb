@@ -87,9 +87,10 @@ Public Class WorkflowSchedulingTests
     Public Sub BrowsesWorkflowsInAGridAndSavesGridEdits()
         Assert.Equal({"1"}, Ids(Host.Json("Workflows/Get?filter[0].Field=Id&filter[0].Value=1&expression=batch&$top=10")("Value")))
         ' The grid saves the info fields of the rows flagged for saving; other rows come back as sent.
-        Dim lRow = New With {.Id = 502, .Version = 1, .ShouldSaveChanges = True, .InfoFields = {New With {.Id = 631, .Specification = 502, .SpecificationVersion = 1, .InfoCard = 63, .InfoCardNodeNumber = 1, .InfoFieldValue = "sliced"}}}
-        Dim lAnswer = Host.Json("Workflows/Submit", {New With {.Id = 0, .Entity = lRow, .OriginalEntity = lRow}, New With {.Id = 1, .Entity = New With {.Id = 502, .TransactionId = CType(Nothing, Decimal?)}, .OriginalEntity = New With {.Id = 502}}})
+        Dim lRow = New With {.Id = 502, .Version = 1, .ShouldSaveChanges = True, .InfoFields = {New With {.Id = 631, .Specification = 502, .SpecificationVersion = 1, .InfoCard = 63, .InfoCardNodeNumber = 1, .InfoFieldValue = "grated"}}}
+        Dim lAnswer = Host.Json("Workflows/Submit", {New With {.Id = 0, .Entity = lRow, .OriginalEntity = New With {.Id = 502}}, New With {.Id = 1, .Entity = New With {.Id = 502, .TransactionId = CType(Nothing, Decimal?)}, .OriginalEntity = New With {.Id = 502}}})
         Assert.Equal({"Float", "Null"}, lAnswer.Select(Function(e) e("Entity")("TransactionId").Type.ToString()))
+        Assert.Equal("grated", Host.Json("SpecificationInfoCards/GetSpecificationInfoFieldsLazy?aSpecId=502&aVersion=1&aInfoCardNodeNumber=1")(0)("InfoFieldValue").ToString())
     End Sub
 
     <Fact>
