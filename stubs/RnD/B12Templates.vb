@@ -117,6 +117,11 @@ Namespace RnD.BusinessLayer
         Public Function CreateWorkflowTemplate() As WorkflowTemplateFullDTO
             Return New WorkflowTemplateFullDTO With {.Version = 1D, .Active = True}
         End Function
+        ' A new version starts inactive.
+        Public Shadows Function CreateNewVersion(aId As Decimal?, aVersion As Decimal?) As WorkflowTemplateFullDTO
+            CreateNewVersion = MyBase.CreateNewVersion(aId, aVersion)
+            CreateNewVersion.Active = False
+        End Function
         Public Sub UpdateWorkflowTemplate(aTemplate As WorkflowTemplateFullDTO, aOriginal As WorkflowTemplateFullDTO)
             Save(aTemplate)
         End Sub

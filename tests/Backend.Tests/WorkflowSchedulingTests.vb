@@ -43,6 +43,8 @@ Public Class WorkflowSchedulingTests
         Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplate/GetHeaders?$filter=Attributes/any(a: a/Value eq 'QA')")))
         ' Only active templates are offered.
         Assert.Equal({"1"}, Ids(Host.Json("WorkflowTemplate/GetWorkflowTemplates?filter[0].Field=Description&filter[0].Operator=contains&filter[0].Value=release&$top=10")))
+        ' A new version starts inactive, so the new template is offered once.
+        Assert.Single(Host.Json("WorkflowTemplate/GetWorkflowTemplates?filter[0].Field=Description&filter[0].Operator=contains&filter[0].Value=New&$top=10"))
     End Sub
 
     <Fact>
