@@ -536,6 +536,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub Cancel(aSample As Decimal?)
             Uow.EditSample(aSample).Status = SampleParameterGroups.CancelledStatus
+            Uow.SaveChanges()
         End Sub
     End Class
 
@@ -607,6 +608,7 @@ Namespace RnD.BusinessLayer
             If lGroup Is Nothing Then Throw New BusinessException($"Parameter group {aGroup.Id} does not exist.")
             lGroup.Status = CancelledStatus
             Save(lGroup)
+            Uow.SaveChanges()
         End Sub
 
         Public Function ReanalyseParameterGroup(aGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
@@ -675,6 +677,7 @@ Namespace RnD.BusinessLayer
             Dim lStored = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
             lStored.Status = SampleParameterGroups.CancelledStatus
             Save(lStored)
+            Uow.SaveChanges()
         End Sub
 
         Public Sub ReanalyseParameter(aParameter As ParameterFullDTO)

@@ -16,6 +16,10 @@ Public Class SampleTests
         Dim lAnswer = Host.Send("ParameterGroup/GetParameters?aSampleId=1&aParameterGroup=20&aParameterGroupNode=1")
         Assert.Equal(HttpStatusCode.Unauthorized, lAnswer.Status)
         Assert.Contains("No user license available for InterLimsClient", lAnswer.Body)
+        ' So are the cancels (whose saving no request can reach).
+        For Each lCancel In {"Sample/Cancel", "Parameter/Cancel", "ParameterGroup/Cancel"}
+            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lCancel, 1).Status)
+        Next
     End Sub
 
     <Fact>
