@@ -594,7 +594,7 @@ Namespace RnD.BusinessLayer
             Return All().AsQueryable()
         End Function
         Public Function GetRequestTemplatesHeader(aOptions As ODataQueryOptions(Of RequestTemplateFullDTO)) As IEnumerable(Of RequestTemplateFullDTO)
-            Return aOptions.ApplyTo(All().Select(Function(t) New RequestTemplateFullDTO With {.Id = t.Id, .Version = t.Version, .ShortDescription = t.ShortDescription, .Description = t.Description, .RequestType = t.RequestType, .Active = t.Active}).AsQueryable()).Cast(Of RequestTemplateFullDTO)()
+            Return aOptions.ApplyTo(All().Select(Function(t) New RequestTemplateFullDTO With {.Id = t.Id, .Version = t.Version, .ShortDescription = t.ShortDescription, .Description = t.Description, .RequestType = t.RequestType, .Active = t.Active, .Training = t.Training, .LastScheduled = t.LastScheduled}).AsQueryable()).Cast(Of RequestTemplateFullDTO)()
         End Function
         Public Overloads Function GetHeaders(aTemplate As Decimal, aVersion As Decimal) As List(Of AttributeDTO)
             Return Uow.RequestTemplate.GetFull(aTemplate, aVersion).Attributes

@@ -123,6 +123,7 @@ Public Class RequestTests
         Assert.Equal("Milk release", Host.Json("RequestTemplate/GetFull/60?version=1")("Description").ToString())
         Assert.Contains(61D, Ids("RequestTemplate/GetRequestTemplatesFull"))
         Assert.Equal({61D}, Ids("RequestTemplate/GetHeaders?$filter=RequestType eq 'STAB'"))
+        Assert.Equal({60D}, Ids("RequestTemplate/GetHeaders?$filter=Training"))
         Assert.Equal("dairy", Host.Json("RequestTemplate/GetRequestTemplateAttributes/60?version=1").Single()("Value").ToString())
         Assert.Equal(2, Host.Json("RequestTemplate/GetRequestTemplateSampleTypeFull?rqid=60&rqversion=1&stid=10&seq=1")("Counter").Value(Of Integer))
         Assert.Equal({10D}, Ids("RequestTemplate/GetRequestTemplateSampleTypeHeaders/60?version=1", "SampleType"))
@@ -138,7 +139,7 @@ Public Class RequestTests
         Assert.Equal(2D, Host.Json($"RequestTemplate/CreateNewVersion/{lId}?version=1")("Version").Value(Of Decimal))
         Assert.Equal(2D, Host.Json($"RequestTemplate/GetEditableVersion/{lId}")("Version").Value(Of Decimal))
         Host.Json("RequestTemplate/UpdateLastScheduled", New With {.Id = lId, .Version = 2, .LastScheduled = "2026-04-01T00:00:00"})
-        Assert.StartsWith("2026-04-01", Text(Host.Json($"RequestTemplate/GetFull/{lId}?version=2")("LastScheduled")))
+        Assert.StartsWith("2026-04-01", Text(Host.Json($"RequestTemplate/GetHeaders?$filter=Id eq {lId} and Version eq 2")(0)("LastScheduled")))
         Assert.Equal("RT-NEW", Host.Json($"RequestTemplate/GetFull/{lId}?version=1")("ShortDescription").ToString())
     End Sub
 
