@@ -463,10 +463,12 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function Create(aSampleType As Decimal?, aVersion As Decimal?, aFilter As List(Of TaskFilterDTO)) As SampleFullDTO
+            Uow.SampleType.GetFull(aSampleType, aVersion)
             Return Store(Fill(New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion}, aFilter))
         End Function
 
         Public Function PlanSample(aSampleType As Decimal?, aVersion As Decimal?, aReferenceDate As Date, aNumber As Decimal, aTask As Object) As List(Of SampleFullDTO)
+            Uow.SampleType.GetFull(aSampleType, aVersion)
             Return Enumerable.Range(0, CInt(aNumber)).Select(Function(i) Store(New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion, .PlannedDate = aReferenceDate})).ToList()
         End Function
 

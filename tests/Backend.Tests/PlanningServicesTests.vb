@@ -40,6 +40,7 @@ Public Class PlanningServicesTests
         Dim lRequests = Ids(Soap("Planner", "PlanRequest", $"<aRequestTemplateId>60</aRequestTemplateId><aRequestTemplateVersion>1</aRequestTemplateVersion>{ReferenceDateXml}<aNumberOfRequests>1</aNumberOfRequests>{TaskXml}"), "RequestFullDTO")
         Assert.Equal(60D, Host.Json($"Request/GetRequest/{CDec(lRequests.Single())}")("RequestTemplate").Value(Of Decimal))
         ' A failure reaches the caller as a fault.
+        Soap("Planner", "PlanSample", $"<aSampleTypeId>999</aSampleTypeId><aSampleTypeVersion>1</aSampleTypeVersion>{ReferenceDateXml}<aNumberOfSamples>1</aNumberOfSamples>{TaskXml}", HttpStatusCode.InternalServerError)
         Assert.NotEmpty(Soap("Planner", "PlanRequest", $"<aRequestTemplateId>999</aRequestTemplateId><aRequestTemplateVersion>1</aRequestTemplateVersion>{ReferenceDateXml}<aNumberOfRequests>1</aNumberOfRequests>{TaskXml}", HttpStatusCode.InternalServerError).Elements().Where(Function(e) e.Name.LocalName = "Fault"))
     End Sub
 
