@@ -185,6 +185,7 @@ Namespace RnD.BusinessLayer
         End Function
 
         Private Sub Record(aId As Decimal, aVersion As Decimal?, aSource As String, ParamArray aKeys As Object())
+            If Find(aId, aVersion) Is Nothing Then Throw New KeyNotFoundException($"Document {aId} version {aVersion} does not exist.")
             Uow.Table(Of DocumentDownloadDTO)().Save(New DocumentDownloadDTO With {.Document = aId, .DocumentVersion = aVersion, .Source = aSource, .Keys = String.Join(",", aKeys.Select(AddressOf DataStore.KeyText)), .User = Uow.User.DatabaseUser})
         End Sub
         Public Sub DownloadDocument(aId As Decimal, aVersion As Decimal?)
