@@ -463,10 +463,12 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function Create(aSampleType As Decimal?, aVersion As Decimal?, aFilter As List(Of TaskFilterDTO)) As SampleFullDTO
+            Uow.SampleType.GetFull(aSampleType, aVersion)
             Return Store(Fill(New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion}, aFilter))
         End Function
 
         Public Function PlanSample(aSampleType As Decimal?, aVersion As Decimal?, aReferenceDate As Date, aNumber As Decimal, aTask As Object) As List(Of SampleFullDTO)
+            Uow.SampleType.GetFull(aSampleType, aVersion)
             Return Enumerable.Range(0, CInt(aNumber)).Select(Function(i) Store(New SampleFullDTO With {.SampleType = aSampleType, .SampleTypeVersion = aVersion, .PlannedDate = aReferenceDate})).ToList()
         End Function
 
@@ -536,6 +538,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub Cancel(aSample As Decimal?)
             Uow.EditSample(aSample).Status = SampleParameterGroups.CancelledStatus
+            Uow.SaveChanges()
         End Sub
     End Class
 
@@ -607,6 +610,7 @@ Namespace RnD.BusinessLayer
             If lGroup Is Nothing Then Throw New BusinessException($"Parameter group {aGroup.Id} does not exist.")
             lGroup.Status = CancelledStatus
             Save(lGroup)
+            Uow.SaveChanges()
         End Sub
 
         Public Function ReanalyseParameterGroup(aGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
@@ -675,6 +679,7 @@ Namespace RnD.BusinessLayer
             Dim lStored = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
             lStored.Status = SampleParameterGroups.CancelledStatus
             Save(lStored)
+            Uow.SaveChanges()
         End Sub
 
         Public Sub ReanalyseParameter(aParameter As ParameterFullDTO)
