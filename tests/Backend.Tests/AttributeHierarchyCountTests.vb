@@ -28,7 +28,7 @@ Public Class AttributeHierarchyCountTests
         ' An attribute without a short description is refused; reading a record's attributes needs a user licence.
         lNew("ShortDescription") = ""
         Assert.NotEqual(HttpStatusCode.OK, Host.Send("Attribute/Submit", {New With {.Id = 0, .Operation = 1, .Entity = lNew, .OriginalEntity = lNew}}).Status)
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Attribute/GetSampleAttributes?aSampleId=1").Status)
+        Host.LicenceRefuses("Attribute/GetSampleAttributes?aSampleId=1")
         ' Workflows, documents, types, templates and profiles carry the attributes attached under their own keys.
         Dim lContext = "aContext=0&aContextKey1=&aContextKey2=&aContextKey3=&aContextKey4=&aContextKey5="
         For Each lPath In {"WorkflowAttributes?aId=1", "DocumentAttributes?aId=1510&aVersion=2", "SampleTypeAttributes?aSampleTypeId=10&aVersion=1", "SchedulerTemplateAttributes?aSchedulerTemplateId=2&aVersion=1",

@@ -43,7 +43,7 @@ Public Class DefinitionsProtocolTests
         Assert.Equal("2", Host.Json($"Protocol/GetEditableVersion?id={lId}")("Version").ToString())
         Assert.Equal("Stability 12 months", Host.Json($"Protocol/GetFull?id={lId}&version=1")("Description").ToString())
         ' Listing protocols needs a licence.
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Protocols/Get?filter[0].Field=Description&filter[0].Value=x").Status)
+        Host.LicenceRefuses("Protocols/Get?filter[0].Field=Description&filter[0].Value=x")
     End Sub
 
     <Fact>

@@ -54,7 +54,7 @@ Public Class RequestTests
     Public Sub AssignsAndRemovesSamplesSubRequestsAndObjects()
         Dim lId = Host.Json("Request/CopyRequest/100")("Id").Value(Of Decimal)
         ' Licensed: the licence stand-in refuses.
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send($"Request/GetAssignableSamples/{lId}").Status)
+        Host.LicenceRefuses($"Request/GetAssignableSamples/{lId}")
         Assert.Equal({61D}, Ids($"Request/GetAssignableRequests/{lId}?requestType=STAB", "RequestTemplate"))
         Assert.True(Host.Json($"Request/AssignSamples/{lId}?taskType=T&task=1", {New With {.SampleType = 11, .Version = 1, .Counter = 2}})("TransactionId").Value(Of Decimal) > 0)
         Assert.Equal({11D, 11D}, Ids($"Sample/GetRequestSamples/{lId}", "SampleType"))

@@ -18,7 +18,7 @@ Public Class SampleTests
         Assert.Contains("No user license available for InterLimsClient", lAnswer.Body)
         ' So are the cancels (whose saving no request can reach).
         For Each lCancel In {"Sample/Cancel", "Parameter/Cancel", "ParameterGroup/Cancel"}
-            Assert.Equal(HttpStatusCode.Unauthorized, Host.Send(lCancel, 1).Status)
+            Host.LicenceRefuses(lCancel, 1)
         Next
     End Sub
 
