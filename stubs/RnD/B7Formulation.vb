@@ -225,7 +225,7 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function GetFormulationMaterialUniqueID() As Decimal
-            Return Uow.NextUniqueId("FormulationMaterial", Uow.Table(Of FormulationMaterialDTO)().All().SelectMany(AddressOf Flatten).Select(Function(m) m.MaterialUniqueID).DefaultIfEmpty(0D).Max() + 1D)
+            Return Uow.NextUniqueId("FormulationMaterial", Uow.Table(Of FormulationMaterialDTO)().All().Concat(Uow.FWB.FormulaWorkbench.All().Select(Function(w) w.FormulationMaterial)).SelectMany(AddressOf Flatten).Select(Function(m) m.MaterialUniqueID).DefaultIfEmpty(0D).Max() + 1D)
         End Function
 
         Public Function GetPlantLocationTypeID() As Decimal

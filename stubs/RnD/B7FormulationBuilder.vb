@@ -155,11 +155,11 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Function GetFormulationBuilderMaterialUniqueID() As Decimal
-            Return Uow.NextUniqueId("FormulationBuilderMaterial")
+            Return Uow.NextUniqueId("FormulationBuilderMaterial", All().SelectMany(Function(s) s.Rows).Select(Function(x) CDec(If(x.Id, 0D))).DefaultIfEmpty(0D).Max() + 1D)
         End Function
 
         Public Function GetFormulationBuilderFormulationUniqueID() As Decimal
-            Return Uow.NextUniqueId("FormulationBuilderFormulation")
+            Return Uow.NextUniqueId("FormulationBuilderFormulation", All().SelectMany(Function(s) s.Columns).Select(Function(x) CDec(If(x.Id, 0D))).DefaultIfEmpty(0D).Max() + 1D)
         End Function
 
         ' An empty cell per formulation column, else aCells empty cells.

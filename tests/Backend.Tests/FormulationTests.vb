@@ -142,9 +142,12 @@ Public Class FormulationTests
     <Fact>
     Public Sub SavesAFormulationSheet()
         Dim lSheet = Host.Json("FormulationBuilder/LoadFormulationBuilder?aSheetId=1")
-        lSheet("Id") = Nothing : lSheet("Description") = "Chocolate trials 2"
+        lSheet("Id") = Nothing : lSheet("Description") = "Chocolate trials 2" : lSheet("Rows")(0)("Id") = 900 : lSheet("Columns")(0)("Id") = 900
         Dim lId = Host.Json("FormulationBuilder/Save", New With {.Sheet = lSheet})("Id").Value(Of Decimal)
         Assert.Equal("Chocolate trials 2", Host.Json($"FormulationBuilder/LoadFormulationBuilder?aSheetId={lId}")("Description").ToString())
+        ' New row and column ids are unused by any sheet.
+        Assert.True(Host.Json("FormulationBuilder/GetFormulationBuilderMaterialUniqueID").Value(Of Decimal) > 900)
+        Assert.True(Host.Json("FormulationBuilder/GetNewFormulationColumn?aSheetId=1&aCells=0")("Column")("Id").Value(Of Decimal) > 900)
     End Sub
 
     ' The request of formula workbench 100 as the workbench screen sends it.
@@ -158,6 +161,8 @@ Public Class FormulationTests
         Assert.Equal("Milk chocolate", Host.Json("Formulation/GetRequestFwbLazy/100")("FormulationMaterial")("Description").ToString())
         Assert.Equal(4D, Host.Json("Formulation/GetPlantLocationTypeID").Value(Of Decimal))
         Dim lId = Host.Json("Formulation/GetFormulationMaterialUniqueID").Value(Of Decimal)
+        ' Above the ids of workbench 100's materials (10-12).
+        Assert.True(lId > 12)
         Assert.Equal(lId + 1, Host.Json("Formulation/GetFormulationMaterialUniqueID").Value(Of Decimal))
         Assert.True(Host.Json("Formulation/GetFormulationFavoriteUniqueId").Value(Of Decimal) > 2)
     End Sub
