@@ -114,7 +114,7 @@ Namespace RnD.BusinessLayer
             Return All().Where(Function(c) c.Id = aId AndAlso Not c.Active).OrderByDescending(Function(c) c.Version).FirstOrDefault()
         End Function
         Public Function CreateChartType() As ChartTypeFullDTO
-            Return Save(New ChartTypeFullDTO With {.Version = 1})
+            Return New ChartTypeFullDTO With {.Version = 1}
         End Function
         Public Sub UpdateChartType(aChartType As ChartTypeFullDTO, aOriginal As ChartTypeFullDTO)
             Save(aChartType)

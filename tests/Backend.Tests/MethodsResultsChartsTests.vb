@@ -42,6 +42,11 @@ Public Class MethodsResultsChartsTests
         Dim lEmpty = Host.Json("ChartType/GetEmpty")
         Assert.Equal(1, lEmpty("Version").Value(Of Integer))
         Assert.False(lEmpty("Active").Value(Of Boolean))
+        ' Two new chart types are saved side by side.
+        Dim lSecond = Host.Json("ChartType/GetEmpty")
+        lEmpty("ShortDescription") = "P" : lSecond("ShortDescription") = "C"
+        Dim lIds = {lEmpty, lSecond}.Select(Function(t) Host.Json("ChartType/Submit", {New With {.Id = 0, .Entity = t, .OriginalEntity = t}})(0)("Entity")("Id").Value(Of Decimal)).ToArray()
+        Assert.Equal("P", Host.Json($"ChartType/GetFull?id={lIds(0)}&version=1")("ShortDescription").ToString())
         Dim lNew = Host.Json("ChartType/CreateNewVersion?id=2&version=1")
         Assert.Equal({"2", "False", "Histogram"}, {lNew("Version").ToString(), lNew("Active").ToString(), lNew("Description").ToString()})
         Assert.Equal(2, Host.Json("ChartType/GetEditableVersion?id=2")("Version").Value(Of Integer))
