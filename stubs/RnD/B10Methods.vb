@@ -138,7 +138,7 @@ Namespace RnD.BusinessLayer
         ' The method definitions of the parameter definition (any version for -1; of every parameter definition without an id).
         Private Function OfParameter(aId As Decimal?, aVersion As Decimal) As IEnumerable(Of MethodDefinitionFullDTO)
             Dim lIds = Uow.ParameterDefinition.All().Where(Function(p) aId Is Nothing OrElse (Equals(p.Id, aId) AndAlso (aVersion = -1 OrElse Equals(p.Version, CType(aVersion, Decimal?))))).SelectMany(Function(p) p.MethodDefinitions).ToList()
-            Return Uow.MethodDefinition.All().Where(Function(m) lIds.Contains(m.Id.GetValueOrDefault()))
+            Return Uow.MethodDefinition.Latest().Where(Function(m) lIds.Contains(m.Id.GetValueOrDefault()))
         End Function
         Public Overloads Function GetHeaders(aId As Decimal?, aVersion As Decimal) As IEnumerable(Of MethodDefinitionHeaderDTO)
             Return OfParameter(aId, aVersion).Select(AddressOf MethodDefinitionService.Header)
@@ -148,7 +148,7 @@ Namespace RnD.BusinessLayer
         End Function
         Public Function GetAssignableMethodDefinitions(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MixedMethodDTO)
             Dim lAssigned = OfParameter(aId, aVersion).Select(Function(m) m.Id).ToList()
-            Return Uow.MethodDefinition.All().Where(Function(m) m.Active AndAlso Not lAssigned.Contains(m.Id)).Select(Function(m) New MixedMethodDTO With {.Id = m.Id, .Parameter = aId, .MethodId = m.Id})
+            Return Uow.MethodDefinition.All().Where(Function(m) m.Active AndAlso Not lAssigned.Contains(m.Id)).GroupBy(Function(m) m.Id).Select(Function(g) New MixedMethodDTO With {.Id = g.Key, .Parameter = aId, .MethodId = g.Key})
         End Function
         Public Function GetSampleTypeMethodDefinition(aId As Decimal, aVersion As Decimal) As IEnumerable(Of MethodDefinitionHeaderDTO)
             Dim lProfiles = Uow.SampleType.GetFull(aId, aVersion).ParameterProfiles

@@ -131,9 +131,9 @@ Namespace RnD.BusinessLayer
         End Function
         ' Headers of the parameter definitions in the profiles with that id; all of them without one.
         Public Overloads Function GetHeaders(aParameterProfileId As Decimal?) As IEnumerable(Of ParameterDefinitionHeaderDTO)
-            If aParameterProfileId Is Nothing Then Return Definitions.Select(AddressOf Header)
+            If aParameterProfileId Is Nothing Then Return Uow.ParameterDefinition.Latest().Select(AddressOf Header)
             Dim lIds = Uow.Table(Of ParameterProfileFullDTO)().All().Where(Function(p) Equals(p.Id, aParameterProfileId)).SelectMany(Function(p) p.ParameterDefinitions).Select(Function(d) d.ParameterDefinition).ToList()
-            Return Definitions.Where(Function(d) lIds.Contains(d.Id)).Select(AddressOf Header)
+            Return Uow.ParameterDefinition.Latest().Where(Function(d) lIds.Contains(d.Id)).Select(AddressOf Header)
         End Function
         Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of ParameterDefinitionFullDTO)) As IEnumerable(Of ParameterDefinitionFullDTO)
             Return CType(aOqo.ApplyTo(Definitions.Select(Function(d) Samples.Copy(Of ParameterDefinitionFullDTO)(d)).Select(Function(d) Strip(d)).AsQueryable()), IQueryable(Of ParameterDefinitionFullDTO))
@@ -156,7 +156,7 @@ Namespace RnD.BusinessLayer
         End Function
         Public Function GetAssignableParameterDefinitions(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of MixedParameterDTO)
             Dim lAssigned = Profile(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ParameterDefinitions.Select(Function(d) d.ParameterDefinition).ToList()
-            Return Definitions.Where(Function(d) d.Active AndAlso Not lAssigned.Contains(d.Id)).Select(Function(d) New MixedParameterDTO With {.Id = d.Id, .Parameter = d.Id})
+            Return Definitions.Where(Function(d) d.Active AndAlso Not lAssigned.Contains(d.Id)).GroupBy(Function(d) d.Id).Select(Function(g) New MixedParameterDTO With {.Id = g.Key, .Parameter = g.Key})
         End Function
         Public Function GetAll(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of ParameterDefinitionFullDTO)
             Dim lAssigned = Profile(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ParameterDefinitions.Select(Function(d) d.ParameterDefinition).ToList()

@@ -89,6 +89,9 @@ Public Class DefinitionsProtocolTests
         Dim lId = Host.Json("ParameterDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
         Assert.Equal("2", Host.Json($"ParameterDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
         Assert.Equal("Viscosity", Host.Json($"ParameterDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
+        ' The pickers list it once.
+        Assert.Single(Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsHeader?aParameterProfileId="), "ShortDescription"), Function(d) d = "Viscosity")
+        Assert.Single(Texts(Host.Json("ParameterDefinition/GetParameterDefinitions?" & Profile), "Parameter"), Function(d) d = lId.ToString())
     End Sub
     <Fact>
     Public Sub BrowsesMethodDefinitions()
@@ -105,6 +108,12 @@ Public Class DefinitionsProtocolTests
         Dim lId = Host.Json("MethodDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
         Assert.Equal("2", Host.Json($"MethodDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
         Assert.Equal("Loss on drying", Host.Json($"MethodDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
+        ' The pickers list it once.
+        Assert.Single(Texts(Host.Json("MethodDefinition/GetMethodDefinitions?aParameterDefinitionId=52&aParameterDefinitionVersion=1"), "MethodId"), Function(m) m = lId.ToString())
+        Dim lParameter = Host.Json("ParameterDefinition/GetEmpty")
+        lParameter("ShortDescription") = "Water content" : lParameter("MethodDefinitions") = New JArray(lId)
+        Dim lParameterId = Host.Json("ParameterDefinition/Submit", {New With {.Entity = lParameter, .OriginalEntity = lParameter}})(0)("Entity")("Id").Value(Of Decimal)
+        Assert.Equal({"<Current>", "<Any>", "Loss on drying"}, Texts(Host.Json($"MethodDefinition/GetMethodDefinitionsHeader?aParameterDefinitionId={lParameterId}&aParameterDefinitionVersion="), "ShortDescription"))
     End Sub
 
     <Fact>
