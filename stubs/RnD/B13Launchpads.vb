@@ -102,7 +102,7 @@ Namespace RnD.BusinessLayer
             Dim lLaunchpad = Launchpads.Save(Samples.Copy(Of LaunchpadDTO)(aLaunchpad))
             aLaunchpad.Id = lLaunchpad.Id
             If aLaunchpad.Widgets Is Nothing Then lLaunchpad.Widgets = Nothing : Return
-            Widgets.All().Where(Function(w) w.Launchpad = lLaunchpad.Id AndAlso Not aLaunchpad.Widgets.Any(Function(n) n.Id = w.Id)).ToList().ForEach(AddressOf Widgets.Delete)
+            Widgets.All().Where(Function(w) w.Launchpad = lLaunchpad.Id AndAlso Not aLaunchpad.Widgets.Any(Function(n) Equals(n.Id, w.Id))).ToList().ForEach(AddressOf Widgets.Delete)
             For Each lWidget In aLaunchpad.Widgets
                 lWidget.Launchpad = lLaunchpad.Id
                 Widgets.Save(lWidget)
@@ -125,7 +125,7 @@ Namespace RnD.BusinessLayer
         End Sub
         Public Sub DiscardGlobalLaunchpad(aId As Decimal)
             Discard(aId)
-            For Each lChoice In Uow.Table(Of LaunchpadUserDTO)().All().Where(Function(c) c.Assigned = aId OrElse c.Active = aId)
+            For Each lChoice In Uow.Table(Of LaunchpadUserDTO)().All().Where(Function(c) Equals(c.Assigned, aId) OrElse Equals(c.Active, aId))
                 If lChoice.Assigned = aId Then lChoice.Assigned = Nothing
                 If lChoice.Active = aId Then lChoice.Active = Nothing
                 SaveChoice(lChoice)
@@ -177,7 +177,7 @@ Namespace RnD.BusinessLayer
                 lChoice.Assigned = aId
                 SaveChoice(lChoice)
             Next
-            For Each lUser In aUsers.Unassigned.Where(Function(u) UserChoice(u).Assigned = aId)
+            For Each lUser In aUsers.Unassigned.Where(Function(u) Equals(UserChoice(u).Assigned, aId))
                 Dim lChoice = UserChoice(lUser)
                 lChoice.Assigned = Nothing
                 SaveChoice(lChoice)

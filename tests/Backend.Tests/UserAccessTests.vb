@@ -129,13 +129,20 @@ Public Class UserAccessTests
 
     <Fact>
     Public Sub ManagesGlobalLaunchpads()
-        Dim lId = Host.Json("Launchpad/CreateGlobalLaunchpad", New With {.Description = "Pilot plant"})("Id").Value(Of Decimal)
+        Dim lId = Host.Json("Launchpad/CreateGlobalLaunchpad", New With {.Description = "Pilot plant", .Widgets = {New With {.Title = "Samples"}}})("Id").Value(Of Decimal)
         Assert.Contains(lId.ToString(), Ids(Host.Json("Launchpad/GetGlobalLaunchpads")))
+        ' A new widget placed before the existing one.
+        Dim lPilot = Host.Json($"Launchpad/GetLaunchpadById?id={lId}")
+        CType(lPilot("Widgets"), JArray).AddFirst(New JObject From {{"Title", "Notes"}})
+        Host.Json("Launchpad/Submit", {New With {.Entity = lPilot, .OriginalEntity = lPilot}})
+        Assert.Equal(2, Host.Json($"Launchpad/GetLaunchpadById?id={lId}")("Widgets").Count())
         Host.Json($"Launchpad/SetAssignedUsLp?id={lId}", New With {.Assigned = {1, 2}})
         Assert.Equal(lId, Host.Json("Launchpad/GetLaunchpadAssigned").Value(Of Decimal))
         Host.Json("Launchpad/SetLaunchpadUsPref?id=1", {2})
         Assert.Equal(1, Host.Json("Launchpad/GetLaunchpadPref").Value(Of Integer))
         Host.Json("Launchpad/SetLaunchpadUsPref?id=0", {2})
+        ' User 1 left with no launchpad, user 3 who has none.
+        Host.Json($"Launchpad/SetAssignedUsLp?id={lId}", New With {.Unassigned = {1, 3}})
         ' Discarding a launchpad unassigns it.
         Host.Json($"Launchpad/DiscardGlobalLaunchpad?id={lId}", "")
         Assert.DoesNotContain(lId.ToString(), Ids(Host.Json("Launchpad/GetGlobalLaunchpads")))
