@@ -149,7 +149,10 @@ Namespace RnD.BusinessLayer
     Public Class TimeZoneService
         Public Function ConvertToWindowsTimeZone(aIanaId As String) As TimeZoneInfo
             Dim lZone = TZConvert.GetTimeZoneInfo(aIanaId)
-            Return TimeZoneInfo.CreateCustomTimeZone(TZConvert.IanaToWindows(aIanaId), lZone.BaseUtcOffset, lZone.DisplayName, lZone.StandardName, lZone.DaylightName, lZone.GetAdjustmentRules().Where(Function(r) r.DateEnd >= Date.Today).Take(1).ToArray())
+            ' Mono's rules follow each other day on day (one ends on the day the next starts), which CreateCustomTimeZone refuses: the rules with daylight time stay, each ending before the next begins.
+            Dim lRules = lZone.GetAdjustmentRules().Where(Function(r) r.DaylightDelta <> TimeSpan.Zero).ToArray()
+            Return TimeZoneInfo.CreateCustomTimeZone(TZConvert.IanaToWindows(aIanaId), lZone.BaseUtcOffset, lZone.DisplayName, lZone.StandardName, lZone.DaylightName, lRules.Select(Function(r, i) If(i + 1 < lRules.Length AndAlso r.DateEnd >= lRules(i + 1).DateStart,
+                TimeZoneInfo.AdjustmentRule.CreateAdjustmentRule(r.DateStart, lRules(i + 1).DateStart.AddDays(-1), r.DaylightDelta, r.DaylightTransitionStart, r.DaylightTransitionEnd), r)).ToArray())
         End Function
     End Class
 

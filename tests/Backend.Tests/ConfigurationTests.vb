@@ -54,7 +54,10 @@ Public Class ConfigurationTests
     <Fact>
     Public Sub ChoosesATimeZone()
         Assert.Contains(Host.Json("TimeZone/AvailableTimeZones"), Function(z) z("TimeZoneId").ToString() = "Europe/Berlin")
-        Assert.Equal("W. Europe Standard Time", Host.Json("TimeZone/CorrespondentWindowsTimeZone?aIanaId=Europe/Berlin")("Id").ToString())
+        Dim lZone = Host.Json("TimeZone/CorrespondentWindowsTimeZone?aIanaId=Europe/Berlin")
+        Assert.Equal("W. Europe Standard Time", lZone("Id").ToString())
+        ' Summer time of more than one year: the zone keeps its rules.
+        Assert.True(lZone("AdjustmentRules").Count(Function(r) r("DaylightDelta").ToString() = "01:00:00") > 1)
     End Sub
 
     <Fact>
