@@ -170,7 +170,7 @@ Public Class FormulationTests
     <Fact>
     Public Sub BuildsTheFormulationTree()
         ' Licensed: the licence stand-in refuses.
-        Assert.Equal(HttpStatusCode.Unauthorized, Host.Send("Formulation/BuildFormulation", New With {.Request = Request(), .BomExplosionParameters = New With {.SpecId = 300}}).Status)
+        Host.LicenceRefuses("Formulation/BuildFormulation", New With {.Request = Request(), .BomExplosionParameters = New With {.SpecId = 300}})
         Dim lLoaded = Host.Json("Formulation/LoadDataForFormulationMaterial", New With {.Request = Request(), .Material = New With {.MaterialValue = "COCOA-01", .Quantity = 10}})
         Assert.Equal(110D, lLoaded("CalculationResults")("Total").Value(Of Decimal))
         Assert.Equal("Cocoa", lLoaded("FormulaWorkbench")("FormulationMaterial")("Materials")(2)("Description").ToString())
