@@ -15,8 +15,23 @@ Namespace RnD.BusinessLayer
     Partial Public Class InfoCardList
         ' The fields whose value differs from the original card's.
         Public Shared Function Changed(aCard As InfoCardFullDTO, aOriginal As InfoCardFullDTO) As List(Of InfoFieldDTO)
-            Return aCard.InfoFields.Where(Function(f) Not If(aOriginal?.InfoFields, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue)).Select(Function(f) Samples.Copy(Of InfoFieldDTO)(f)).ToList()
+            Return aCard.InfoFields.Where(Function(f) IsChanged(f, aOriginal?.InfoFields)).Select(Function(f) Samples.Copy(Of InfoFieldDTO)(f)).ToList()
         End Function
+        Public Shared Function IsChanged(aField As InfoFieldFullDTO, aOriginal As List(Of InfoFieldFullDTO)) As Boolean
+            Return Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, aField.Id) AndAlso o.InfoFieldValue = aField.InfoFieldValue)
+        End Function
+        ' The fields of one card; none when the object has no such card.
+        Public Shared Function CardFields(aCards As List(Of InfoCardFullDTO), aCard As Decimal?, aNode As Decimal?) As IQueryable(Of InfoFieldFullDTO)
+            Return aCards.Where(Function(c) Equals(c.Id, aCard) AndAlso Equals(c.InfoCardNodeNumber, aNode)).SelectMany(Function(c) c.InfoFields).AsQueryable()
+        End Function
+        ' Grid rows: each changed field is set on the stored cards that aCardsOf gives for it; aOwnerOf names that object in the error.
+        Public Shared Sub UpdateChanged(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO), aCardsOf As Func(Of InfoFieldFullDTO, List(Of InfoCardFullDTO)), aOwnerOf As Func(Of InfoFieldFullDTO, String))
+            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) IsChanged(f, aOriginal))
+                Dim lStored = CardFields(aCardsOf(lField), lField.InfoCard, lField.InfoCardNodeNumber).FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
+                If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on {aOwnerOf(lField)}.")
+                lStored.InfoFieldValue = lField.InfoFieldValue
+            Next
+        End Sub
     End Class
 
     Partial Public Class SampleService

@@ -155,7 +155,7 @@ Namespace RnD.BusinessLayer
         End Function
         ' Columns named by rows the store holds, offered to layouts of the one type that shows them.
         Private Shared Function Columns(aKind As String, aType As LayoutType, aShownOn As LayoutType, aNames As IEnumerable(Of String)) As IQueryable(Of PropertyMetadataDTO)
-            Return aNames.Where(Function(n) aType = aShownOn).Distinct().Select(Function(n) New PropertyMetadataDTO With {.Name = n, .Kind = aKind, .LayoutType = aType}).AsQueryable()
+            Return If(aType = aShownOn, aNames, Enumerable.Empty(Of String)()).Distinct().Select(Function(n) New PropertyMetadataDTO With {.Name = n, .Kind = aKind, .LayoutType = aType}).AsQueryable()
         End Function
         Public Function GetLayoutTypeConfiguration(aType As LayoutType) As LayoutConfigurationDTO
             Return New LayoutConfigurationDTO With {.LayoutType = aType, .ColumnKinds = Uow.Table(Of PropertyMetadataDTO)().All().Where(Function(p) p.LayoutType = aType).Select(Function(p) p.Kind).Distinct().ToList()}

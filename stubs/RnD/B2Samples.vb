@@ -558,15 +558,10 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Public Function GetLazy(aSample As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?) As IQueryable(Of InfoFieldFullDTO)
-            Return Uow.Sample.GetSampleInfoCards(aSample).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
+            Return InfoCardList.CardFields(Uow.Sample.GetSampleInfoCards(aSample).InfoCards, aInfoCard, aNodeNumber)
         End Function
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
-                Dim lCard = Uow.EditSample(lField.Sample).InfoCards.FirstOrDefault(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber))
-                Dim lStored = lCard?.InfoFields.FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
-                If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on sample {lField.Sample}.")
-                lStored.InfoFieldValue = lField.InfoFieldValue
-            Next
+            InfoCardList.UpdateChanged(aFields, aOriginal, Function(f) Uow.EditSample(f.Sample).InfoCards, Function(f) $"sample {f.Sample}")
         End Sub
     End Class
 

@@ -506,14 +506,10 @@ Namespace RnD.BusinessLayer
             Return Uow.Request.GetInfoDetailsLazy(aRequest).InfoCards.AsQueryable()
         End Function
         Public Function GetLazy(aRequest As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?, aEvaluate As Boolean) As IQueryable(Of InfoFieldFullDTO)
-            Return Uow.Request.GetInfoDetails(aRequest).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
+            Return InfoCardList.CardFields(Uow.Request.GetInfoDetails(aRequest).InfoCards, aInfoCard, aNodeNumber)
         End Function
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
-                Dim lStored = Uow.EditRequest(lField.Request).InfoCards.Where(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber)).SelectMany(Function(c) c.InfoFields).FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
-                If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on request {lField.Request}.")
-                lStored.InfoFieldValue = lField.InfoFieldValue
-            Next
+            InfoCardList.UpdateChanged(aFields, aOriginal, Function(f) Uow.EditRequest(f.Request).InfoCards, Function(f) $"request {f.Request}")
         End Sub
         Public Sub UpdateAttributes(aRequest As RequestGridRowDTO, aOriginal As RequestGridRowDTO)
             If Samples.Changed(aRequest.Attributes, aOriginal.Attributes) Then Uow.EditRequest(aRequest.Id).Attributes = aRequest.Attributes

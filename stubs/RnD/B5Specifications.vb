@@ -536,7 +536,7 @@ Namespace RnD.BusinessLayer
         End Function
 
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
+            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) InfoCardList.IsChanged(f, aOriginal))
                 Dim lStored = EditCard(lField.Specification, lField.SpecificationVersion, lField.InfoCard, lField.InfoCardNodeNumber).InfoFields.FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
                 If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on specification {lField.Specification}.")
                 lStored.InfoFieldValue = lField.InfoFieldValue

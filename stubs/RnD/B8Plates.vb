@@ -205,14 +205,10 @@ Namespace RnD.BusinessLayer
             Return Uow.Plate.GetInfoDetailsLazy(aPlate).InfoCards.AsQueryable()
         End Function
         Public Function GetLazy(aPlate As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?) As IQueryable(Of InfoFieldFullDTO)
-            Return Uow.Plate.GetFull(aPlate).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
+            Return InfoCardList.CardFields(Uow.Plate.GetFull(aPlate).InfoCards, aInfoCard, aNodeNumber)
         End Function
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
-                Dim lStored = Uow.EditPlate(lField.Plate).InfoCards.Where(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber)).SelectMany(Function(c) c.InfoFields).FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
-                If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on plate {lField.Plate}.")
-                lStored.InfoFieldValue = lField.InfoFieldValue
-            Next
+            InfoCardList.UpdateChanged(aFields, aOriginal, Function(f) Uow.EditPlate(f.Plate).InfoCards, Function(f) $"plate {f.Plate}")
         End Sub
         Public Sub UpdateAttributes(aPlate As PlateGridRowDTO, aOriginal As PlateGridRowDTO)
             If Samples.Changed(aPlate.Attributes, aOriginal.Attributes) Then Uow.EditPlate(aPlate.Id).Attributes = aPlate.Attributes

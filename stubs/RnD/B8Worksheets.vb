@@ -218,14 +218,10 @@ Namespace RnD.BusinessLayer
             Return Uow.Worksheet.GetInfoDetailsLazy(aWorksheet).InfoCards.AsQueryable()
         End Function
         Public Function GetLazy(aWorksheet As Decimal?, aInfoCard As Decimal?, aNodeNumber As Decimal?) As IQueryable(Of InfoFieldFullDTO)
-            Return Uow.Worksheet.GetFull(aWorksheet).InfoCards.Where(Function(c) Equals(c.Id, aInfoCard) AndAlso Equals(c.InfoCardNodeNumber, aNodeNumber)).SelectMany(Function(c) c.InfoFields).AsQueryable()
+            Return InfoCardList.CardFields(Uow.Worksheet.GetFull(aWorksheet).InfoCards, aInfoCard, aNodeNumber)
         End Function
         Public Sub UpdateInfoFields(aFields As List(Of InfoFieldFullDTO), aOriginal As List(Of InfoFieldFullDTO))
-            For Each lField In If(aFields, New List(Of InfoFieldFullDTO)).Where(Function(f) Not If(aOriginal, New List(Of InfoFieldFullDTO)).Any(Function(o) Equals(o.Id, f.Id) AndAlso o.InfoFieldValue = f.InfoFieldValue))
-                Dim lStored = Uow.EditWorksheet(lField.Worksheet).InfoCards.Where(Function(c) Equals(c.Id, lField.InfoCard) AndAlso Equals(c.InfoCardNodeNumber, lField.InfoCardNodeNumber)).SelectMany(Function(c) c.InfoFields).FirstOrDefault(Function(f) Equals(f.Id, lField.Id))
-                If lStored Is Nothing Then Throw New BusinessException($"Info field {lField.Id} is not on worksheet {lField.Worksheet}.")
-                lStored.InfoFieldValue = lField.InfoFieldValue
-            Next
+            InfoCardList.UpdateChanged(aFields, aOriginal, Function(f) Uow.EditWorksheet(f.Worksheet).InfoCards, Function(f) $"worksheet {f.Worksheet}")
         End Sub
         Public Sub UpdateAttributes(aWorksheet As WorksheetGridRowDTO, aOriginal As WorksheetGridRowDTO)
             If Samples.Changed(aWorksheet.Attributes, aOriginal.Attributes) Then Uow.EditWorksheet(aWorksheet.Id).Attributes = aWorksheet.Attributes
