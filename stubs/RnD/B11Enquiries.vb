@@ -107,9 +107,7 @@ Namespace RnD.BusinessLayer
         End Function
         Public Sub Update(aEnquiry As EnquiryFullDTO, aOriginal As EnquiryFullDTO)
             Dim lEnquiry = Uow.EditEnquiry(aEnquiry.Id)
-            For Each lProperty In GetType(EnquiryFullDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId"}.Contains(p.Name))
-                If Not Samples.Same(lProperty.GetValue(aEnquiry), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lEnquiry, lProperty.GetValue(aEnquiry))
-            Next
+            Samples.SetDiffering(Of EnquiryFullDTO)(lEnquiry, aEnquiry, aOriginal, Function(a, b) Not Samples.Same(a, b))
         End Sub
 
         Public Function GetConfiguredInfoProfiles(aId As Decimal?, aVersion As Decimal?) As List(Of InfoProfileHeaderDTO)

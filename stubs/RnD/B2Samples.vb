@@ -398,6 +398,13 @@ Namespace RnD.BusinessLayer
             Return aValue IsNot Nothing AndAlso Not (TypeOf aValue Is ICollection AndAlso DirectCast(aValue, ICollection).Count = 0) AndAlso Not Same(aValue, aOriginal)
         End Function
 
+        ' Sets on aTarget each writable property of T (but the keys and aSkip) whose value in aItem differs from aOriginal's as aDiffers tells.
+        Public Shared Sub SetDiffering(Of T)(aTarget As Object, aItem As T, aOriginal As T, aDiffers As Func(Of Object, Object, Boolean), ParamArray aSkip As String())
+            For Each lProperty In GetType(T).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId"}.Concat(aSkip).Contains(p.Name))
+                If aDiffers(lProperty.GetValue(aItem), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(aTarget, lProperty.GetValue(aItem))
+            Next
+        End Sub
+
         Private Function Matching(aCondition As Func(Of SampleFullDTO, Boolean)) As IQueryable(Of SampleFullDTO)
             Return All().Where(aCondition).Select(Function(s) Copy(Of SampleFullDTO)(s)).ToList().AsQueryable()
         End Function
@@ -524,16 +531,12 @@ Namespace RnD.BusinessLayer
 
         Public Sub UpdateSample(aSample As SampleFullDTO, aOriginal As SampleFullDTO)
             Dim lSample = Uow.EditSample(aSample.Id)
-            For Each lProperty In GetType(SampleFullDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId", "ParameterGroups"}.Contains(p.Name))
-                If Not Samples.Same(lProperty.GetValue(aSample), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSample, lProperty.GetValue(aSample))
-            Next
+            Samples.SetDiffering(Of SampleFullDTO)(lSample, aSample, aOriginal, Function(a, b) Not Samples.Same(a, b), "ParameterGroups")
         End Sub
 
         Public Sub UpdateSampleStandardProperties(aSample As SampleGridRowDTO, aOriginal As SampleGridRowDTO)
             Dim lSample = Uow.EditSample(aSample.Id)
-            For Each lProperty In GetType(SampleHeaderDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId"}.Contains(p.Name))
-                If Samples.Changed(lProperty.GetValue(aSample), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSample, lProperty.GetValue(aSample))
-            Next
+            Samples.SetDiffering(Of SampleHeaderDTO)(lSample, aSample, aOriginal, AddressOf Samples.Changed)
         End Sub
 
         Public Sub Cancel(aSample As Decimal?)

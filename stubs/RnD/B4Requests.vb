@@ -440,9 +440,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub UpdateRequest(aRequest As RequestFullDTO, aOriginal As RequestFullDTO)
             Dim lRequest = Uow.EditRequest(aRequest.Id)
-            For Each lProperty In GetType(RequestFullDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "TypeName", "TransactionId"}.Contains(p.Name))
-                If Not Samples.Same(lProperty.GetValue(aRequest), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lRequest, lProperty.GetValue(aRequest))
-            Next
+            Samples.SetDiffering(Of RequestFullDTO)(lRequest, aRequest, aOriginal, Function(a, b) Not Samples.Same(a, b))
         End Sub
 
         ' Cancelling is done at once, in its own transaction.

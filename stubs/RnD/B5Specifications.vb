@@ -256,9 +256,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub UpdateStandardProperties(aSpecification As SpecificationGridRowDTO, aOriginal As SpecificationGridRowDTO)
             Dim lSpecification = Uow.EditSpecification(aSpecification.Id, aSpecification.Version)
-            For Each lProperty In GetType(SpecificationHeaderDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "Version", "TypeName", "TransactionId", "Plants"}.Contains(p.Name))
-                If Samples.Changed(lProperty.GetValue(aSpecification), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSpecification, lProperty.GetValue(aSpecification))
-            Next
+            Samples.SetDiffering(Of SpecificationHeaderDTO)(lSpecification, aSpecification, aOriginal, AddressOf Samples.Changed, "Version", "Plants")
         End Sub
 
         Public Function GetSpecificationInfoCards(aId As Decimal?, aVersion As Decimal?) As IQueryable(Of InfoCardFullDTO)
@@ -417,9 +415,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub Update(aSpecification As SpecificationFullDTO, aOriginal As SpecificationFullDTO)
             Dim lSpecification = Uow.EditSpecification(aSpecification.Id, aSpecification.Version)
-            For Each lProperty In GetType(SpecificationFullDTO).GetProperties().Where(Function(p) p.CanWrite AndAlso Not {"Id", "Version", "TypeName", "TransactionId", "UNIQUE_ID"}.Contains(p.Name))
-                If Not Samples.Same(lProperty.GetValue(aSpecification), lProperty.GetValue(aOriginal)) Then lProperty.SetValue(lSpecification, lProperty.GetValue(aSpecification))
-            Next
+            Samples.SetDiffering(Of SpecificationFullDTO)(lSpecification, aSpecification, aOriginal, Function(a, b) Not Samples.Same(a, b), "Version", "UNIQUE_ID")
         End Sub
 
         Public Sub ChangeFrame(aId As Decimal?, aVersion As Decimal?, aFrame As Decimal?, aFrameVersion As Decimal?, aContext As Decimal?)
