@@ -160,7 +160,7 @@ Namespace RnD.BusinessLayer
         End Function
         Public Function GetAll(aId As Decimal, aVersion As Decimal, aContext As Decimal, aKey1 As String, aKey2 As String, aKey3 As String, aKey4 As String, aKey5 As String) As IEnumerable(Of ParameterDefinitionFullDTO)
             Dim lAssigned = Profile(aId, aVersion, aContext, aKey1, aKey2, aKey3, aKey4, aKey5).ParameterDefinitions.Select(Function(d) d.ParameterDefinition).ToList()
-            Return Definitions.Where(Function(d) lAssigned.Contains(d.Id))
+            Return Uow.ParameterDefinition.Latest().Where(Function(d) lAssigned.Contains(d.Id))
         End Function
     End Class
 

@@ -87,7 +87,12 @@ Public Class DefinitionsProtocolTests
         Dim lEmpty = Host.Json("ParameterDefinition/GetEmpty")
         lEmpty("ShortDescription") = "Viscosity"
         Dim lId = Host.Json("ParameterDefinition/Submit", {New With {.Entity = lEmpty, .OriginalEntity = lEmpty}})(0)("Entity")("Id").Value(Of Decimal)
+        Dim lProfile = Host.Json("ParameterProfile/GetEmpty")
+        lProfile("ParameterDefinitions") = JArray.FromObject({New With {.ParameterDefinition = lId, .Sequence = 1}})
+        Dim lProfileId = Host.Json("ParameterProfile/Submit", {New With {.Entity = lProfile, .OriginalEntity = lProfile}})(0)("Entity")("Id").Value(Of Decimal)
         Assert.Equal("2", Host.Json($"ParameterDefinition/CreateNewVersion?id={lId}&version=1")("Version").ToString())
+        ' The profile's full list holds the assigned definition once, in its new version.
+        Assert.Equal({"2"}, Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsFull?" & Profile.Replace("=61", $"={lProfileId}")), "Version"))
         Assert.Equal("Viscosity", Host.Json($"ParameterDefinition/GetEditableVersion?id={lId}")("ShortDescription").ToString())
         ' The pickers list it once.
         Assert.Single(Texts(Host.Json("ParameterDefinition/GetParameterDefinitionsHeader?aParameterProfileId="), "ShortDescription"), Function(d) d = "Viscosity")
