@@ -36,16 +36,8 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedEnquiries As New Dictionary(Of Decimal, EnquiryFullDTO)
-
         Public Function EditEnquiry(aId As Decimal?) As EnquiryFullDTO
-            Dim lEnquiry As EnquiryFullDTO = Nothing
-            If Not mEditedEnquiries.TryGetValue(CDec(If(aId, 0D)), lEnquiry) Then
-                lEnquiry = SCC.Enquiry.GetFull(aId)
-                Table(Of EnquiryFullDTO)().Save(lEnquiry)
-                mEditedEnquiries(aId) = lEnquiry
-            End If
-            Return lEnquiry
+            Return Edited(CDec(If(aId, 0D)), Function() SCC.Enquiry.GetFull(aId))
         End Function
 
         Public ReadOnly Property SCC As SccServices Implements Interfaces.Factory.IBusinessObjectFactory.SCC

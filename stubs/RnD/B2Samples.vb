@@ -285,20 +285,16 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedSamples As New Dictionary(Of Decimal, SampleFullDTO)
         Public ReadOnly AddedParameterGroups As New List(Of ParameterGroupFullDTO)
 
         Public Property EventManagerType As EventManagerType Implements Interfaces.Factory.IEventAwareObjectFactory.EventManagerType
 
         Public Function EditSample(aId As Decimal?) As SampleFullDTO
-            Dim lSample As SampleFullDTO = Nothing
-            If Not mEditedSamples.TryGetValue(CDec(If(aId, 0D)), lSample) Then
-                lSample = BusinessLayer.Samples.Copy(Of SampleFullDTO)(Table(Of SampleFullDTO)().Find(aId))
-                If lSample Is Nothing Then Throw New BusinessException($"Sample {aId} does not exist.")
-                Table(Of SampleFullDTO)().Save(lSample)
-                mEditedSamples(aId) = lSample
-            End If
-            Return lSample
+            Return Edited(CDec(If(aId, 0D)), Function()
+                                                  Dim lSample = BusinessLayer.Samples.Copy(Of SampleFullDTO)(Table(Of SampleFullDTO)().Find(aId))
+                                                  If lSample Is Nothing Then Throw New BusinessException($"Sample {aId} does not exist.")
+                                                  Return lSample
+                                              End Function)
         End Function
 
         Public ReadOnly Property Sample As SampleService Implements Interfaces.Factory.IBusinessObjectFactory.Sample

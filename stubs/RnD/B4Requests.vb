@@ -221,16 +221,8 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedRequests As New Dictionary(Of Decimal, RequestFullDTO)
-
         Public Function EditRequest(aId As Decimal?) As RequestFullDTO
-            Dim lRequest As RequestFullDTO = Nothing
-            If Not mEditedRequests.TryGetValue(CDec(If(aId, 0D)), lRequest) Then
-                lRequest = Request.GetFull(aId)
-                Table(Of RequestFullDTO)().Save(lRequest)
-                mEditedRequests(aId) = lRequest
-            End If
-            Return lRequest
+            Return Edited(CDec(If(aId, 0D)), Function() Request.GetFull(aId))
         End Function
 
         Public ReadOnly Property Study As StudyService Implements Interfaces.Factory.IBusinessObjectFactory.Study

@@ -178,18 +178,12 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedSpecifications As New Dictionary(Of String, SpecificationFullDTO)
-
         Public Function EditSpecification(aId As Decimal?, aVersion As Decimal?) As SpecificationFullDTO
-            Dim lKey = DataStore.KeyText(aId) & "/" & DataStore.KeyText(aVersion)
-            Dim lSpecification As SpecificationFullDTO = Nothing
-            If Not mEditedSpecifications.TryGetValue(lKey, lSpecification) Then
-                lSpecification = Samples.Copy(Of SpecificationFullDTO)(Table(Of SpecificationFullDTO)().Find(aId, aVersion))
-                If lSpecification Is Nothing Then Throw New BusinessException($"Specification {aId} version {aVersion} does not exist.")
-                Table(Of SpecificationFullDTO)().Save(lSpecification)
-                mEditedSpecifications(lKey) = lSpecification
-            End If
-            Return lSpecification
+            Return Edited(DataStore.KeyText(aId) & "/" & DataStore.KeyText(aVersion), Function()
+                                                                                          Dim lSpecification = Samples.Copy(Of SpecificationFullDTO)(Table(Of SpecificationFullDTO)().Find(aId, aVersion))
+                                                                                          If lSpecification Is Nothing Then Throw New BusinessException($"Specification {aId} version {aVersion} does not exist.")
+                                                                                          Return lSpecification
+                                                                                      End Function)
         End Function
     End Class
 

@@ -84,17 +84,9 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedPlates As New Dictionary(Of Decimal, PlateFullDTO)
-
         ' The plate as this unit of work changes it; stored on SaveChanges.
         Public Function EditPlate(aId As Decimal?) As PlateFullDTO
-            Dim lPlate As PlateFullDTO = Nothing
-            If Not mEditedPlates.TryGetValue(CDec(If(aId, 0D)), lPlate) Then
-                lPlate = Plate.GetFull(aId)
-                Table(Of PlateFullDTO)().Save(lPlate)
-                mEditedPlates(aId) = lPlate
-            End If
-            Return lPlate
+            Return Edited(CDec(If(aId, 0D)), Function() Plate.GetFull(aId))
         End Function
 
         Public ReadOnly Property Plate As PlateService Implements Interfaces.Factory.IBusinessObjectFactory.Plate

@@ -82,17 +82,9 @@ End Namespace
 
 Namespace RnD.BusinessLayer
     Partial Public Class ObjectFactory
-        Private ReadOnly mEditedWorksheets As New Dictionary(Of Decimal, WorksheetFullDTO)
-
         ' The worksheet as this unit of work changes it; stored on SaveChanges.
         Public Function EditWorksheet(aId As Decimal?) As WorksheetFullDTO
-            Dim lWorksheet As WorksheetFullDTO = Nothing
-            If Not mEditedWorksheets.TryGetValue(CDec(If(aId, 0D)), lWorksheet) Then
-                lWorksheet = Worksheet.GetFull(aId)
-                Table(Of WorksheetFullDTO)().Save(lWorksheet)
-                mEditedWorksheets(aId) = lWorksheet
-            End If
-            Return lWorksheet
+            Return Edited(CDec(If(aId, 0D)), Function() Worksheet.GetFull(aId))
         End Function
 
         Public ReadOnly Property Worksheet As WorksheetService Implements Interfaces.Factory.IBusinessObjectFactory.Worksheet

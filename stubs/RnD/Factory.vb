@@ -53,6 +53,20 @@ Namespace RnD.BusinessLayer
             Return New Table(Of T)(Me)
         End Function
 
+        Private ReadOnly mEdited As New Dictionary(Of Tuple(Of Type, Object), Object)
+
+        ' The object under that key as this unit of work changes it: read once by aRead, stored on SaveChanges.
+        Private Function Edited(Of T As Class)(aKey As Object, aRead As Func(Of T)) As T
+            Dim lKey = Tuple.Create(GetType(T), aKey)
+            Dim lItem As Object = Nothing
+            If Not mEdited.TryGetValue(lKey, lItem) Then
+                lItem = aRead()
+                Table(Of T)().Save(CType(lItem, T))
+                mEdited(lKey) = lItem
+            End If
+            Return CType(lItem, T)
+        End Function
+
         Public ReadOnly Property IsDisposed As Boolean Implements Interfaces.Factory.IBusinessObjectFactory.IsDisposed
             Get
                 Return mDisposed
