@@ -520,9 +520,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub CheckRequiredComments(aSample As SampleFullDTO, aId As Decimal?)
             Dim lStored = GetHeader(aId)
-            If Not Equals(aSample.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aSample.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
-                Throw New BusinessException($"Sample {aId}: this status change requires a comment.")
-            End If
+            Uow.Comment.CheckRequired("Sample", aId, aSample.Status, aSample.Comment, lStored.Status, lStored.LifeCycle)
         End Sub
 
         Public Sub UpdateSample(aSample As SampleFullDTO, aOriginal As SampleFullDTO)
@@ -775,6 +773,13 @@ Namespace RnD.BusinessLayer
         Public Function IsCommentRequiredForReanalysis(aStatus As Decimal?, aLifeCycle As Decimal?) As Boolean
             Return Uow.Table(Of CommentRule)().All().Any(Function(r) Equals(r.Status, aStatus) AndAlso Equals(r.LifeCycle, aLifeCycle))
         End Function
+
+        ' Leaving a stored status whose rule asks for a comment needs one.
+        Public Sub CheckRequired(aKind As String, aId As Decimal?, aStatus As Decimal?, aComment As String, aStoredStatus As Decimal?, aStoredLifeCycle As Decimal?)
+            If Not Equals(aStatus, aStoredStatus) AndAlso String.IsNullOrWhiteSpace(aComment) AndAlso IsCommentRequiredForReanalysis(aStoredStatus, aStoredLifeCycle) Then
+                Throw New BusinessException($"{aKind} {aId}: this status change requires a comment.")
+            End If
+        End Sub
 
         Public Sub Add(aDto As IDTOWithLifecycle, aComment As String)
             If aDto Is Nothing Then Throw New BusinessException("No record to comment on.")

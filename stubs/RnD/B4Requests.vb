@@ -425,9 +425,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub CheckRequiredComments(aRequest As RequestFullDTO, aId As Decimal?)
             Dim lStored = GetHeader(aId)
-            If Not Equals(aRequest.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aRequest.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
-                Throw New BusinessException($"Request {aId}: this status change requires a comment.")
-            End If
+            Uow.Comment.CheckRequired("Request", aId, aRequest.Status, aRequest.Comment, lStored.Status, lStored.LifeCycle)
         End Sub
 
         Public Sub UpdateRequest(aRequest As RequestFullDTO, aOriginal As RequestFullDTO)

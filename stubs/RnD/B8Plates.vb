@@ -162,9 +162,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub CheckRequiredComments(aPlate As PlateFullDTO, aId As Decimal?)
             Dim lStored = GetFull(aId)
-            If Not Equals(aPlate.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aPlate.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
-                Throw New BusinessException($"Plate {aId}: this status change requires a comment.")
-            End If
+            Uow.Comment.CheckRequired("Plate", aId, aPlate.Status, aPlate.Comment, lStored.Status, lStored.LifeCycle)
         End Sub
         Public Sub UpdatePlate(aPlate As PlateFullDTO, aOriginal As PlateFullDTO)
             Dim lPlate = Uow.EditPlate(aPlate.Id)

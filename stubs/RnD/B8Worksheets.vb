@@ -177,9 +177,7 @@ Namespace RnD.BusinessLayer
 
         Public Sub CheckRequiredComments(aWorksheet As WorksheetFullDTO, aId As Decimal?)
             Dim lStored = GetFull(aId)
-            If Not Equals(aWorksheet.Status, lStored.Status) AndAlso String.IsNullOrWhiteSpace(aWorksheet.Comment) AndAlso Uow.Comment.IsCommentRequiredForReanalysis(lStored.Status, lStored.LifeCycle) Then
-                Throw New BusinessException($"Worksheet {aId}: this status change requires a comment.")
-            End If
+            Uow.Comment.CheckRequired("Worksheet", aId, aWorksheet.Status, aWorksheet.Comment, lStored.Status, lStored.LifeCycle)
         End Sub
         Public Sub UpdateWorksheet(aWorksheet As WorksheetFullDTO, aOriginal As WorksheetFullDTO)
             Dim lWorksheet = Uow.EditWorksheet(aWorksheet.Id)
