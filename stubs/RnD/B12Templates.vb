@@ -70,9 +70,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of EventTemplateFullDTO)) As IQueryable(Of EventTemplateFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of EventTemplateFullDTO))
-        End Function
         Public Function CreateEventTemplate() As EventTemplateFullDTO
             Return New EventTemplateFullDTO With {.Version = 1D, .Active = True}
         End Function
@@ -87,7 +84,7 @@ Namespace RnD.BusinessLayer
             MyBase.New(aUow)
         End Sub
         Public Function GetSchedulerTemplatesHeader(aOqo As ODataQueryOptions(Of SchedulerTemplateFullDTO)) As IQueryable(Of SchedulerTemplateFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of SchedulerTemplateFullDTO))
+            Return GetHeaders(aOqo)
         End Function
         Public Overloads Function GetHeaders(aFilters As List(Of TaskFilterDTO), aLayoutFields As List(Of String), aOrderBy As String, aSkip As Integer, aTake As Integer, aScanned As Decimal(), aExpression As String) As ODataWrapper(Of SchedulerTemplateFullDTO)
             Return GetHeaders(aFilters, aOrderBy, aSkip, aTake, aScanned, aExpression)
@@ -110,9 +107,6 @@ Namespace RnD.BusinessLayer
         End Function
         Public Function GetHeadersWithAttributes() As IQueryable(Of WorkflowTemplateFullDTO)
             Return All().AsQueryable()
-        End Function
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of WorkflowTemplateFullDTO)) As IQueryable(Of WorkflowTemplateFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of WorkflowTemplateFullDTO))
         End Function
         Public Function CreateWorkflowTemplate() As WorkflowTemplateFullDTO
             Return New WorkflowTemplateFullDTO With {.Version = 1D, .Active = True}

@@ -216,9 +216,6 @@ Namespace RnD.BusinessLayer
         Public Function GetActiveHeaders() As IEnumerable(Of AttributeDTO)
             Return All().Where(Function(a) a.Active)
         End Function
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of AttributeDTO)) As IEnumerable(Of AttributeDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of AttributeDTO))
-        End Function
         Public Overloads Function GetFull(aId As Decimal?, aVersion As Decimal?, aEvaluateValueList As Boolean, aFillTranslations As Boolean, aWithValueList As Boolean) As AttributeDTO
             Return WithValueList(GetFull(aId, aVersion), aWithValueList)
         End Function

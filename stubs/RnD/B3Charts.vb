@@ -132,9 +132,6 @@ Namespace RnD.BusinessLayer
         Public Function GetHeadersAttributes() As IQueryable(Of ChartTypeFullDTO)
             Return All().AsQueryable()
         End Function
-        Public Function GetHeaders(aOqo As ODataQueryOptions(Of ChartTypeFullDTO)) As IQueryable(Of ChartTypeFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of ChartTypeFullDTO))
-        End Function
     End Class
 
     Public Class ChartService

@@ -131,9 +131,6 @@ Namespace RnD.BusinessLayer
         Public Function GetHeadersWithAttributes() As IQueryable(Of WorksheetTypeFullDTO)
             Return All().AsQueryable()
         End Function
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of WorksheetTypeFullDTO)) As IQueryable(Of WorksheetTypeFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of WorksheetTypeFullDTO))
-        End Function
     End Class
 
     Public Class PlateTypeService
@@ -179,9 +176,6 @@ Namespace RnD.BusinessLayer
         Public Function GetHeadersWithAttributes() As IQueryable(Of PlateTypeFullDTO)
             Return All().AsQueryable()
         End Function
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of PlateTypeFullDTO)) As IQueryable(Of PlateTypeFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of PlateTypeFullDTO))
-        End Function
     End Class
 
     Public Class WellTypes
@@ -189,9 +183,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of WellTypeDTO)) As IQueryable(Of WellTypeDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of WellTypeDTO))
-        End Function
         ' The active well types only.
         Public Function GetFilteredHeaders(aOqo As ODataQueryOptions(Of WellTypeDTO)) As IQueryable(Of WellTypeDTO)
             Return CType(aOqo.ApplyTo(All().Where(Function(w) w.Active).AsQueryable()), IQueryable(Of WellTypeDTO))

@@ -51,9 +51,6 @@ Namespace RnD.BusinessLayer
         Public Sub New(aUow As ObjectFactory)
             MyBase.New(aUow)
         End Sub
-        Public Overloads Function GetHeaders(aOqo As ODataQueryOptions(Of CompetenceFullDTO)) As IQueryable(Of CompetenceFullDTO)
-            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of CompetenceFullDTO))
-        End Function
         Public Function GetEmpty() As CompetenceFullDTO
             Return New CompetenceFullDTO With {.Active = True}
         End Function

@@ -1,5 +1,6 @@
 ' Stand-in for the LIMS business layer's task filters and paged header lists: filters, ordering and paging applied to the in-memory tables.
 Imports System.Reflection
+Imports System.Web.Http.OData.Query
 Imports RnD.BusinessLayer.Interfaces.Model
 Imports RnD.Common.Interfaces
 Imports RnD.BusinessLayer.Interfaces
@@ -39,6 +40,11 @@ Namespace RnD.BusinessLayer
                 Case "startswith" : Return lValue.StartsWith(lWanted, StringComparison.OrdinalIgnoreCase)
                 Case Else : Return lValue.Equals(lWanted, StringComparison.OrdinalIgnoreCase)
             End Select
+        End Function
+
+        ''' Rows as the OData query options filter, order and page them.
+        Public Function GetHeaders(aOqo As ODataQueryOptions(Of T)) As IQueryable(Of T)
+            Return CType(aOqo.ApplyTo(All().AsQueryable()), IQueryable(Of T))
         End Function
 
         ''' Rows that pass every filter with a Field, ordered by "Property [desc]", then paged.
