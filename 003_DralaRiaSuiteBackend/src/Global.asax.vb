@@ -22,7 +22,7 @@ Public Class WebApiApplication
         GlobalConfiguration.Configuration.EnableCors(New System.Web.Http.Cors.EnableCorsAttribute("*", "*", "*")) 'need to allow other domains to connect to our services when using a different front end on localhost'
 
         GlobalConfiguration.Configuration.AddODataQueryFilter(New Http.OData.EnableQueryAttribute With {.AllowedQueryOptions = Http.OData.Query.AllowedQueryOptions.All})
-        GlobalConfiguration.Configuration.IncludeErrorDetailPolicy = Http.IncludeErrorDetailPolicy.Always
+        GlobalConfiguration.Configuration.IncludeErrorDetailPolicy = Http.IncludeErrorDetailPolicy.LocalOnly
         GlobalConfiguration.Configuration.Filters.Add(New Filters.ServiceFailedExceptionAttribute())
         'If the appsetting for ExternalAuthenticationEnabled is present and true,
         'then Add a filter for external authentication

@@ -24,7 +24,9 @@ Public Class JsonCustomDateConverter
     ''' Writes/serializes date using customized format
     ''' </summary>
     Public Overrides Sub WriteJson(writer As JsonWriter, value As Object, serializer As JsonSerializer)
-        writer.WriteValue(TimeZoneInfo.ConvertTimeFromUtc(Convert.ToDateTime(value), mTimeZoneInfo).ToString(mDateFormat))
+        Dim lDate As DateTime = Convert.ToDateTime(value)
+        If lDate.Kind = DateTimeKind.Local Then lDate = lDate.ToUniversalTime()
+        writer.WriteValue(TimeZoneInfo.ConvertTimeFromUtc(lDate, mTimeZoneInfo).ToString(mDateFormat))
         writer.Flush()
     End Sub
 

@@ -535,7 +535,6 @@ Namespace RnD.BusinessLayer
 
         Public Sub Cancel(aSample As Decimal?)
             Uow.EditSample(aSample).Status = SampleParameterGroups.CancelledStatus
-            Uow.SaveChanges()
         End Sub
     End Class
 
@@ -602,7 +601,6 @@ Namespace RnD.BusinessLayer
             If lGroup Is Nothing Then Throw New BusinessException($"Parameter group {aGroup.Id} does not exist.")
             lGroup.Status = CancelledStatus
             Save(lGroup)
-            Uow.SaveChanges()
         End Sub
 
         Public Function ReanalyseParameterGroup(aGroup As ParameterGroupFullDTO) As ParameterGroupFullDTO
@@ -667,12 +665,12 @@ Namespace RnD.BusinessLayer
             Return New ParameterValidationResultDTO With {.IsValid = Not Equals(lStored.Status, SampleParameterGroups.CancelledStatus), .Message = If(Equals(lStored.Status, SampleParameterGroups.CancelledStatus), "The parameter is cancelled.", Nothing)}
         End Function
 
-        Public Sub Cancel(aParameter As ParameterFullDTO)
+        Public Function Cancel(aParameter As ParameterFullDTO) As ParameterFullDTO
             Dim lStored = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)
             lStored.Status = SampleParameterGroups.CancelledStatus
             Save(lStored)
-            Uow.SaveChanges()
-        End Sub
+            Return lStored
+        End Function
 
         Public Sub ReanalyseParameter(aParameter As ParameterFullDTO)
             Dim lNew = FindParameter(aParameter.Sample, aParameter.ParameterGroup, aParameter.ParameterGroupNode, aParameter.Parameter, aParameter.ParameterNode)

@@ -433,10 +433,8 @@ Namespace RnD.BusinessLayer
             Samples.SetDiffering(Of RequestFullDTO)(lRequest, aRequest, aOriginal, Function(a, b) Not Samples.Same(a, b))
         End Sub
 
-        ' Cancelling is done at once, in its own transaction.
         Public Sub Cancel(aId As Decimal?)
             Uow.EditRequest(aId).Status = SampleParameterGroups.CancelledStatus
-            Uow.SaveChanges()
         End Sub
 
         Private Function Assign(aId As Decimal?, aType As ObjectType, aObjects As List(Of GenericDTOKeys), aPhantom As Boolean) As AssignObjectToRequestResponseDTO

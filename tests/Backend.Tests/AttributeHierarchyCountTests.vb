@@ -97,7 +97,8 @@ Public Class AttributeHierarchyCountTests
     Public Sub ShowsAndRunsCustomActionBarButtons()
         Assert.Equal({"CancelMethods"}, Host.Json("ActionBar/GetCustomActionBarButtons").Select(Function(b) b("ShortDescription").ToString()))
         ' The button's generic function runs once per selected object (by its id); the changes are saved.
-        Dim lRun = Host.Json("ActionBar/ExecuteActionBarCustomFunction?aCustomFunctionShortDescription=CancelMethods", {New With {.TypeName = "MethodHeaderDTO", .Id = 1601}, Nothing})
+        ' An object that names no known type is passed on as Nothing, like a null one.
+        Dim lRun = Host.Json("ActionBar/ExecuteActionBarCustomFunction?aCustomFunctionShortDescription=CancelMethods", {New With {.TypeName = "MethodHeaderDTO", .Id = 1601}, Nothing, New With {.Id = 1602}})
         Assert.True(lRun("TransactionId").Value(Of Long) > 0)
         Assert.Equal({"1601"}, lRun("Result").Select(Function(m) m("Id").ToString()))
         Assert.False(Host.Json("Method/ReanalysisAllowed", New With {.Id = 1601}).Value(Of Boolean))

@@ -63,10 +63,10 @@ Public Class BackendHost
         lListener.Stop()
     End Function
 
-    ''' Sends a GET, or a POST of aBody (as JSON unless it is HttpContent); aLeaveOut names a header not to send.
-    Public Function Send(aPath As String, Optional aBody As Object = Nothing, Optional aLeaveOut As String = Nothing, Optional aToken As String = Nothing) As (Status As HttpStatusCode, Body As String)
+    ''' Sends a GET, or a POST of aBody (as JSON unless it is HttpContent); aLeaveOut names a header not to send, aHeader ("Name:value") one more to send.
+    Public Function Send(aPath As String, Optional aBody As Object = Nothing, Optional aLeaveOut As String = Nothing, Optional aToken As String = Nothing, Optional aHeader As String = "") As (Status As HttpStatusCode, Body As String)
         Dim lRequest As New HttpRequestMessage(If(aBody Is Nothing, HttpMethod.Get, HttpMethod.Post), $"http://127.0.0.1:{mPort}/{If(aPath.StartsWith("odata"), "", "api/")}{aPath}")
-        For Each lHeader In {"Database:LIMS", "BrowserGuid:5f0e8f5e-2f64-4a57-9f7a-3a1a1d4c8c11", "Client-TimeZone:W. Europe Standard Time", "UserAppLanguagePref:en-US"}
+        For Each lHeader In {"Database:LIMS", "BrowserGuid:5f0e8f5e-2f64-4a57-9f7a-3a1a1d4c8c11", "Client-TimeZone:W. Europe Standard Time", "UserAppLanguagePref:en-US", aHeader}.Where(Function(h) h <> "")
             Dim lParts = lHeader.Split(":"c)
             If lParts(0) <> aLeaveOut Then lRequest.Headers.Add(lParts(0), lParts(1))
         Next

@@ -119,6 +119,7 @@ Public Class LayoutTaskTests
     Public Sub OpensATask()
         Assert.Equal({"Samples by context"}, Texts("TaskDefinition/GetTaskIdsOfType/Sample", "ShortDescription"))
         Assert.Contains("No access right on Plate tasks", Host.Send("TaskDefinition/GetTaskIdsOfType/Plate").Body)
+        Assert.Contains("No access right on Plate tasks", Host.Send("TaskDefinition/GetTaskIdsOfType/Plate", aHeader:="InSwac:true").Body)
         Assert.Equal("Context", Host.Json("TaskDefinition/GetTaskDefinition/1400?type=Sample")("TaskKeys")(0)("Description").ToString())
         Assert.Equal("Description", Host.Json("TaskDefinition/GetTaskKeyConfiguration?type=Sample&sqlvalue=")("Columns")(0)("ColumnId").ToString())
         Assert.Contains("Get task preference configuration failed.", Host.Send("TaskDefinition/GetTaskPreferenceConfiguration?type=Plate").Body)

@@ -77,6 +77,7 @@ Public Class SampleTests
         ' With a counter, only the counted sample types are created.
         Dim lCounted = Host.Json("Sample/CreateSample/10?version=1&taskType=T&task=1&filter[0].Field=&counter[0].ID=11&counter[0].Version=1&counter[0].Counter=2")
         Assert.Equal({11D, 11D}, lCounted.Select(Function(x) x("SampleType").Value(Of Decimal)))
+        Assert.Empty(Host.Json("Sample/CreateSample/10?version=1&taskType=T&task=1&filter[0].Field=&counter[0].ID=10&counter[0].Version=1&counter[0].Counter=0"))
         Assert.Contains("SampleType 999 version 1 does not exist.", Host.Send("Sample/CreateSample/999?version=1&taskType=T&task=1&filter[0].Field=").Body)
         Dim lPlanned = Host.Json("Sample/PlanSample/10?version=1&refdate=2026-02-01&number=2")
         Assert.Equal(2, lPlanned.Count())

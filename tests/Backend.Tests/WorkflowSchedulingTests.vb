@@ -202,6 +202,8 @@ Public Class WorkflowSchedulingTests
         Assert.Equal(lId, lCopy("RecurrenceId").Value(Of Decimal))
         Assert.Null(lCopy("ID").Value(Of Decimal?))
         Dim lException = Host.Json($"SchedulerEvents/CreateExceptionOfRecurrence?RecurrenceId={lId}&StartDate=2027-05-18T09:00:00Z&EndDate=2027-05-18T10:00:00Z")
+        ' The answer is the saved header, read back: it has no Description.
+        Assert.Null(lException("Description"))
         Assert.Equal("20270518T090000Z", Host.Json($"SchedulerEvents/GetSchedulerEventLazy?id={lId}")("RecurrenceException").ToString())
         ' Deleting the series deletes its exceptions.
         Assert.True(Host.Json($"SchedulerEvents/DeleteEvent?ID={lId}").Value(Of Boolean))

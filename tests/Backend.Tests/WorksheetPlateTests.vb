@@ -61,6 +61,7 @@ Public Class WorksheetPlateTests
         Dim lId = Submitted("PlateType", New JObject From {{"ShortDescription", "P1"}, {"NumberOfRows", 1}, {"NumberOfColumns", 1}})
         Assert.True(Host.Json($"PlateType/UpdatePlateTypeDetails?Id={lId}&Version=1", New With {.Rows = {New With {.RowNumber = 1, .ColumnNumber = 1, .WellType = 2}}})("TransactionId").Value(Of Decimal) > 0)
         Assert.Equal(2D, Host.Json($"PlateType/GetPlateTypeDetailsData?aId={lId}&aVersion=1")("Rows").Single()("WellType").Value(Of Decimal))
+        Assert.Equal(Net.HttpStatusCode.OK, Host.Send($"PlateType/UpdatePlateTypeDetails?Id={lId}&Version=1", New With {.Rows = New Object() {}}).Status)
     End Sub
 
     <Fact>
@@ -76,7 +77,7 @@ Public Class WorksheetPlateTests
         Assert.Equal({1D}, Host.Json("WellType/GetSampleWellType").ToObject(Of Decimal()))
         Dim lId = Submitted("WellType", New JObject From {{"Description", "Control"}})
         Assert.Equal("Control", Host.Json($"WellType/GetWellType/{lId}")("Description").ToString())
-        Host.Json($"WellType/RemoveWellType?aWellType={lId}", New With {.Id = 0})
+        Assert.True(Host.Json($"WellType/RemoveWellType?aWellType={lId}", New With {.Id = 0}).Value(Of Boolean))
         Assert.Contains($"Well type {lId} does not exist.", Host.Send($"WellType/GetWellType/{lId}").Body)
     End Sub
     <Fact>
@@ -90,6 +91,7 @@ Public Class WorksheetPlateTests
         Assert.Equal(5D, Host.Json("Worksheet/GetWorksheetInfoCards/1").Single()("Id").Value(Of Decimal))
         Assert.Equal(8D, Host.Json("Worksheet/GetWorksheetInfoFieldsLazy/1?infoCard=5&infoCardNodeNumber=1").Single()("Id").Value(Of Decimal))
         Host.Json("Worksheet/UpdateWorksheetDetails/1", New With {.Rows = {New With {.RowSeqNumber = 2, .Value = "7.1"}}})
+        Assert.Equal(Net.HttpStatusCode.OK, Host.Send("Worksheet/UpdateWorksheetDetails/1", New With {.Rows = New Object() {}}).Status)
         Assert.Equal("7.1", Host.Json("Worksheet/GetWorksheetDetailsData/1?aSkip=1&aTake=1")("Rows").Single()("Value").ToString())
         Dim lNew = Host.Json("Worksheet/CreateWorksheet/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Night shift")
         Assert.Equal($"WS-PH-{lNew("Id").Value(Of Decimal)}", lNew("ShortDescription").ToString())
@@ -154,6 +156,7 @@ Public Class WorksheetPlateTests
         Assert.Equal(1D, Host.Json("Plate/GetPlateDetailsData/1?wellLyId=0")("Rows")(0)("Sample").Value(Of Decimal))
         Dim lNew = Host.Json("Plate/CreatePlate/1?version=1&taskType=T&task=1&filter[0].Field=Description&filter[0].Value=Run 7&counter[0].ID=1&counter[0].Version=1&counter[0].Counter=2")
         Assert.Equal({"Run 7", "Run 7"}, lNew.Select(Function(p) p("Description").ToString()))
+        Assert.Empty(Host.Json("Plate/CreatePlate/1?version=1&taskType=T&task=1&filter[0].Field=&counter[0].ID=1&counter[0].Version=1&counter[0].Counter=0"))
         Assert.Equal(6, Host.Json($"Plate/GetPlate/{lNew(0)("Id")}")("Wells").Count())
         Dim lSame = Host.Json($"Plate/CreatePlateWithSamePlateType/{lNew(0)("Id")}?taskType=T&taskId=1")
         Assert.Equal({"1", "Six wells"}, {lSame("PlateType").ToString().Replace(".0", ""), lSame("Description").ToString()})

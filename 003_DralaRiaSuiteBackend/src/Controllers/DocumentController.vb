@@ -409,7 +409,8 @@ Namespace Global.RnDSuiteBackend.Controllers
           rsp.Content.Headers.ContentLength = fileStream.Length
           rsp.Content.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("inline") With {.FileName = IO.Path.GetFileName(fileStream.Name)}
           rsp.Content.Headers.ContentType = New MediaTypeHeaderValue(lMimeType)
-
+        Else
+          fileStream.Dispose()
         End If
 
         Return rsp

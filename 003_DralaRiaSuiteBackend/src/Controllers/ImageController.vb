@@ -14,7 +14,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Dim lResult As New Dictionary(Of String, Byte())
 
-            Using lUnitOfWork = CreateUnitOfWorkWithoutHttpContext(Database, EventManagerType.None, Nothing)
+            Using lUnitOfWork = CreateUnitOfWorkWithoutHttpContext(Database, EventManagerType.None, BrowserGuid)
                 For Each lImageLink As String In aParams.ImageLinks
                     If Not lResult.ContainsKey(lImageLink) Then
                         Dim lSplitted = lImageLink.Split("#"c)
@@ -41,7 +41,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             If String.IsNullOrEmpty(lImageLink) Then
                 Return Nothing
             End If
-            Using lUnitOfWork = CreateUnitOfWorkWithoutHttpContext(Database, EventManagerType.None, Nothing)
+            Using lUnitOfWork = CreateUnitOfWorkWithoutHttpContext(Database, EventManagerType.None, BrowserGuid)
                 Dim lSplitted = lImageLink.Split("#"c)
                 If lSplitted.Length = 2 Then
                     Dim lDocId = Decimal.Parse(lSplitted(0))

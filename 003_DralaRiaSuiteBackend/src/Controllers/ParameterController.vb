@@ -163,7 +163,8 @@ Namespace Global.RnDSuiteBackend.Controllers
             Dim result As ParameterFullDTO = Nothing
 
             Using lFactory As IEventAwareObjectFactory = CreateUnitOfWork()
-                lFactory.SampleParameters.Cancel(aParameter)
+                result = lFactory.SampleParameters.Cancel(aParameter)
+                lFactory.SaveChanges()
             End Using
 
             Return result

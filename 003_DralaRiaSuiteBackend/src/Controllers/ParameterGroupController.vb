@@ -52,6 +52,7 @@ Public Class ParameterGroupController
         Using lUnitOfWork = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
 
             lUnitOfWork.SampleParameterGroups.Cancel(aParameterGroup)
+            lUnitOfWork.SaveChanges()
 
         End Using
         Return lResult

@@ -85,8 +85,10 @@ Partial Public Class PlateController
             'Для  того, чтобы не повторять код проверки ограничений в репозитории через ApiControllerExtensions
             'Т.к. код проверки ограничений не поддерживает ссылки на сложные объекты (например коллекцию), а репозиторий в GetDetails возвращает сразу сложный объект
             'Убираем от сюда коллекцию
-      lActionResult.Attributes = New List(Of AttributeDTO)
-      lActionResult.InfoCards = New List(Of InfoCardFullDTO)
+      If lActionResult IsNot Nothing Then
+        lActionResult.Attributes = New List(Of AttributeDTO)
+        lActionResult.InfoCards = New List(Of InfoCardFullDTO)
+      End If
 	 CreatePlate = lResultList
         End Using
     End Function

@@ -121,7 +121,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                                              <FromBody()> aModel As PlateTypeDetailsDataDTO) As HttpResponseMessage
             ' A missing model, missing rows or zero rows skip the update and save entirely.
             If aModel Is Nothing OrElse aModel.Rows Is Nothing OrElse aModel.Rows.Count = 0 Then
-                Return Nothing
+                Return Request.CreateResponse(HttpStatusCode.OK)
             End If
 
             Dim lTransactionId As Decimal

@@ -58,7 +58,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <Filters.ActionExceptionMessage("GetRequest")>
         Public Function GetRequestInfoCards(ByVal id As Decimal) As IQueryable(Of InfoCardFullDTO)
             Using lObjectFactory = CreateUnitOfWork()
-                Return lObjectFactory.RequestInfoCards.GetLazy(id)
+                Return lObjectFactory.RequestInfoCards.GetLazy(id).ToList().AsQueryable()
             End Using
         End Function
 
@@ -327,6 +327,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 ' was before cancellation.
                 result = lObjectFactory.Request.GetHeader(aRequestID)
                 lObjectFactory.Request.Cancel(aRequestID)
+                lObjectFactory.SaveChanges()
             End Using
 
             Return result

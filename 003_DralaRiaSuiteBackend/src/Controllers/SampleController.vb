@@ -139,10 +139,13 @@ Namespace Global.RnDSuiteBackend.Controllers
                 factory.SaveChanges()
 
                 ' Only the last sample created has its attribute, location type and info card
-                ' lists emptied. The other entries in result keep theirs.
-                sample.Attributes = New List(Of AttributeDTO)()
-                sample.LocationTypes = New List(Of LocationTypeDTO)()
-                sample.InfoCards = New List(Of InfoCardFullDTO)()
+                ' lists emptied. The other entries in result keep theirs. Counters of zero create
+                ' none, and the list comes back empty.
+                If sample IsNot Nothing Then
+                    sample.Attributes = New List(Of AttributeDTO)()
+                    sample.LocationTypes = New List(Of LocationTypeDTO)()
+                    sample.InfoCards = New List(Of InfoCardFullDTO)()
+                End If
                 Return result
             End Using
         End Function
@@ -388,6 +391,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 ' caller receives.
                 lSample = factory.Sample.GetHeader(aSampleID)
                 factory.Sample.Cancel(aSampleID)
+                factory.SaveChanges()
             End Using
             Return lSample
         End Function

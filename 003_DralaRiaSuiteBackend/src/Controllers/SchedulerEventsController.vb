@@ -77,12 +77,10 @@ Namespace Global.RnDSuiteBackend.Controllers
                 ' False.
                 uow.SchedulerEvent.UpdateEvent(replacingEvent, replacingEvent, True)
                 uow.SaveChanges(Nothing, True)
-                ' ID.Value throws unless the save has given the copy an ID.
-                Call uow.SchedulerEvent.GetSchedulerEventHeader(replacingEvent.ID.Value)
+                ' ID.Value throws unless the save has given the copy an ID. The saved header is
+                ' read back and returned.
+                Return uow.SchedulerEvent.GetSchedulerEventHeader(replacingEvent.ID.Value)
             End Using
-
-            ' Returns the copy after the save, so it carries the values set during the save.
-            Return replacingEvent
 
         End Function
 

@@ -49,12 +49,8 @@ Namespace Global.RnDSuiteBackend.Controllers
 
                 Dim Authorization = factory.Authorization
 
-                'NOTE: Skip the authorization check when a request is sent from SWAC.
-                If (Not GetInSwacFromRequestHeader()) Then
-
-                    factory.TaskDefinitions.CheckFeatureAuthorization(Authorization, id)
-
-                End If
+                ' The feature check holds for every caller: the InSwac header is the caller's own word.
+                factory.TaskDefinitions.CheckFeatureAuthorization(Authorization, id)
 
                 Return factory.TaskDefinitions.GetHeaders(id).ToList().AsQueryable
             End Using
@@ -326,7 +322,6 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         Private Function GetInSwacFromRequestHeader() As Boolean
             ' The request may contains extra InSwac header to indicate whether the request is sent from SWAC or not.
-            'NOTE: Skip the authorization check when a request is sent from SWAC.
             If (System.Web.HttpContext.Current.Request.Headers.GetValues("InSwac") IsNot Nothing) Then
                 Return CBool(System.Web.HttpContext.Current.Request.Headers.GetValues("InSwac").Single)
             Else

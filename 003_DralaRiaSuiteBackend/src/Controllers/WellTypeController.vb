@@ -80,6 +80,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Using uow = CreateUnitOfWork(EventManagerType.Default)
                 uow.WellType.RemoveWellType(aWellType)
                 uow.SaveChanges(Nothing, True)
+                Return True
             End Using
         End Function
     End Class

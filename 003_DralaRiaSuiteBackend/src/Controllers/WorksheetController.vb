@@ -178,9 +178,9 @@ Namespace Global.RnDSuiteBackend.Controllers
     <HttpPost()>
     <ActionExceptionMessage("UpdateWorkSheetDetails")>
     Public Function UpdateWorksheetDetails(<FromUri()> ByVal id As Decimal, <FromBody()> ByVal aModel As WorksheetDetailsSavableDataDTO) As HttpResponseMessage
-      ' With no model or no rows, nothing is saved and no transaction id is returned.
+      ' With no model or no rows, nothing is saved and an empty OK is returned.
       If (aModel Is Nothing) OrElse (aModel.Rows Is Nothing) OrElse (aModel.Rows.Count = 0) Then
-        Return Nothing
+        Return Request.CreateResponse(HttpStatusCode.OK)
       End If
 
       Dim transactionId As Decimal

@@ -71,7 +71,7 @@ Public Class BaseHelper
             If String.IsNullOrEmpty(aTask) Then
                 aTask = HttpContext.Current.Request.QueryString("task")
             End If
-            aTaskType = HttpContext.Current.Request.QueryString("taskType")
+            aTaskType = If(HttpContext.Current.Request.QueryString("taskType"), aTaskType)
 
             If aTask Is Nothing OrElse aTaskType Is Nothing Then
                 If HttpContext.Current.Request.UrlReferrer IsNot Nothing Then

@@ -24,6 +24,8 @@ Public MustInherit Class JsonCreationConverter(Of T)
             ' instance exists.
             Dim loadedObject As JObject = JObject.Load(reader)
             Dim target As T = Create(objectType, loadedObject)
+            ' Create gives Nothing for an object of no known type, which then stays Nothing.
+            If target Is Nothing Then Return Nothing
             ' The original reader is already consumed, so a fresh reader over the loaded object
             ' fills the created instance.
             serializer.Populate(loadedObject.CreateReader(), target)
