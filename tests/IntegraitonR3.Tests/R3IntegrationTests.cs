@@ -58,6 +58,18 @@ namespace IntegraitonR3.Tests
         }
 
         [Fact]
+        public void FillRThreeKeepsAParameterWhoseUnitIsNotInTheUnitTable()
+        {
+            var db = Program.Database("", "", "");
+            db.RndvPr.Add(new RndvPr { PR = "Water", VERSION = 1, SS = 1000004, UNIT = "%" });
+            db.RndvPrAu.Add(new RndvPrAu { PR = "Water", AU = 1, VERSION = 1 });
+            var rows = new List<PasportMainTable> { new PasportMainTable { number = 1, PA = "Water", DESCRIPTION_RUS = "Вода", VALUE_RUS = "0.1" } };
+
+            var quality = Assert.Single(R3Commads.FillRThree(new DralaRia.Model.Sample(), new PassportLayoutTable(), rows, db).Qualities);
+            Assert.Equal("Вода  0 0.1", $"{quality.NameQuality} {quality.NameUnit} {quality.UnitKSSSId} {quality.SampleValue}");
+        }
+
+        [Fact]
         public void MissingCredentialsThrow()
         {
             var db = Program.Database("", "", "");

@@ -72,8 +72,8 @@ namespace IntegraitonR3.Commands
 
                 var representAu = rndvPrAu.Where(c => c.PR == selectedParameter.PR && c.AU == KSSSAttribute.AU).OrderByDescending(c => c.VERSION).FirstOrDefault();
                 var unit = databaseContext.RndvUnit.ToList().FirstOrDefault(c => c.UNIT_MAIN == selectedParameter.UNIT);
-                var unitLang = databaseContext.RndvUnitLang.Find(unit.UNIT_ID, 2);
-                var unitKssshId = (decimal)databaseContext.Database.SqlQuery<int>("SELECT Id FROM [DralariaSuite].[RndaUnitKSSS] WHERE [RndtUnitId] = @UnitId", new SqlParameter("@UnitId", unit.UNIT_ID)).FirstOrDefault();
+                var unitLang = unit == null ? null : databaseContext.RndvUnitLang.Find(unit.UNIT_ID, 2);
+                var unitKssshId = unit == null ? 0 : (decimal)databaseContext.Database.SqlQuery<int>("SELECT Id FROM [DralariaSuite].[RndaUnitKSSS] WHERE [RndtUnitId] = @UnitId", new SqlParameter("@UnitId", unit.UNIT_ID)).FirstOrDefault();
 
                 rThree.Qualities.Add(new R3Qualitiy()
                 {
