@@ -51,8 +51,10 @@ Public Class UniconnectRESTfulService
             Logger.Error(lMessage, ex)
             Throw New WebFaultException(Of String)(lMessage, Net.HttpStatusCode.Forbidden)
         Catch ex As Exception
-            ' Any other failure is only logged as a warning, and the method still returns True.
-            Logger.Warn("The Uniconnect service has encountered a serious error, however the file has been scheduled for processing.", ex)
+            ' Any other failure, such as a body that cannot be parsed or a file that could not be
+            ' queued, returns False.
+            Logger.Error("The Uniconnect service has encountered a serious error. The file has NOT been scheduled for processing.", ex)
+            Return False
         End Try
         Return True
     End Function

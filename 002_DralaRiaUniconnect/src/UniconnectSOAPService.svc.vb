@@ -30,13 +30,12 @@ Public Class UniconnectSOAPService
         Catch ex As System.Security.SecurityException
             Dim message As String = String.Format("The Unilink service has encountered a serious error. You may not have permission to call the service.")
             Logger.Error(message, ex)
-            ' Only a failed permission check reaches the caller, and it arrives as an HTTP 403
-            ' fault.
+            ' A failed permission check reaches the caller as an HTTP 403 fault.
             Throw New WebFaultException(Of String)(message, HttpStatusCode.Forbidden)
         Catch ex As Exception
-            ' Every other failure is only logged, including a file that could not be queued, and
-            ' the caller still receives True.
-            Logger.Warn("The Uniconnect service has encountered a serious error, however the file has been scheduled for processing.", ex)
+            ' Every other failure, including a file that could not be queued, returns False.
+            Logger.Error("The Uniconnect service has encountered a serious error. The file has NOT been scheduled for processing.", ex)
+            Return False
         End Try
         Return True
     End Function

@@ -160,6 +160,13 @@ Public Class UniconnectTests
     End Sub
 
     <Fact>
+    Public Sub UploadsWithoutAFileAnswerFalseOnBothServices()
+        Assert.Equal("false", Send("rest/ProcessUniconnectFile?ParserName=PlainTextParser&ConnectionName=LimsNoFile&TimeZoneId=UTC", New StringContent("a;1"), "lab:pw").Content.ReadAsStringAsync().Result)
+        Assert.Contains("<ProcessUniconnectFileResult>false<", Soap("soap", "http://tempuri.org/IUniconnectSOAPService/ProcessUniconnectFile", "<ProcessUniconnectFile xmlns=""http://tempuri.org/""><aFileProcessParameters/></ProcessUniconnectFile>").Content.ReadAsStringAsync().Result)
+        Assert.True(QueuesEmpty())
+    End Sub
+
+    <Fact>
     Public Sub MissingParserParserFailureAndUnilinkFailureDropTheFileAtOnce()
         Upload("missing.log", "a;1", "NoSuchParser", "LimsDrop")
         Upload("failing.log", "fail", "CountingParser", "LimsDrop")
