@@ -212,15 +212,13 @@ Public MustInherit Class UniconnectServiceBase
                 Logger.Debug("No message found in the queue (time-out).")
             Catch ex As Exception
                 ' messageKey is empty when the failure happened before the label was read.
+                ' Otherwise the first failure records 0 and each later failure adds 1. The message is
+                ' committed and dropped on the 11th failure, when the count reaches
+                ' MaxCountOfRetryAttempts (10).
                 If String.IsNullOrWhiteSpace(messageKey) Then
                     transaction.Commit()
                     Logger.Fatal("Unexpected error occured in uniconnect service.", ex)
-                End If
-
-                ' The first failure records 0 and each later failure adds 1. The message is
-                ' committed and dropped on the 11th failure, when the count reaches
-                ' MaxCountOfRetryAttempts (10).
-                If RetryList.ContainsKey(messageKey) Then
+                ElseIf RetryList.ContainsKey(messageKey) Then
                     RetryList(messageKey) += 1
                     If RetryList(messageKey) >= MaxCountOfRetryAttempts Then
                         transaction.Commit()
