@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.Configuration
 Imports System.IO
 Imports System.Messaging
@@ -38,10 +39,10 @@ Public MustInherit Class UniconnectServiceBase
     Protected Shared ReadOnly Logger As ILog = LogManager.GetLogger(GetType(UniconnectServiceBase))
 
     ''' <summary>
-    ''' Shared so that retry counts survive across the per-call instances and the worker tasks. It
-    ''' is keyed by the message GUID.
+    ''' Shared so that retry counts survive across the per-call instances and the worker tasks,
+    ''' which update it at the same time. It is keyed by the message GUID.
     ''' </summary>
-    Private Shared ReadOnly RetryList As New Dictionary(Of String, Integer)()
+    Private Shared ReadOnly RetryList As New ConcurrentDictionary(Of String, Integer)()
 
     Private ReadOnly _mUniconnectMessageQueue As MessageQueue
 
