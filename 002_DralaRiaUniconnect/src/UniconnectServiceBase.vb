@@ -241,6 +241,12 @@ Public MustInherit Class UniconnectServiceBase
             End Try
         End While
         Logger.Debug("File processor job ended.")
+        ' The job is the only user of this instance's Unilink client, so the client is closed with it.
+        Try
+            mUnilinkService.Close()
+        Catch ex As Exception
+            mUnilinkService.Abort()
+        End Try
     End Sub
 
     Private Function GetUnilinkFileContent(aFileContent As Byte(), aConnectionName As String, aParserName As String, aFileName As String, aSourceFolderPath As String, aTimeZoneId As TimeZoneId) As String

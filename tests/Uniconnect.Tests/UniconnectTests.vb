@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
+Imports System.Net.NetworkInformation
 Imports System.ServiceModel
 Imports System.ServiceModel.Web
 Imports System.Text
@@ -127,6 +128,15 @@ Public Class UniconnectTests
         Assert.Equal(HttpStatusCode.OK, Upload("rest.csv", "temp;21.5" & vbCrLf & "ph,7.1", "PlainTextParser", "LimsRest"))
         Assert.Equal("rest.csv;temp;21.5" & vbCrLf & "rest.csv;ph;7.1", Forwarded("rest.csv"))
         Assert.Equal({"temp", "ph"}, DataStore.For("LimsRest").Table(Of ParsedValue)().Select(Function(v) v.Name))
+    End Sub
+
+    <Fact>
+    Public Sub AFileJobClosesItsUnilinkConnectionWhenItEnds()
+        Dim lOpen = Function() IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = 47334 AndAlso c.State = TcpState.Established)
+        Upload("closed.csv", "a;1", "PlainTextParser", "LimsClose")
+        Forwarded("closed.csv")
+        WaitUntil(Function() lOpen() = 0)
+        Assert.Equal(0, lOpen())
     End Sub
 
     <Fact>
