@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.Configuration
 Imports System.IO
 Imports System.Messaging
@@ -38,10 +39,10 @@ Public MustInherit Class UniconnectServiceBase
     Protected Shared ReadOnly Logger As ILog = LogManager.GetLogger(GetType(UniconnectServiceBase))
 
     ''' <summary>
-    ''' Shared so that retry counts survive across the per-call instances and the worker tasks. It
-    ''' is keyed by the message GUID.
+    ''' Shared so that retry counts survive across the per-call instances and the worker tasks,
+    ''' which update it at the same time. It is keyed by the message GUID.
     ''' </summary>
-    Private Shared ReadOnly RetryList As New Dictionary(Of String, Integer)()
+    Private Shared ReadOnly RetryList As New ConcurrentDictionary(Of String, Integer)()
 
     Private ReadOnly _mUniconnectMessageQueue As MessageQueue
 
@@ -212,15 +213,13 @@ Public MustInherit Class UniconnectServiceBase
                 Logger.Debug("No message found in the queue (time-out).")
             Catch ex As Exception
                 ' messageKey is empty when the failure happened before the label was read.
+                ' Otherwise the first failure records 0 and each later failure adds 1. The message is
+                ' committed and dropped on the 11th failure, when the count reaches
+                ' MaxCountOfRetryAttempts (10).
                 If String.IsNullOrWhiteSpace(messageKey) Then
                     transaction.Commit()
                     Logger.Fatal("Unexpected error occured in uniconnect service.", ex)
-                End If
-
-                ' The first failure records 0 and each later failure adds 1. The message is
-                ' committed and dropped on the 11th failure, when the count reaches
-                ' MaxCountOfRetryAttempts (10).
-                If RetryList.ContainsKey(messageKey) Then
+                ElseIf RetryList.ContainsKey(messageKey) Then
                     RetryList(messageKey) += 1
                     If RetryList(messageKey) >= MaxCountOfRetryAttempts Then
                         transaction.Commit()
@@ -242,6 +241,12 @@ Public MustInherit Class UniconnectServiceBase
             End Try
         End While
         Logger.Debug("File processor job ended.")
+        ' The job is the only user of this instance's Unilink client, so the client is closed with it.
+        Try
+            mUnilinkService.Close()
+        Catch ex As Exception
+            mUnilinkService.Abort()
+        End Try
     End Sub
 
     Private Function GetUnilinkFileContent(aFileContent As Byte(), aConnectionName As String, aParserName As String, aFileName As String, aSourceFolderPath As String, aTimeZoneId As TimeZoneId) As String

@@ -4,6 +4,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers
+Imports System.Net.NetworkInformation
 Imports System.ServiceModel
 Imports System.ServiceModel.Web
 Imports System.Text
@@ -130,6 +131,15 @@ Public Class UniconnectTests
     End Sub
 
     <Fact>
+    Public Sub AFileJobClosesItsUnilinkConnectionWhenItEnds()
+        Dim lOpen = Function() IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = 47334 AndAlso c.State = TcpState.Established)
+        Upload("closed.csv", "a;1", "PlainTextParser", "LimsClose")
+        Forwarded("closed.csv")
+        WaitUntil(Function() lOpen() = 0)
+        Assert.Equal(0, lOpen())
+    End Sub
+
+    <Fact>
     Public Sub SoapUploadIsParsedAndForwardedToUnilink()
         Assert.Contains("<ProcessUniconnectFileResult>true<", SoapUpload("soap.txt", "a;1").Content.ReadAsStringAsync().Result)
         Assert.Equal("soap.txt;a;1", Forwarded("soap.txt"))
@@ -156,6 +166,13 @@ Public Class UniconnectTests
             Assert.Equal(HttpStatusCode.Forbidden, Upload("denied.csv", "a;1", "PlainTextParser", "LimsDenied", lUser))
             Assert.Equal(HttpStatusCode.Forbidden, SoapUpload("denied.txt", "a;1", lUser).StatusCode)
         Next
+        Assert.True(QueuesEmpty())
+    End Sub
+
+    <Fact>
+    Public Sub UploadsWithoutAFileAnswerFalseOnBothServices()
+        Assert.Equal("false", Send("rest/ProcessUniconnectFile?ParserName=PlainTextParser&ConnectionName=LimsNoFile&TimeZoneId=UTC", New StringContent("a;1"), "lab:pw").Content.ReadAsStringAsync().Result)
+        Assert.Contains("<ProcessUniconnectFileResult>false<", Soap("soap", "http://tempuri.org/IUniconnectSOAPService/ProcessUniconnectFile", "<ProcessUniconnectFile xmlns=""http://tempuri.org/""><aFileProcessParameters/></ProcessUniconnectFile>").Content.ReadAsStringAsync().Result)
         Assert.True(QueuesEmpty())
     End Sub
 
