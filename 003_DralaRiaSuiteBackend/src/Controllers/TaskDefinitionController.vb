@@ -320,15 +320,5 @@ Namespace Global.RnDSuiteBackend.Controllers
             Return Request.CreateResponse(HttpStatusCode.OK)
         End Function
 
-        Private Function GetInSwacFromRequestHeader() As Boolean
-            ' The request may contains extra InSwac header to indicate whether the request is sent from SWAC or not.
-            If (System.Web.HttpContext.Current.Request.Headers.GetValues("InSwac") IsNot Nothing) Then
-                Return CBool(System.Web.HttpContext.Current.Request.Headers.GetValues("InSwac").Single)
-            Else
-                Return False
-            End If
-
-        End Function
-
     End Class
 End Namespace
