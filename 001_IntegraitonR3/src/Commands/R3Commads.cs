@@ -36,7 +36,7 @@ namespace IntegraitonR3.Commands
             var rndvAu = databaseContext.RndvAu.ToList();
             var rndvPrAu = databaseContext.RndvPrAu.ToList();
             var icqCard = sample.InfoCards.FirstOrDefault(c => c.ShortDescription == "ICQDataSheet");
-            var ssCurent = databaseContext.RndvSs.Find(1000011);
+            var ssCurrent = databaseContext.RndvSs.Find(1000011);
             var ssHistoric = databaseContext.RndvSs.Find(1000004);
             var R3Attribute = rndvAu.Where(c => c.SHORT_DESC == "R3").OrderByDescending(c => c.VERSION).FirstOrDefault();
             var KSSSAttribute = rndvAu.Where(c => c.SHORT_DESC == "KSSS_pr").OrderByDescending(c => c.VERSION).FirstOrDefault();
@@ -61,7 +61,7 @@ namespace IntegraitonR3.Commands
             foreach (var passportMainTable in passportMainTables)
             {
                 var allPr = databaseContext.RndvPr.ToList().Where(c => c.PR == passportMainTable.PA).ToList();
-                var selectedParameter = allPr.FirstOrDefault(c => c.ACTIVE == DralaRia.Common.Enums.NullableBool.True && c.SS == ssCurent.SS);
+                var selectedParameter = allPr.FirstOrDefault(c => c.ACTIVE == DralaRia.Common.Enums.NullableBool.True && c.SS == ssCurrent.SS);
                 if (selectedParameter == null)
                     selectedParameter = allPr.OrderByDescending(c => c.VERSION).FirstOrDefault(c => c.SS == ssHistoric.SS);
                 if (selectedParameter == null)
@@ -73,7 +73,7 @@ namespace IntegraitonR3.Commands
                 var representAu = rndvPrAu.Where(c => c.PR == selectedParameter.PR && c.AU == KSSSAttribute.AU).OrderByDescending(c => c.VERSION).FirstOrDefault();
                 var unit = databaseContext.RndvUnit.ToList().FirstOrDefault(c => c.UNIT_MAIN == selectedParameter.UNIT);
                 var unitLang = unit == null ? null : databaseContext.RndvUnitLang.Find(unit.UNIT_ID, 2);
-                var unitKssshId = unit == null ? 0 : (decimal)databaseContext.Database.SqlQuery<int>("SELECT Id FROM [DralariaSuite].[RndaUnitKSSS] WHERE [RndtUnitId] = @UnitId", new SqlParameter("@UnitId", unit.UNIT_ID)).FirstOrDefault();
+                var unitKsssId = unit == null ? 0 : databaseContext.Database.SqlQuery<int>("SELECT Id FROM [DralariaSuite].[RndaUnitKSSS] WHERE [RndtUnitId] = @UnitId", new SqlParameter("@UnitId", unit.UNIT_ID)).FirstOrDefault();
 
                 rThree.Qualities.Add(new R3Qualitiy()
                 {
@@ -82,7 +82,7 @@ namespace IntegraitonR3.Commands
                     NameQuality = passportMainTable.DESCRIPTION_RUS.NullOrEmptyFormatter(),
                     NameUnit = unitLang?.UNIT.NullOrEmptyFormatter(),
                     SampleValue = passportMainTable.VALUE_RUS.NullOrEmptyFormatter(),
-                    UnitKSSSId = (int)unitKssshId,
+                    UnitKSSSId = unitKsssId,
                     NormativeValue = passportMainTable.NORM_STO_RUS.NullOrEmptyFormatter(),
                     CorrespondsNorm = 2
                 });
