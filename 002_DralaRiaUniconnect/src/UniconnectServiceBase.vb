@@ -92,13 +92,12 @@ Public MustInherit Class UniconnectServiceBase
         Try
             ' The data are prepared to be queued
             Dim fileContents As Byte() = aFileProcessParameters.Data
-            Dim lengthOfFileBytes As Int32 = Convert.ToInt32(fileContents.Length)
             Dim message As New Message()
-            message.BodyStream.Write(fileContents, 0, lengthOfFileBytes)
+            message.BodyStream.Write(fileContents, 0, fileContents.Length)
             message.BodyType = 8209
             ' Pushing into the queue
             transaction.Begin()
-            Dim messageGuid As [String] = Guid.NewGuid().ToString()
+            Dim messageGuid As String = Guid.NewGuid().ToString()
             Dim messageName As String = String.Format(UniconnectQueuedMessageNamePattern, messageGuid,
                                                      aFileProcessParameters.FileName,
                                                      aFileProcessParameters.ParserName,
@@ -139,7 +138,7 @@ Public MustInherit Class UniconnectServiceBase
         Logger.Debug("File processor job started.")
         Dim keepReceivingMessages As Boolean = True
         Dim messageKey As String = String.Empty
-        Dim extractedMessageKey As String = String.Empty
+        Dim fileName As String = String.Empty
         ' Each upload schedules its own job, so several jobs may drain the queue at the same time.
         ' Each job keeps receiving until the queue is empty.
         While (keepReceivingMessages)
@@ -152,7 +151,7 @@ Public MustInherit Class UniconnectServiceBase
                 ' ends the loop.
                 Dim message As Message = _mUniconnectMessageQueue.Receive(New TimeSpan(0, 0, Seconds:=5), transaction)
                 messageKey = String.Empty
-                extractedMessageKey = String.Empty
+                fileName = String.Empty
 
                 If message IsNot Nothing Then
                     keepReceivingMessages = True
@@ -165,10 +164,8 @@ Public MustInherit Class UniconnectServiceBase
                     Dim separator As String() = {MessageNameContentSeparator}
                     Dim messageKeyData As String() = message.Label.Split(separator, StringSplitOptions.None)
                     messageKey = messageKeyData.ElementAt(0)
-                    extractedMessageKey = messageKeyData.ElementAt(1)
-                    ' The third label field holds the parser name and is passed below as
-                    ' aParserName. extractedMessageKey carries the file name.
-                    Dim orignialFileName = messageKeyData.ElementAt(2)
+                    fileName = messageKeyData.ElementAt(1)
+                    Dim parserName = messageKeyData.ElementAt(2)
                     Dim connectionName = messageKeyData.ElementAt(3)
                     Dim sourceFolderPath = messageKeyData.ElementAt(4)
                     Dim timeZoneIdValue = messageKeyData.ElementAt(5)
@@ -178,16 +175,16 @@ Public MustInherit Class UniconnectServiceBase
                     [Enum].TryParse(messageKeyData.ElementAt(6), timeZoneIdDatabase)
                     Dim timeZoneId As New TimeZoneId(timeZoneIdValue, timeZoneIdDatabase)
                     Logger.DebugFormat("Message details: <{0}>,  <{1}>,  <{2}>,  <{3}>,  <{4}>, <{5}>. <{6}>",
-                                       extractedMessageKey, connectionName, sourceFolderPath, orignialFileName,
+                                       fileName, connectionName, sourceFolderPath, parserName,
                                        messageKey, timeZoneIdValue, timeZoneIdDatabase.GetDescription())
 
                     Logger.Debug("Generating unilink content.")
-                    Dim unilinkFileContent As String = GetUnilinkFileContent(buffer, connectionName, orignialFileName,
-                                                                             extractedMessageKey, sourceFolderPath,
+                    Dim unilinkFileContent As String = GetUnilinkFileContent(buffer, connectionName, parserName,
+                                                                             fileName, sourceFolderPath,
                                                                              timeZoneId)
 
                     Logger.Debug("Sending unilink content.")
-                    PassFileContentToUnilink(unilinkFileContent, extractedMessageKey)
+                    PassFileContentToUnilink(unilinkFileContent, fileName)
                 Else
                     Logger.Debug("No message found in the queue.")
                     keepReceivingMessages = False
@@ -223,19 +220,19 @@ Public MustInherit Class UniconnectServiceBase
                     RetryList(messageKey) += 1
                     If RetryList(messageKey) >= MaxCountOfRetryAttempts Then
                         transaction.Commit()
-                        Logger.Fatal($"Unexpected exception occurred while processing file. Max count of retry attempts have been reached for file <{extractedMessageKey}>.",
+                        Logger.Fatal($"Unexpected exception occurred while processing file. Max count of retry attempts have been reached for file <{fileName}>.",
                                      ex)
                     Else
                         ' Abort puts the message back in the queue, so this same loop may receive
                         ' it again straight away.
                         transaction.Abort()
-                        Logger.Error($"Unexpected exception occurred while processing file <{extractedMessageKey}>. The message will not be removed from the queue, therefore another attempt to reprocess it will be made.",
+                        Logger.Error($"Unexpected exception occurred while processing file <{fileName}>. The message will not be removed from the queue, therefore another attempt to reprocess it will be made.",
                                      ex)
                     End If
                 Else
                     RetryList(messageKey) = 0
                     transaction.Abort()
-                    Logger.Error($"Unexpected exception occurred while processing file <{extractedMessageKey}>. The message will not be removed from the queue, therefore another attempt to reprocess it will be made.",
+                    Logger.Error($"Unexpected exception occurred while processing file <{fileName}>. The message will not be removed from the queue, therefore another attempt to reprocess it will be made.",
                                      ex)
                 End If
             End Try
@@ -283,7 +280,7 @@ Public MustInherit Class UniconnectServiceBase
                     unilinkFileContent = parserDecoded.Execute(fileContent, aConnectionName, aFileName, aSourceFolderPath)
                     businessObjectFactory.SaveChanges(String.Format("Changes performed by uniconnect parser <{0}>.", aParserName), True)
 
-                Catch ex As Data.Entity.Infrastructure.DbUpdateConcurrencyException
+                Catch ex As DbUpdateConcurrencyException
                     Dim message As String = String.Format("Changes performed by Uniconnect parser <{0}> failed. Message queued to be reprocessed.", aParserName)
                     Logger.Warn(message)
                     Throw ex
