@@ -29,8 +29,8 @@ Public Class UniconnectRESTfulService
         Try
             ' A null name accepts any authenticated user holding the role; Demand throws
             ' SecurityException otherwise.
-            Dim lprncpl As New PrincipalPermission(Nothing, "UniconnectServiceCaller")
-            lprncpl.Demand()
+            Dim lCallerPermission As New PrincipalPermission(Nothing, "UniconnectServiceCaller")
+            lCallerPermission.Demand()
 
             Logger.Info("RESTFul Uniconnect Service received an Upload call.")
 
@@ -65,8 +65,8 @@ Public Class UniconnectRESTfulService
     Public Function GetFormatTypes() As List(Of UniconnectFileFormat) Implements IUniconnectService.GetFormatTypes
 
         Try
-            Dim lprncpl As New PrincipalPermission(Nothing, "UniconnectServiceCaller")
-            lprncpl.Demand()
+            Dim lCallerPermission As New PrincipalPermission(Nothing, "UniconnectServiceCaller")
+            lCallerPermission.Demand()
         Catch ex As SecurityException
             Dim lMessage As String
 
