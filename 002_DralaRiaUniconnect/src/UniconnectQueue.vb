@@ -149,8 +149,7 @@ Public Class UniconnectQueue
 
                     If _mQueueType = QueueType.IntegrationCallQueue Then
 
-                        Dim lObject As IntegrationObject = Nothing
-                        lObject = JsonConvert.DeserializeObject(Of IntegrationObject)(lMsg.Body.ToString)
+                        Dim lObject As IntegrationObject = JsonConvert.DeserializeObject(Of IntegrationObject)(lMsg.Body.ToString)
 
                         ' Passing Nothing makes the factory use the queue's DefaultTimeZoneId.
                         Using lTransientObjectFactory As IEventAwareObjectFactory = ServiceLocator.Instance().GetObjectFactory(lObject.DatabaseName, Me.GetDefaultTimeZoneIfNeeded(Nothing))
