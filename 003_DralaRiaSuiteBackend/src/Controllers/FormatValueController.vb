@@ -17,8 +17,8 @@ Namespace Global.RnDSuiteBackend.Controllers
 		<ActionExceptionMessage("FormatValue")>
 		Public Function FormatValue(<FromBody()> aFormatDTO As FormatValueDTO) As FormattedValueDTO
 			' Each action builds its own unit of work with no event manager.
-			Dim lYawUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
-			Return lYawUoW.ValueFormatter.FormatResult(aFormatDTO.DecimalValue, aFormatDTO.StringValue, aFormatDTO.Format)
+			Dim lUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
+			Return lUoW.ValueFormatter.FormatResult(aFormatDTO.DecimalValue, aFormatDTO.StringValue, aFormatDTO.Format)
 		End Function
 
 		''' <summary>
@@ -28,22 +28,22 @@ Namespace Global.RnDSuiteBackend.Controllers
 		<HttpGet>
 		<ActionExceptionMessage("GetLookUpValuesID")>
 		Public Function GetLookUpValues(id As String) As IEnumerable(Of LookUpDTO)
-			Dim lYawUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
-			Return lYawUoW.ValueFormatter.GetLookUpValues(id)
+			Dim lUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
+			Return lUoW.ValueFormatter.GetLookUpValues(id)
 		End Function
 
 		<HttpGet>
 		<ActionExceptionMessage("GetLookUpValues")>
 		Public Function GetLookUpValues() As IEnumerable(Of LookUpDTO)
-			Dim lYawUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
-			Return lYawUoW.ValueFormatter.GetLookUpValues()
+			Dim lUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
+			Return lUoW.ValueFormatter.GetLookUpValues()
 		End Function
 
 		<HttpGet>
 		<ActionExceptionMessage("GetDefaultSystemFormat")>
 		Public Function GetDefaultSystemFormat() As String
-			Dim lYawUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
-			Return lYawUoW.SystemConfiguration.DefaultFormat
+			Dim lUoW As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
+			Return lUoW.SystemConfiguration.DefaultFormat
 		End Function
 
 		''' <summary>
@@ -54,8 +54,8 @@ Namespace Global.RnDSuiteBackend.Controllers
 		Public Function GetVariableFormatRanges(count As Decimal?) As List(Of FormatDTO)
 			Dim lVariableFormatRanges As New List(Of FormatDTO)
 
-			Using lYawUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
-				lVariableFormatRanges = lYawUoW.SystemConfiguration.GetAllVariableFormats(count)
+			Using lUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
+				lVariableFormatRanges = lUoW.SystemConfiguration.GetAllVariableFormats(count)
 			End Using
 
 			Return lVariableFormatRanges
