@@ -47,13 +47,13 @@ Namespace Global.RnDSuiteBackend.Controllers
 		<HttpGet>
 		<ActionExceptionMessage("CreateNewVersion")>
 		Public Function CreateNewVersion(id As Decimal?, version As Decimal?) As InfoFieldFullDTO
-			Dim lYawUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
+			Dim lUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
 
-			Dim lValue As InfoFieldFullDTO = lYawUoW.InfoFieldDefinition.CreateNewVersion(id, version)
+			Dim lValue As InfoFieldFullDTO = lUoW.InfoFieldDefinition.CreateNewVersion(id, version)
 
 			' The new version is saved before it is returned, even though the action answers a
 			' GET.
-			lYawUoW.SaveChanges(Nothing, True)
+			lUoW.SaveChanges(Nothing, True)
 
 			Return lValue
 
@@ -199,7 +199,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 		''' </summary>
 		<HttpPost>
 		<ActionExceptionMessage("SubmitInfoField")>
-		Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+		Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 
 			Dim lChangeList = aChangeSet.ToList()
 			Dim lNewValue As InfoFieldFullDTO
@@ -211,10 +211,10 @@ Namespace Global.RnDSuiteBackend.Controllers
 				' without them, so only the new value is checked.
 				lOriginalValue = Newtonsoft.Json.JsonConvert.DeserializeObject(Of InfoFieldFullDTO)(lChangeSetEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
 
-				Using lYawUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
-					lYawUoW.InfoFieldDefinition.UpdateInfoField(lNewValue, lOriginalValue)
+				Using lUoW As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
+					lUoW.InfoFieldDefinition.UpdateInfoField(lNewValue, lOriginalValue)
 
-					lYawUoW.SaveChanges(Nothing, True)
+					lUoW.SaveChanges(Nothing, True)
 
 					lChangeSetEntry.Entity = lNewValue
 					lChangeSetEntry.OriginalEntity = Nothing
