@@ -51,7 +51,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 		<HttpPost, ActionExceptionMessage("FrameUpdate")>
 		Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 			Dim aFrameFullDTO As FrameFullDTO
-			Dim aFrameFullDTONewValue As FrameFullDTO
+			Dim aFrameFullDTOOriginal As FrameFullDTO
 			' Each entry is saved in its own unit of work before the next is read, so a failure
 			' part way through leaves earlier entries saved. An empty change set returns OK with
 			' an empty array.
@@ -59,9 +59,9 @@ Namespace Global.RnDSuiteBackend.Controllers
 				aFrameFullDTO = JsonConvert.DeserializeObject(Of FrameFullDTO)(aEntry.Entity.ToString(), JsonSerializerSettings.Settings)
 				' Every entry needs an OriginalEntity. It is read with SettingsWithoutValidation,
 				' while Entity uses Settings.
-				aFrameFullDTONewValue = JsonConvert.DeserializeObject(Of FrameFullDTO)(aEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
+				aFrameFullDTOOriginal = JsonConvert.DeserializeObject(Of FrameFullDTO)(aEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
 				Using aUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork()
-					aUnitOfWork.Interspec.Frame.UpdateFrame(aFrameFullDTO, aFrameFullDTONewValue)
+					aUnitOfWork.Interspec.Frame.UpdateFrame(aFrameFullDTO, aFrameFullDTOOriginal)
 					aUnitOfWork.SaveChanges()
 
 					'After submit remove oreginal value from change set
