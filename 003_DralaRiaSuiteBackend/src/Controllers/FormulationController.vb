@@ -270,10 +270,10 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Dim lListSpecValues = lBo.FWB.FormulationParameters.PrepareSpecListForParametersLoad(lP.MaterialList)
                 ' ItemList must not be Nothing, because a LINQ query over Nothing throws
                 ' ArgumentNullException. The IDs keep the order of ItemList.
-                Dim GetParameterIds = (From t In lP.ItemList Select CType(t.ID, Decimal)).ToList
+                Dim lParameterIds = (From t In lP.ItemList Select CType(t.ID, Decimal)).ToList
                 ' ToList materializes the parameter values while the unit of work is still open,
                 ' before it is disposed at End Using.
-                Dim lSpecParameters = lBo.Interspec.Specification.GetParameterValuesFromSpec(lListSpecValues, GetParameterIds).ToList
+                Dim lSpecParameters = lBo.Interspec.Specification.GetParameterValuesFromSpec(lListSpecValues, lParameterIds).ToList
                 Return lBo.FWB.FormulationParameters.CreateParametersAndCalculateParameterQuantities(lP.MaterialList, lP.ItemList, lSpecParameters)
             End Using
         End Function
@@ -341,8 +341,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Dim lParam = JsonConvert.DeserializeObject(Of RefreshVersionParametersBase)(param.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)
 
             Using lBo As IBusinessObjectFactory = CreateUnitOfWork(EventManagerType.None)
-                Dim lResult = lBo.FWB.FormulationMaterials.CheckMaterialRefreshState(lParam.Specification, lParam.SpecificationVersion)
-                Return lResult
+                Return lBo.FWB.FormulationMaterials.CheckMaterialRefreshState(lParam.Specification, lParam.SpecificationVersion)
             End Using
         End Function
 
