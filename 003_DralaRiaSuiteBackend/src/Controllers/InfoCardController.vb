@@ -29,9 +29,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 	<ActionExceptionMessage("GetSampleInfoCards")>
 		Public Function [GetSampleInfoCards](id As Decimal) As IQueryable(Of InfoCardFullDTO)
 			Using uo As IEventAwareObjectFactory = Me.CreateUnitOfWork(EventManagerType.None)
-				Dim samplesResponse = uo.[SampleInfoCards].GetAll(id)
-
-				Return samplesResponse
+				Return uo.SampleInfoCards.GetAll(id)
 			End Using
 
 		End Function
@@ -171,17 +169,17 @@ Namespace Global.RnDSuiteBackend.Controllers
 					Case "Specification"
 						' The specification path is the only one that receives aVersion. The other
 						' parent types get 0.
-						result = uo.Interspec.Specification.[AddInfoCards](aInfoProfiles, aId, aVersion)
+						result = uo.Interspec.Specification.AddInfoCards(aInfoProfiles, aId, aVersion)
 					Case "Sample"
-						result = uo.Sample.[AddInfoCards](aInfoProfiles, aId, 0)
+						result = uo.Sample.AddInfoCards(aInfoProfiles, aId, 0)
 					Case "Request"
-						result = uo.Request.[AddInfoCards](aInfoProfiles, aId, 0)
+						result = uo.Request.AddInfoCards(aInfoProfiles, aId, 0)
 					Case "Worksheet"
-						result = uo.Worksheet.[AddInfoCards](aInfoProfiles, aId, 0)
+						result = uo.Worksheet.AddInfoCards(aInfoProfiles, aId, 0)
 					Case "Plate"
-						result = uo.Plate.[AddInfoCards](aInfoProfiles, aId, 0)
+						result = uo.Plate.AddInfoCards(aInfoProfiles, aId, 0)
 					Case "Enquiry"
-						result = uo.SCC.Enquiry.[AddInfoCards](aInfoProfiles, aId, 0)
+						result = uo.SCC.Enquiry.AddInfoCards(aInfoProfiles, aId, 0)
 					Case Else
 						Throw New BusinessException($"Unsupported object type: '{aObjectType}'.")
 				End Select
@@ -189,7 +187,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 				uo.SaveChanges(Nothing, True)
 			End Using
 
-			Return Request.CreateResponse(HttpStatusCode.[OK], result)
+			Return Request.CreateResponse(HttpStatusCode.OK, result)
 		End Function
 #End Region
 
@@ -277,7 +275,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 				uo.SaveChanges(Nothing, True)
 			End Using
 
-			Return Request.CreateResponse(HttpStatusCode.[OK], result)
+			Return Request.CreateResponse(HttpStatusCode.OK, result)
 		End Function
 	End Class
 End Namespace
