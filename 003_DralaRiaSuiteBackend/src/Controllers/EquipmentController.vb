@@ -149,7 +149,7 @@ Public Class EquipmentController
             Return New List(Of String)
         End If
         ' The body is read as the JSON text of a list of EquipmentTypeLinkDTO.
-        Dim EquipmentType As List(Of EquipmentTypeLinkDTO) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of EquipmentTypeLinkDTO))(aEquipmentType.ToString())
+        Dim EquipmentType As List(Of EquipmentTypeLinkDTO) = JsonConvert.DeserializeObject(Of List(Of EquipmentTypeLinkDTO))(aEquipmentType.ToString())
         Using lUnit As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Unknown)
             Return lUnit.Equipment.GetEquipmentConstants(EquipmentType)
         End Using
