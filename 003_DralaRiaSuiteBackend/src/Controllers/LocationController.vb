@@ -104,7 +104,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <HttpPost>
         <ActionExceptionMessage("SubmitLocation")>
-        Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+        Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 
             ' A null change set makes ToList throw ArgumentNullException.
             Dim changes = aChangeSet.ToList()
