@@ -30,8 +30,7 @@ Partial Public Class MethodController
     <ActionExceptionMessage("CheckIfMethodCellsAreCreated")>
     Function CheckIfMethodCellsAreCreated(<FromBody()> aMethod As MethodHeaderDTO) As Boolean
         Dim bo = CreateUnitOfWork(EventManagerType.None)
-        Dim result = bo.SampleMethodCells.CheckIfMethodCellsAreCreated(aMethod)
-        Return result
+        Return bo.SampleMethodCells.CheckIfMethodCellsAreCreated(aMethod)
     End Function
 
     <ActionExceptionMessage("CreateMethodCells")>
@@ -94,7 +93,7 @@ Partial Public Class MethodController
     <ActionExceptionMessage("LogAuditForTrainigMode")>
     <AuthorizeByUserLicense(FunctionalAccessRights.APPLIC.InterLimsClient)>
     Function LogAuditForTrainigMode(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal,
-                                    aParameter As Decimal, aParameterNode As Decimal, aMethodID As Decimal, aMethodNode As Decimal) As net.http.httpresponsemessage
+                                    aParameter As Decimal, aParameterNode As Decimal, aMethodID As Decimal, aMethodNode As Decimal) As Net.Http.HttpResponseMessage
         Using bo = CreateUnitOfWork()
             ' The audit is persisted by SaveChanges in the same unit of work.
             bo.SampleParameterMethods.LogAuditForTrainigMode(aSampleId, aParameterGroup, aParameterGroupNode, aParameter, aParameterNode, aMethodID, aMethodNode)
