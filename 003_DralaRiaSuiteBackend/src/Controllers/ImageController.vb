@@ -48,8 +48,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                     Dim lVersion = Decimal.Parse(lSplitted(1))
 
                     Dim lDocument As DocumentDTO = lUnitOfWork.Document.GetFull(lDocId, lVersion)
-                    Dim res = New Tuple(Of String, Byte())(lImageLink, lDocument.Data)
-                    Return res
+                    Return New Tuple(Of String, Byte())(lImageLink, lDocument.Data)
                 End If
                 Return Nothing
 
