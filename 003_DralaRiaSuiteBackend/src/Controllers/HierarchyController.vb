@@ -16,8 +16,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Sub
 
         <Filters.ActionExceptionMessage("DownloadHierarchyFailed")>
-        <System.
-         Web.Http.HttpGet>
+        <System.Web.Http.HttpGet>
         Public Function GetChildObjects(aObjectId As Decimal, aObjectVersion As Decimal, aObjectType As Enums.ObjectType) As List(Of BaseDTO)
 
             Dim lResult As New List(Of BaseDTO)
@@ -56,8 +55,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         End Function
 
         <Filters.ActionExceptionMessage("DownloadHierarchyFailed")>
-        <System.
-         Web.Http.HttpGet>
+        <System.Web.Http.HttpGet>
         Public Function GetParentObjects(aObjectId As Decimal, aObjectVersion As Decimal, aObjectType As Enums.ObjectType) As List(Of BaseDTO)
             Dim lResult As New List(Of BaseDTO)
 
