@@ -48,8 +48,8 @@ Namespace Global.RnDSuiteBackend.Controllers
         Public Function GetLifeCycleTypes(aOqo As ODataQueryOptions(Of LifeCycleTypeDTO)) As List(Of LifeCycleTypeDTO)
             Try
                 Using bo = CreateUnitOfWork()
-                    Dim assignee = bo.LifeCycles.GetLifeCycleTypes(aOqo)
-                    Return assignee.ToList()
+                    Dim lifeCycleTypes = bo.LifeCycles.GetLifeCycleTypes(aOqo)
+                    Return lifeCycleTypes.ToList()
                 End Using
 
             Catch ex As Exception
@@ -60,18 +60,18 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         Public Function GetHeaders(aOqo As ODataQueryOptions(Of LifeCycleDTO)) As List(Of LifeCycleDTO)
             Dim bo = CreateUnitOfWork(EventManagerType.None)
-            Dim unit As List(Of LifeCycleDTO)
+            Dim lifeCycles As List(Of LifeCycleDTO)
             ' When attributes are needed, all headers are loaded and the OData options are applied
             ' to them. Otherwise GetAll receives the options itself.
             If AreAttributesNeeded() Then
-                Dim unitHeaders = bo.LifeCycles.GetHeaders()
+                Dim lifeCycleHeaders = bo.LifeCycles.GetHeaders()
                 ' The cast holds only while the options leave the element type as LifeCycleDTO.
-                unit = DirectCast(aOqo.ApplyTo(unitHeaders), IQueryable(Of LifeCycleDTO)).ToList()
+                lifeCycles = DirectCast(aOqo.ApplyTo(lifeCycleHeaders), IQueryable(Of LifeCycleDTO)).ToList()
             Else
-                unit = bo.LifeCycles.GetAll(aOqo).ToList()
+                lifeCycles = bo.LifeCycles.GetAll(aOqo).ToList()
             End If
 
-            Return unit
+            Return lifeCycles
         End Function
 
         <ActionExceptionMessage("GetEditableVersion")>
