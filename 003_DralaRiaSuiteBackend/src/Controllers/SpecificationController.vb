@@ -35,7 +35,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetSpecification"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetFullSpecification")>
-        Public Function GetSpecification(aSpecId As [Decimal], aVersion As [Decimal]) As SpecificationFullDTO
+        Public Function GetSpecification(aSpecId As Decimal, aVersion As Decimal) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.GetFull(aSpecId, aVersion)
             End Using
@@ -67,7 +67,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetSpecification"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationHeader")>
-        Public Function GetSpecificationHeader(aSpecId As [Decimal], aVersion As [Decimal]) As SpecificationHeaderDTO
+        Public Function GetSpecificationHeader(aSpecId As Decimal, aVersion As Decimal) As SpecificationHeaderDTO
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.GetHeader(aSpecId, aVersion)
             End Using
@@ -232,7 +232,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("CreateNewVersion")>
-        Public Function CreateNewVersion(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SpecificationFullDTO
+        Public Function CreateNewVersion(aSpecificationId As Decimal, aSpecificationVersion As Decimal) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork(Common.Enums.DatabaseAccessMode.ReadWrite)
                 Dim lCreatedSpecification As SpecificationFullDTO = lUnitOfWork.Interspec.Specification.CreateNewVersion(aSpecificationId, aSpecificationVersion)
 
@@ -254,7 +254,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("CopySpecification")>
-        Public Function Copy(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal], <FromBody> aCreationObject As CreateSpecificationDTO) As SpecificationFullDTO
+        Public Function Copy(aSpecificationId As Decimal, aSpecificationVersion As Decimal, <FromBody> aCreationObject As CreateSpecificationDTO) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork(Common.Enums.DatabaseAccessMode.ReadWrite)
                 Dim lCopiedSpecification = lUnitOfWork.Interspec.Specification.Copy(aSpecificationId, aSpecificationVersion, aCreationObject)
                 ' The first save passes last:=False. The second SaveChanges follows once
@@ -269,7 +269,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
-        Public Function IsCreateNewVersionAllowed(ByVal id As [Decimal]) As Boolean
+        Public Function IsCreateNewVersionAllowed(ByVal id As Decimal) As Boolean
             Return CreateUnitOfWork().Interspec.Specification.IsCreateNewVersionAllowed(id)
         End Function
 
@@ -281,7 +281,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 #Region "Source Specification Data API"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
-        Public Function GetSourceSpecificationData(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SourceSpecificationDTO
+        Public Function GetSourceSpecificationData(aSpecificationId As Decimal, aSpecificationVersion As Decimal) As SourceSpecificationDTO
             Return CreateUnitOfWork().Interspec.Specification.GetSourceSpecificationData(aSpecificationId, aSpecificationVersion)
         End Function
 #End Region
@@ -289,7 +289,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Empty BOM Header API"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetEmptyBOMHeader")>
-        Public Function GetEmptyBomHeader(id As [Decimal], version As [Decimal], aInfoCardId As [Decimal], aInfoCardNode As [Decimal], aInfoField As [Decimal], aInfoFieldNode As [Decimal], plantId As [Decimal]) As BillOfMaterialHeaderDTO
+        Public Function GetEmptyBomHeader(id As Decimal, version As Decimal, aInfoCardId As Decimal, aInfoCardNode As Decimal, aInfoField As Decimal, aInfoFieldNode As Decimal, plantId As Decimal) As BillOfMaterialHeaderDTO
             Return CreateUnitOfWork().Interspec.BillOfMaterial.GetEmptyHeader(id, version, aInfoCardId, aInfoCardNode, aInfoField, aInfoFieldNode, plantId)
         End Function
 #End Region
@@ -315,7 +315,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetSpecification lazy"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationLazy")>
-        Public Function GetSpecificationLazy(id As [Decimal], version As [Decimal]) As SpecificationFullDTO
+        Public Function GetSpecificationLazy(id As Decimal, version As Decimal) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.GetLazy(id, version)
             End Using
@@ -325,7 +325,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetSpecificationInfoCards lazy"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationInfoCardsLazy")>
-        Public Function GetSpecificationInfoCardsLazy(id As [Decimal], version As [Decimal]) As IQueryable(Of InfoCardFullDTO)
+        Public Function GetSpecificationInfoCardsLazy(id As Decimal, version As Decimal) As IQueryable(Of InfoCardFullDTO)
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.SpecificationInfoCards.GetLazy(id, version)
             End Using
@@ -335,7 +335,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "Get SpecificationInfoFields lazy"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationInfoFieldsLazy")>
-        Public Function GetSpecificationInfoFieldsLazy(id As [Decimal], version As [Decimal], infoCard As [Decimal], infoCardNodeNumber As [Decimal]) As IQueryable(Of InfoFieldFullDTO)
+        Public Function GetSpecificationInfoFieldsLazy(id As Decimal, version As Decimal, infoCard As Decimal, infoCardNodeNumber As Decimal) As IQueryable(Of InfoFieldFullDTO)
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.SpecificationInfoField.GetLazy(id, version, infoCardNodeNumber)
             End Using
@@ -345,7 +345,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetSpecificationFromBomItem"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecificationFromBomItem")>
-        Public Function GetSpecificationFromBomItem(id As [Decimal]) As SpecificationHeaderDTO
+        Public Function GetSpecificationFromBomItem(id As Decimal) As SpecificationHeaderDTO
             Return CreateUnitOfWork().Interspec.Specification.GetSpecFromBomItem(id)
         End Function
 #End Region
@@ -353,7 +353,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 #Region "GetAssignedSpecifications"
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("GetSpecification")>
-        Public Function GetChildSpecifications(id As [Decimal], version As [Decimal]) As IQueryable(Of AssignedSpecificationDTO)
+        Public Function GetChildSpecifications(id As Decimal, version As Decimal) As IQueryable(Of AssignedSpecificationDTO)
             Using lUnitOfWork = CreateUnitOfWork()
                 Return lUnitOfWork.Interspec.Specification.GetAssignedSpecifications(id, version).AsQueryable()
             End Using
@@ -367,7 +367,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("GetSpecificationAndAttributes")>
-        Public Function GetSpecificationAndAttributes(aSpecificationId As [Decimal], aSpecificationVersion As [Decimal]) As SpecificationFullDTO
+        Public Function GetSpecificationAndAttributes(aSpecificationId As Decimal, aSpecificationVersion As Decimal) As SpecificationFullDTO
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.GetSpecificationAndAttributes(aSpecificationId, aSpecificationVersion)
             End Using
@@ -384,7 +384,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("CompareSpecificationProperties")>
-        Public Function CompareSpecificationProperties(aOriginalSpecId As [Decimal], aOriginalSpecVersion As [Decimal], aComnparedSpecId As [Decimal], aComparedSpecVersion As [Decimal]) As List(Of KellermanSoftware.CompareNetObjects.Difference)
+        Public Function CompareSpecificationProperties(aOriginalSpecId As Decimal, aOriginalSpecVersion As Decimal, aComnparedSpecId As Decimal, aComparedSpecVersion As Decimal) As List(Of KellermanSoftware.CompareNetObjects.Difference)
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.CompareSpecificationProperties(aOriginalSpecId, aOriginalSpecVersion, aComnparedSpecId, aComparedSpecVersion)
             End Using
@@ -397,7 +397,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <HttpGet>
         <ActionExceptionMessage("CompareSpecificationInfoFields")>
-        Public Function CompareSpecificationInfoFields(aOriginalSpecId As [Decimal], aOriginalSpecVersion As [Decimal], aComnparedSpecId As [Decimal], aComparedSpecVersion As [Decimal], aOriginalInfoCardNodeNumber As [Decimal], aComparedInfoCardNodeNumber As [Decimal]) As List(Of SpecificationInfoFieldCompare)
+        Public Function CompareSpecificationInfoFields(aOriginalSpecId As Decimal, aOriginalSpecVersion As Decimal, aComnparedSpecId As Decimal, aComparedSpecVersion As Decimal, aOriginalInfoCardNodeNumber As Decimal, aComparedInfoCardNodeNumber As Decimal) As List(Of SpecificationInfoFieldCompare)
             Using lUnitOfWork = CreateUnitOfWork
                 Return lUnitOfWork.Interspec.Specification.CompareSpecificationInfoFields(aOriginalSpecId, aOriginalSpecVersion, aComnparedSpecId, aComparedSpecVersion, aOriginalInfoCardNodeNumber, aComparedInfoCardNodeNumber)
             End Using
@@ -501,7 +501,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <HttpPost>
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Specification to Specification failed! ")>
-        Public Function AssignObjectToSpecification(<FromUri>aId As [Decimal], <FromUri> aVersion As [Decimal], <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
+        Public Function AssignObjectToSpecification(<FromUri>aId As Decimal, <FromUri> aVersion As Decimal, <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
             Dim lResult As New AssignObjectToSpecificationResponseDTO()
             Using lUnitOfWork = CreateUnitOfWork()
                 ' The business layer's result is returned only after SaveChanges succeeds; an
@@ -519,7 +519,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <HttpPost>
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Phantom Specification to Specification failed! ")>
-        Public Function AssignPhantomObjectToSpecification(<FromUri>aId As [Decimal], <FromUri> aVersion As [Decimal], <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
+        Public Function AssignPhantomObjectToSpecification(<FromUri>aId As Decimal, <FromUri> aVersion As Decimal, <FromBody> aObjects As List(Of GenericDTOKeys)) As HttpResponseMessage
             Dim lResult As New AssignObjectToSpecificationResponseDTO()
             Using lUnitOfWork = CreateUnitOfWork()
                 ' Same pattern as AssignObjectToSpecification, through the phantom assignment
@@ -536,7 +536,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <HttpPost>
         <AuthorizeByUserLicense(Common.Enums.FunctionalAccessRights.APPLIC.READ)>
         <ActionExceptionMessage("Assign Specification to Specification failed! ")>
-        Public Function RemoveAssignedSpec(<FromUri>parentId As [Decimal], <FromUri> parentVersion As [Decimal], <FromUri> childId As [Decimal], <FromUri> childVersion As [Decimal], <FromUri> aDescription As String) As HttpResponseMessage
+        Public Function RemoveAssignedSpec(<FromUri>parentId As Decimal, <FromUri> parentVersion As Decimal, <FromUri> childId As Decimal, <FromUri> childVersion As Decimal, <FromUri> aDescription As String) As HttpResponseMessage
             Using lUnitOfWork = CreateUnitOfWork()
                 lUnitOfWork.Interspec.Specification.RemoveAssignedSpec(parentId, parentVersion, childId, childVersion, aDescription)
                 lUnitOfWork.SaveChanges()
