@@ -486,8 +486,8 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Try
                     ' A new unit of work is created for every request rather than shared across
                     ' the loop.
-                    Dim lSpecificaitons As IQueryable(Of SpecificationFullDTO) = CreateUnitOfWork().Interspec.Specification.GetChildSpecifications(lList.RequestId, lList.LayoutFields)
-                    lResult.Add(New ChildObjectResponseDTO(Of SpecificationFullDTO) With {.Id = lList.Id, .Result = lSpecificaitons, .Success = True})
+                    Dim lSpecifications As IQueryable(Of SpecificationFullDTO) = CreateUnitOfWork().Interspec.Specification.GetChildSpecifications(lList.RequestId, lList.LayoutFields)
+                    lResult.Add(New ChildObjectResponseDTO(Of SpecificationFullDTO) With {.Id = lList.Id, .Result = lSpecifications, .Success = True})
                 Catch ex As Exception
                     lResult.Add(New ChildObjectResponseDTO(Of SpecificationFullDTO) With {.Id = lList.Id, .Success = False, .Exception = ex})
                 End Try
