@@ -622,10 +622,10 @@ Namespace Global.RnDSuiteBackend.Controllers
         <ActionExceptionMessage("GetComponentHeaders")>
         <HttpPost>
         Public Function GetComponentHeaders(<FromBody> params As GetComponentsHeaderParametersDTO) As ComponentsHeaderDTO
-            Using LuOW = CreateUnitOfWork
+            Using lUnitOfWork = CreateUnitOfWork
                 ' Filter, Take and Skip come from the body. A missing body leaves params Nothing
                 ' and the property access throws.
-                Return LuOW.Interspec.Specification.GetComponentHeaders(params.Filter, params.Take, params.Skip)
+                Return lUnitOfWork.Interspec.Specification.GetComponentHeaders(params.Filter, params.Take, params.Skip)
             End Using
         End Function
 
