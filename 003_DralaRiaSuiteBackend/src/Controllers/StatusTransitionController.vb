@@ -36,8 +36,7 @@ Namespace Global.RnDSuiteBackend.Controllers
           lStatusTransitions = lStatusTransitions.Where(Function(aX) aX.StatusFrom = statusFrom.Value)
         End If
 
-        Dim gt As List(Of BusinessLayer.Interfaces.Model.StatusTransitionDTO) = lStatusTransitions.ToList()
-        Return gt
+        Return lStatusTransitions.ToList()
       End Using
     End Function
 
