@@ -174,8 +174,8 @@ Namespace Global.RnDSuiteBackend.Controllers
     <ActionExceptionMessage(" GetAllStatusTransitionConditions")>
     Public Function GetAuthorizationFunctions() As List(Of String)
       Dim lUow As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
-      Dim lStatusTransitionConditions As List(Of String) = lUow.StatusTransitions.GetAuthorizationFunctions().ToList()
-      Return lStatusTransitionConditions
+      Dim lAuthorizationFunctions As List(Of String) = lUow.StatusTransitions.GetAuthorizationFunctions().ToList()
+      Return lAuthorizationFunctions
     End Function
 
     Private Function GetContents(Request As HttpRequest) As String
