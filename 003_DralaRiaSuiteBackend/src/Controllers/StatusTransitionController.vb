@@ -101,9 +101,9 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         ' An empty ids array skips the loop and returns an empty list.
         For s As Integer = 0 To statusIds.Count - 1
-          Dim statusFromTemp = lStatusTransitions.GetHeaders(statusIds(s), 1)
+          Dim itemTransitions = lStatusTransitions.GetHeaders(statusIds(s), 1)
           Dim currentStatusFrom As Decimal? = statusFrom(s)
-          Dim tmpRes = statusFromTemp.Where(Function(aX) aX.StatusFrom = currentStatusFrom).ToList()
+          Dim tmpRes = itemTransitions.Where(Function(aX) aX.StatusFrom = currentStatusFrom).ToList()
           ' The first item seeds the result, because intersecting with the initially empty list
           ' would always give nothing.
           If s = 0 Then
