@@ -181,11 +181,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     Private Function GetContents(Request As HttpRequest) As String
       Using receiveStream As Stream = Request.InputStream
         Using readStream As New StreamReader(receiveStream, System.Text.Encoding.UTF8)
-          Dim docContents As String
-
-          docContents = readStream.ReadToEnd()
-
-          Return docContents
+          Return readStream.ReadToEnd()
         End Using
       End Using
     End Function
