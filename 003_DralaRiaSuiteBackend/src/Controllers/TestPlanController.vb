@@ -44,11 +44,11 @@ Namespace Global.RnDSuiteBackend.Controllers
 
     <HttpPost>
     Function AssignTestPlan(<FromUri> type As ObjectType, <FromUri> args As String, <FromBody> assigndItems As List(Of TestPlanItemDTO)) As HttpResponseMessage
-      Dim assignedIttems = assigndItems.Cast(Of ITestPlanItem).ToList
+      Dim assignedItems = assigndItems.Cast(Of ITestPlanItem).ToList
       ' The assignment and its save share one unit of work in DatabaseToApplication mode. The
       ' Using block disposes it after SaveChanges.
       Using factory = CreateUnitOfWork(DatabaseAccessMode.DatabaseToApplication, Nothing, EventManagerType.Default)
-        factory.TestPlan.AssignTestPlan(type, args, assignedIttems)
+        factory.TestPlan.AssignTestPlan(type, args, assignedItems)
         factory.SaveChanges(Nothing, True)
       End Using
       ' On success the body is an empty string. Failures reach the client as exceptions.
