@@ -65,7 +65,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 ' Each entry gets its own unit of work and its own save. If a later entry fails,
                 ' the earlier ones are already saved.
                 Using bof As IEventAwareObjectFactory = CreateUnitOfWork()
-                    bof.Interspec.SpecificationType.[Update](update, original)
+                    bof.Interspec.SpecificationType.Update(update, original)
 
                     ' Save the changes
                     bof.SaveChanges()
