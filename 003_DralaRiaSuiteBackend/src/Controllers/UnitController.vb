@@ -35,7 +35,7 @@ Public Class UnitController
 
     <HttpPost>
     <ActionExceptionMessage("UnitUpdate")>
-    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         Dim ChangeSet = aChangeSet.ToList()
         ' Entries are saved one by one, each with its own unit of work and SaveChanges, so a
         ' failure leaves the earlier entries saved.
