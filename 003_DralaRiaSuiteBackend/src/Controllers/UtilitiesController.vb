@@ -66,7 +66,7 @@ Public Class UtilitiesController
 
     <HttpGet()>
     <Web.Http.OverrideAuthentication>
-    Public Function DownloadCurrentLog(relativeLog As String, startSelectedDate As Date, endSelectedDate As String) As Net.Http.HttpResponseMessage
+    Public Function DownloadCurrentLog(relativeLog As String, startSelectedDate As Date, endSelectedDate As String) As HttpResponseMessage
         Dim pushStreamContent As PushStreamContent = New PushStreamContent(Sub(outputStream As Stream, content As HttpContent, Transportcontent As TransportContext)
                                                                                Try
                                                                                    Using zip = New ZipFile()
@@ -109,7 +109,7 @@ Public Class UtilitiesController
     End Function
 
     <HttpPost()>
-    Public Function ConvertToPDF(<FromBody> data As Common.Utilities.SpreadSheetPdfExportSettings) As Net.Http.HttpResponseMessage
+    Public Function ConvertToPDF(<FromBody> data As Common.Utilities.SpreadSheetPdfExportSettings) As HttpResponseMessage
         Dim file As MemoryStream = Common.Utilities.SpreadSheetUtils.ExportToPdf(data)
         Dim response As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
         response.Content = New StreamContent(file)
@@ -118,7 +118,7 @@ Public Class UtilitiesController
     End Function
 
     <HttpPost()>
-    Public Function ValidateQuery(<FromBody> aQuery As String) As Net.Http.HttpResponseMessage
+    Public Function ValidateQuery(<FromBody> aQuery As String) As HttpResponseMessage
         Try
             CreateUnitOfWork().SqlQueryMethods.ValidateQuery(aQuery)
 
