@@ -271,7 +271,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Catch exBusiness As RnD.Common.Exceptions.BusinessException
 
-                Log.Error(String.Format("Task definition update failed!"), DirectCast(exBusiness, Exception))
+                Log.Error(String.Format("Task definition update failed!"), exBusiness)
 
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.BadRequest, exBusiness.Message))
 
@@ -283,7 +283,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Catch ex As Exception
 
-                Log.Error(String.Format("Task definition update failed!"), DirectCast(ex, Exception))
+                Log.Error(String.Format("Task definition update failed!"), ex)
 
                 Throw
 
