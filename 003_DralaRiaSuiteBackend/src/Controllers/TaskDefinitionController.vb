@@ -37,7 +37,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Catch ex As Exception
 
-                Log.[Error]("GetEmpty has failed!", ex)
+                Log.Error("GetEmpty has failed!", ex)
 
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.InternalServerError, ex.Message))
 
@@ -164,7 +164,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Return res
 
             Catch ex As Exception
-                Log.[Error]("CreateNewVersion has failed!", ex)
+                Log.Error("CreateNewVersion has failed!", ex)
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.InternalServerError, ex.Message))
             End Try
 
