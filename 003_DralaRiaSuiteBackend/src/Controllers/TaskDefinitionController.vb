@@ -247,8 +247,8 @@ Namespace Global.RnDSuiteBackend.Controllers
                 changeSet = aChangeSet.ToList()
                 For Each CSE In changeSet
 
-                    Entity = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.Entity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)))
-                    Original = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.OriginalEntity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)))
+                    Entity = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.Entity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)
+                    Original = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.OriginalEntity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
 
                     Using factory = CreateUnitOfWork()
 
@@ -303,7 +303,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <HttpPost>
         Public Function SaveAsPersonalTask(<FromBody()> ByVal param As Object) As HttpResponseMessage
             Dim Entity As New TaskDefinitionFullDTO
-            Entity = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(param.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)))
+            Entity = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(param.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)
 
             Using factory = CreateUnitOfWork()
                 factory.TaskDefinition.SaveAsPersonalTask(Entity)
