@@ -269,7 +269,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Return res
 
 
-            Catch exBusiness As RnD.Common.Exceptions.BusinessException
+            Catch exBusiness As BusinessException
 
                 Log.Error(String.Format("Task definition update failed!"), exBusiness)
 
