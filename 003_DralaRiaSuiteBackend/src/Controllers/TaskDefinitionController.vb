@@ -264,9 +264,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
                 Next
 
-                Dim res = ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(HttpStatusCode.OK, changeSet.ToArray())
-
-                Return res
+                Return ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(HttpStatusCode.OK, changeSet.ToArray())
 
 
             Catch exBusiness As BusinessException
