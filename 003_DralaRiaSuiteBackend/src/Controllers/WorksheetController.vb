@@ -71,15 +71,13 @@ Namespace Global.RnDSuiteBackend.Controllers
     ' READ ENTIRE WORKSHEET DETAILS ITEM
     <ActionExceptionMessage("GetWorksheet")> _
     Public Function GetWorksheetInfoDetailsLazy(ByVal id As Decimal) As WorksheetFullDTO
-      Dim result = CreateUnitOfWork.Worksheet.GetInfoDetailsLazy(id)
-      Return result
+      Return CreateUnitOfWork.Worksheet.GetInfoDetailsLazy(id)
     End Function
 
     ' get workshet info cards for info details tree
     <ActionExceptionMessage("GetWorksheet")> _
     Public Function GetWorksheetInfoCards(ByVal id As Decimal) As IQueryable(Of InfoCardFullDTO)
-      Dim result = CreateUnitOfWork.WorksheetInfoCards.GetLazy(id)
-      Return result
+      Return CreateUnitOfWork.WorksheetInfoCards.GetLazy(id)
     End Function
 
     ''' <summary>
@@ -90,8 +88,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     ''' <param name="infoCardNodeNumber">Info Details special node id </param>
     <ActionExceptionMessage("GetRequestInfoFieldsLazy")> _
     Public Function GetWorksheetInfoFieldsLazy(ByVal id As Decimal, ByVal infoCard As Decimal, ByVal infoCardNodeNumber As Decimal) As IQueryable(Of InfoFieldFullDTO)
-      Dim result = CreateUnitOfWork.WorksheetInfoFields.GetLazy(id, infoCard, infoCardNodeNumber)
-      Return result
+      Return CreateUnitOfWork.WorksheetInfoFields.GetLazy(id, infoCard, infoCardNodeNumber)
     End Function
 
 #End Region
@@ -242,8 +239,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     <ActionExceptionMessage("GetWorksheetsForMethodAssignment")>
     Public Function GetWorksheetsForMethodAssignment(<FromBody()> methodIdSets As List(Of MethodKeys)) As WorksheetsWorksheetTypes
       Using uow = CreateUnitOfWork()
-        Dim result = uow.Worksheet.GetWorksheetsForMethodAssignment(methodIdSets)
-        Return result
+        Return uow.Worksheet.GetWorksheetsForMethodAssignment(methodIdSets)
       End Using
     End Function
     ''' <summary>
