@@ -214,11 +214,11 @@ Namespace Global.RnDSuiteBackend.Controllers
         Dim mainObj As WorksheetFullDTO = _
           JsonConvert.DeserializeObject(Of WorksheetFullDTO)(changeEntry.Entity.ToString, RnD.Common.Serialization.JsonSerializerSettings.Settings)
         ' The client's original state is read without validation, unlike the submitted entity.
-        Dim operationObj As WorksheetFullDTO = _
+        Dim originalStateObj As WorksheetFullDTO = _
         JsonConvert.DeserializeObject(Of WorksheetFullDTO)(changeEntry.OriginalEntity.ToString, RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
         Using uow = CreateUnitOfWork()
           uow.Worksheet.CheckRequiredComments(mainObj, mainObj.ID)
-          uow.Worksheet.UpdateWorksheet(mainObj, operationObj)
+          uow.Worksheet.UpdateWorksheet(mainObj, originalStateObj)
           uow.EventManagerType = EventManagerType.NotSpecified
           uow.SaveChanges()
           mainObj.TransactionId = uow.FactorySession.TransactionId
