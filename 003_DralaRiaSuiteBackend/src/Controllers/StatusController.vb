@@ -138,9 +138,9 @@ Namespace Global.RnDSuiteBackend.Controllers
 		Function Save(<FromBody()> aStatus As StatusDTO) As StatusDTO
 			Using uow = CreateUnitOfWork(EventManagerType.None)
 				' The DTO returned by Save is sent back only after SaveChanges succeeds.
-				Dim operation = uow.Status.Save(aStatus)
+				Dim savedStatus = uow.Status.Save(aStatus)
 				uow.SaveChanges(Nothing, True)
-				Return operation
+				Return savedStatus
 			End Using
 		End Function
 
