@@ -46,7 +46,7 @@ Public Class EventManagerTypeChooser
         Else
             ' A mandatory info field with a null or empty value, on any info card, also forces the
             ' study path.
-            Dim anyMandatoryInfoFieldWithoutValue = aNewSample.InfoCards.SelectMany(Function(infoCard) infoCard.InfoFields, Function(aInfocard, inforField) inforField).Where(Function(aInfoField) aInfoField.IsMandatory = Enums.ThreeState.Yes).Any(Function(aInfoField As InfoFieldFullDTO) String.IsNullOrEmpty(aInfoField.InfoFieldValue))
+            Dim anyMandatoryInfoFieldWithoutValue = aNewSample.InfoCards.SelectMany(Function(infoCard) infoCard.InfoFields, Function(aInfocard, infoField) infoField).Where(Function(aInfoField) aInfoField.IsMandatory = Enums.ThreeState.Yes).Any(Function(aInfoField As InfoFieldFullDTO) String.IsNullOrEmpty(aInfoField.InfoFieldValue))
             If anyMandatoryInfoFieldWithoutValue Then
                 ' return this enum just to force EventManager to go to Studies to add new Study 
                 Return Enums.EventManagerType.StudyEventManager
