@@ -7,7 +7,7 @@ Namespace Global.RnDSuiteBackend
 ''' <summary>
 ''' This is structure used to decide which type of event manager we should use as input parameter for create objects
 ''' UoW/Factory because we do not have information about object which should be created. On front end we provide task but as paramter 
-''' we often use enum ScreateCtPg
+''' we often use enum ScCreatePg
 ''' </summary>
 ''' <remarks>Consider removing this from EventManager...it is too agile for code.</remarks>
 Public Class EventManagerTypeChooser
