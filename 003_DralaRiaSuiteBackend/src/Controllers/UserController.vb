@@ -84,10 +84,10 @@ Namespace Global.RnDSuiteBackend.Controllers
             ' Each entry is saved in its own unit of work, so a failure on a later entry leaves
             ' earlier users saved.
             For Each entry As ChangeSetEntry In aChangeSet.ToList()
-                Dim dto As UserFullDTO = (JsonConvert.DeserializeObject(Of UserFullDTO)(entry.Entity.ToString(), JsonSerializerSettings.Settings))
+                Dim dto As UserFullDTO = JsonConvert.DeserializeObject(Of UserFullDTO)(entry.Entity.ToString(), JsonSerializerSettings.Settings)
                 ' The original is read without validation, so an outdated original still
                 ' deserializes.
-                Dim orgDto As UserFullDTO = (JsonConvert.DeserializeObject(Of UserFullDTO)(entry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation))
+                Dim orgDto As UserFullDTO = JsonConvert.DeserializeObject(Of UserFullDTO)(entry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
                 Using uow As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                     uow.User.SubmitUser(dto, orgDto)
                     uow.SaveChanges(Nothing, True)
