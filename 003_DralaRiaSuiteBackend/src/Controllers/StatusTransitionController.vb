@@ -36,8 +36,7 @@ Namespace Global.RnDSuiteBackend.Controllers
           lStatusTransitions = lStatusTransitions.Where(Function(aX) aX.StatusFrom = statusFrom.Value)
         End If
 
-        Dim gt As List(Of BusinessLayer.Interfaces.Model.StatusTransitionDTO) = lStatusTransitions.ToList()
-        Return gt
+        Return lStatusTransitions.ToList()
       End Using
     End Function
 
@@ -102,9 +101,9 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         ' An empty ids array skips the loop and returns an empty list.
         For s As Integer = 0 To statusIds.Count - 1
-          Dim statusFromTemp = lStatusTransitions.GetHeaders(statusIds(s), 1)
+          Dim itemTransitions = lStatusTransitions.GetHeaders(statusIds(s), 1)
           Dim currentStatusFrom As Decimal? = statusFrom(s)
-          Dim tmpRes = statusFromTemp.Where(Function(aX) aX.StatusFrom = currentStatusFrom).ToList()
+          Dim tmpRes = itemTransitions.Where(Function(aX) aX.StatusFrom = currentStatusFrom).ToList()
           ' The first item seeds the result, because intersecting with the initially empty list
           ' would always give nothing.
           If s = 0 Then
@@ -175,18 +174,14 @@ Namespace Global.RnDSuiteBackend.Controllers
     <ActionExceptionMessage(" GetAllStatusTransitionConditions")>
     Public Function GetAuthorizationFunctions() As List(Of String)
       Dim lUow As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
-      Dim lStatusTransitionConditions As List(Of String) = lUow.StatusTransitions.GetAuthorizationFunctions().ToList()
-      Return lStatusTransitionConditions
+      Dim lAuthorizationFunctions As List(Of String) = lUow.StatusTransitions.GetAuthorizationFunctions().ToList()
+      Return lAuthorizationFunctions
     End Function
 
     Private Function GetContents(Request As HttpRequest) As String
       Using receiveStream As Stream = Request.InputStream
         Using readStream As New StreamReader(receiveStream, System.Text.Encoding.UTF8)
-          Dim docContents As String
-
-          docContents = readStream.ReadToEnd()
-
-          Return docContents
+          Return readStream.ReadToEnd()
         End Using
       End Using
     End Function

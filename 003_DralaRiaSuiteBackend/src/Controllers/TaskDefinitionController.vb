@@ -37,7 +37,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Catch ex As Exception
 
-                Log.[Error]("GetEmpty has failed!", ex)
+                Log.Error("GetEmpty has failed!", ex)
 
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.InternalServerError, ex.Message))
 
@@ -164,7 +164,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Return res
 
             Catch ex As Exception
-                Log.[Error]("CreateNewVersion has failed!", ex)
+                Log.Error("CreateNewVersion has failed!", ex)
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.InternalServerError, ex.Message))
             End Try
 
@@ -247,8 +247,8 @@ Namespace Global.RnDSuiteBackend.Controllers
                 changeSet = aChangeSet.ToList()
                 For Each CSE In changeSet
 
-                    Entity = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.Entity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)))
-                    Original = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.OriginalEntity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)))
+                    Entity = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.Entity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)
+                    Original = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(CSE.OriginalEntity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
 
                     Using factory = CreateUnitOfWork()
 
@@ -264,14 +264,12 @@ Namespace Global.RnDSuiteBackend.Controllers
 
                 Next
 
-                Dim res = ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(HttpStatusCode.OK, changeSet.ToArray())
-
-                Return res
+                Return ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(HttpStatusCode.OK, changeSet.ToArray())
 
 
-            Catch exBusiness As RnD.Common.Exceptions.BusinessException
+            Catch exBusiness As BusinessException
 
-                Log.Error(String.Format("Task definition update failed!"), DirectCast(exBusiness, Exception))
+                Log.Error(String.Format("Task definition update failed!"), exBusiness)
 
                 Throw New HttpResponseException(Request.CreateResponse(Of String)(HttpStatusCode.BadRequest, exBusiness.Message))
 
@@ -283,7 +281,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             Catch ex As Exception
 
-                Log.Error(String.Format("Task definition update failed!"), DirectCast(ex, Exception))
+                Log.Error(String.Format("Task definition update failed!"), ex)
 
                 Throw
 
@@ -303,7 +301,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         <HttpPost>
         Public Function SaveAsPersonalTask(<FromBody()> ByVal param As Object) As HttpResponseMessage
             Dim Entity As New TaskDefinitionFullDTO
-            Entity = ((JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(param.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)))
+            Entity = JsonConvert.DeserializeObject(Of TaskDefinitionFullDTO)(param.ToString(), RnD.Common.Serialization.JsonSerializerSettings.Settings)
 
             Using factory = CreateUnitOfWork()
                 factory.TaskDefinition.SaveAsPersonalTask(Entity)
