@@ -39,8 +39,8 @@ Public Class MethodsController
         Dim changeSets = aChangeSet.ToList
         ' These are captured by the lambda below and reassigned for each entry.
         Dim sampleParameterMethodModified As WorklistMethodDTO, sampleParameterMethodOriginal As WorklistMethodDTO
-        Dim samplePrameterMethodListModified = New List(Of MethodFullDTO)()
-        Dim samplePrameterMethodListOriginal = New List(Of MethodFullDTO)()
+        Dim sampleParameterMethodListModified = New List(Of MethodFullDTO)()
+        Dim sampleParameterMethodListOriginal = New List(Of MethodFullDTO)()
 
         Using uow = CreateUnitOfWork()
             Dim transactionId = uow.FactorySession.TransactionId
@@ -58,8 +58,8 @@ Public Class MethodsController
 
                         ' Both lists grow together, so index i in each refers to the same change
                         ' set.
-                        samplePrameterMethodListModified.Add(sampleParameterMethodModified)
-                        samplePrameterMethodListOriginal.Add(sampleParameterMethodOriginal)
+                        sampleParameterMethodListModified.Add(sampleParameterMethodModified)
+                        sampleParameterMethodListOriginal.Add(sampleParameterMethodOriginal)
 
                         changeSet.Entity = sampleParameterMethodModified
                         changeSet.OriginalEntity = Nothing
@@ -67,7 +67,7 @@ Public Class MethodsController
 
                 End Sub)
             ' One batched update covers all saved rows. It runs even when both lists are empty.
-            uow.SampleParameterMethods.Update(samplePrameterMethodListModified, samplePrameterMethodListOriginal)
+            uow.SampleParameterMethods.Update(sampleParameterMethodListModified, sampleParameterMethodListOriginal)
             uow.SaveChanges()
         End Using
 
