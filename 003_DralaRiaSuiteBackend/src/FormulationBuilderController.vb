@@ -44,7 +44,7 @@ Namespace Global.RnDSuiteBackend
                     Return lBOF.FWB.FormulationBuilder.LoadMaterialWithBOM(aParams.BomExplosionParameters, aParams.Materials, aParams.ParentId, aParams.ParentLvl, aParams.Formulations, aParams.IsLoadAsSpec, aParams.Cells)
                 End Using
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
@@ -57,7 +57,7 @@ Namespace Global.RnDSuiteBackend
                     Return lBOF.FWB.FormulationBuilder.LoadMaterialWithoutBOM(aParams.Parent, aParams.Material, aParams.Formulations, aParams.IsLoadAsSpec, aParams.Cells)
                 End Using
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
@@ -126,7 +126,7 @@ Namespace Global.RnDSuiteBackend
                 End Using
                 Return lRes
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
@@ -141,7 +141,7 @@ Namespace Global.RnDSuiteBackend
                 End Using
                 Return lRes
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
@@ -157,7 +157,7 @@ Namespace Global.RnDSuiteBackend
                 End Using
                 Return lRes
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
@@ -173,15 +173,15 @@ Namespace Global.RnDSuiteBackend
                 End Using
                 Return lRes
             Else
-                Throw New HttpResponseException(Request.CreateResponse(System.Net.HttpStatusCode.BadRequest, "Missing arguments"))
+                Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.BadRequest, "Missing arguments"))
             End If
 
         End Function
 
         <HttpGetAttribute>
         Public Function GetAttributeDescription() As String
-            Using lBOB As IEventAwareObjectFactory = CreateUnitOfWork()
-                Return lBOB.FWB.FormulationBuilder.GetAttributeDescription()
+            Using lBOF As IEventAwareObjectFactory = CreateUnitOfWork()
+                Return lBOF.FWB.FormulationBuilder.GetAttributeDescription()
             End Using
         End Function
 
@@ -201,7 +201,7 @@ Namespace Global.RnDSuiteBackend
             End Using
             ' The reply is always 200 once both calls return, so any failure reaches the client
             ' only as an exception.
-            Return ControllerContext.Request.CreateResponse(System.Net.HttpStatusCode.OK, lRes)
+            Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, lRes)
         End Function
 
         ''' <summary>
