@@ -18,7 +18,7 @@ Public Class SpecPEDMaintainer
         Try
             ' Maintenance takes the current time as its reference. Any failure is logged and not
             ' returned to the caller.
-            Using lFactory = ServiceLocator.ServiceLocator.Instance.GetFactory(aDatabase, , 1)
+            Using lFactory = ServiceLocator.ServiceLocator.Instance.GetFactory(aDatabase, , EventManagerType.EntityManager)
                 lFactory.Interspec.SpecificationMaintainer.MaintainSpecifications(DateTimeOffset.Now)
                 lFactory.SaveChanges()
             End Using
