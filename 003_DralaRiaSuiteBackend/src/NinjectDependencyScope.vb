@@ -24,7 +24,7 @@ Public Class NinjectDependencyScope
         If resolver Is Nothing Then
             Throw New ObjectDisposedException("this", "This scope has already been disposed")
         End If
-        Return resolver.[TryGet](serviceType)
+        Return resolver.TryGet(serviceType)
     End Function
 
     Public Function GetServices(serviceType As Type) As IEnumerable(Of Object) Implements IDependencyScope.GetServices
