@@ -62,7 +62,7 @@ Public Class RequestsController
 
                 ' Runs for every entry, saved or not. The response carries only the changed
                 ' properties as a dictionary, not the full row.
-                cs.Entity = CType(RnD.BusinessLayer.EF.Helpers.ResponseHelper.GetUpdatedProperties(originalRequest, modifiedRequest), Dictionary(Of String, Object))
+                cs.Entity = RnD.BusinessLayer.EF.Helpers.ResponseHelper.GetUpdatedProperties(originalRequest, modifiedRequest)
                 cs.OriginalEntity = Nothing
             Next
 
