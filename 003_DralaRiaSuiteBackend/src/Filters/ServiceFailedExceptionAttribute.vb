@@ -27,8 +27,8 @@ Namespace Global.RnDSuiteBackend.Filters
                 Dim lResponse As HttpResponseMessage = lHttpResponseException.Response
                 ThrowHttpResponseException(lResponse.ReasonPhrase, lResponse.StatusCode)
             ElseIf TypeOf lException Is AggregateException Then
-                Dim aException As AggregateException = lException
-                Dim lErrorMessage As String = $"{aException.Message} {String.Join(" ", aException.Flatten().InnerExceptions.Select(Function(x) x.Message).ToArray())}"
+                Dim lAggregateException As AggregateException = lException
+                Dim lErrorMessage As String = $"{lAggregateException.Message} {String.Join(" ", lAggregateException.Flatten().InnerExceptions.Select(Function(x) x.Message).ToArray())}"
                 ThrowHttpResponseException(lErrorMessage, HttpStatusCode.InternalServerError)
             Else
                 Dim lMethodInfo As MethodInfo = GetMatchingMethodInfo(context)
@@ -68,18 +68,18 @@ Namespace Global.RnDSuiteBackend.Filters
             Dim lMatchingMethodInfo As MethodInfo = Nothing
             Dim lActionName As String = context.ActionContext.ActionDescriptor.ActionName
             Dim lActionParametersCount As Integer = context.ActionContext.ActionDescriptor.GetParameters().Count
-            Dim lSuitableMethodsCount As Integer = 0
+            Dim lMatchingParametersCount As Integer = 0
             For Each lMethodInfo As MethodInfo In lControllerType.GetMethods()
                 If lMethodInfo.Name = lActionName AndAlso lMethodInfo.GetParameters().Length = lActionParametersCount Then
-                    lSuitableMethodsCount = 0
+                    lMatchingParametersCount = 0
                     For i As Integer = 0 To lActionParametersCount - 1
                         Dim lParameterInfoFromMethodInfo As ParameterInfo = lMethodInfo.GetParameters()(i)
                         Dim lParameterInfoFromActionDescriptor As HttpParameterDescriptor = context.ActionContext.ActionDescriptor.GetParameters()(i)
                         If lParameterInfoFromMethodInfo.Name = lParameterInfoFromActionDescriptor.ParameterName AndAlso lParameterInfoFromMethodInfo.ParameterType.FullName = lParameterInfoFromActionDescriptor.ParameterType.FullName Then
-                            lSuitableMethodsCount += 1
+                            lMatchingParametersCount += 1
                         End If
                     Next
-                    If lSuitableMethodsCount = lActionParametersCount Then
+                    If lMatchingParametersCount = lActionParametersCount Then
                         lMatchingMethodInfo = lMethodInfo
                         Exit For
                     End If
@@ -89,20 +89,20 @@ Namespace Global.RnDSuiteBackend.Filters
             Return lMatchingMethodInfo
         End Function
 
-        Private Shared Function GetExceptionMessage(context As HttpActionExecutedContext, lActionExceptionMessage As ActionExceptionMessageAttribute) As String
+        Private Shared Function GetExceptionMessage(context As HttpActionExecutedContext, aActionExceptionMessage As ActionExceptionMessageAttribute) As String
             Dim lRegexPattern = $"{Regex.Escape("{")}(.*?)\{Regex.Escape("}")}"
-            Dim aController As Controllers.BaseController = context.ActionContext.ControllerContext.Controller
-            Dim lCultureInfo As CultureInfo = aController.CurrentCulture
-            Dim lExceptionMessage As String = aController.GetResource("ExceptionMessages").GetString(lActionExceptionMessage.Message, lCultureInfo)
+            Dim lController As Controllers.BaseController = context.ActionContext.ControllerContext.Controller
+            Dim lCultureInfo As CultureInfo = lController.CurrentCulture
+            Dim lExceptionMessage As String = lController.GetResource("ExceptionMessages").GetString(aActionExceptionMessage.Message, lCultureInfo)
             Dim lMatches As MatchCollection = Regex.Matches(lExceptionMessage, lRegexPattern)
             For Each lMatch As Match In lMatches
                 Dim lParameterName As String = lMatch.Groups(1).Value
                 Dim lParameterInfo As KeyValuePair(Of String, Object) = context.ActionContext.ActionArguments.FirstOrDefault(Function(x) x.Key.Equals(lParameterName))
-                Dim lParameterValue As String = $"{{{lParameterName.ToString}}}"
+                Dim lParameterPlaceholder As String = $"{{{lParameterName}}}"
                 If lParameterInfo.Value IsNot Nothing Then
-                    lExceptionMessage = Regex.Replace(lExceptionMessage, lParameterValue, lParameterInfo.Value.ToString())
+                    lExceptionMessage = Regex.Replace(lExceptionMessage, lParameterPlaceholder, lParameterInfo.Value.ToString())
                 Else
-                    lExceptionMessage = Regex.Replace(lExceptionMessage, lParameterValue, "null")
+                    lExceptionMessage = Regex.Replace(lExceptionMessage, lParameterPlaceholder, "null")
                 End If
             Next
             Return lExceptionMessage
