@@ -27,10 +27,7 @@ Namespace Global.RnDSuiteBackend
         ''' read from the query string.
         ''' </summary>
         Public Function GetFormulationLayoutProperties(aFM As Decimal) As IEnumerable(Of FormulationCompareDTO)
-            Dim lFormulationLayoutProperties As IEnumerable(Of FormulationCompareDTO)
-            lFormulationLayoutProperties = CreateUnitOfWork().FWB.FormulationCompare.GetFormulationLayoutProperties(aFM)
-
-            Return lFormulationLayoutProperties
+            Return CreateUnitOfWork().FWB.FormulationCompare.GetFormulationLayoutProperties(aFM)
         End Function
 
         <ActionExceptionMessage("GetFormulationCompareHeaderData")>
@@ -44,9 +41,7 @@ Namespace Global.RnDSuiteBackend
                 lFormulations.Add(lFM)
             Next
             Using lBOF As IEventAwareObjectFactory = CreateUnitOfWork()
-                Dim lHeaderData As RnDSuiteTreeListCompareHeaderDTO
-                lHeaderData = lBOF.FWB.FormulationCompare.LoadComparisonResultsHeader(lFormulations)
-                Return lHeaderData
+                Return lBOF.FWB.FormulationCompare.LoadComparisonResultsHeader(lFormulations)
             End Using
         End Function
         <ActionExceptionMessage("GetFormulationComponentCompareHeaderData")>
@@ -59,9 +54,7 @@ Namespace Global.RnDSuiteBackend
                 lFormulations.Add(lFM)
             Next
             Using lBOF As IEventAwareObjectFactory = CreateUnitOfWork()
-                Dim lHeaderData As RnD.BusinessLayer.Interfaces.FWB.Model.FormulationCompareGridHeaderDTO
-                lHeaderData = lBOF.FWB.FormulationCompare.LoadComponentComparisonResultsHeader(lFormulations)
-                Return lHeaderData
+                Return lBOF.FWB.FormulationCompare.LoadComponentComparisonResultsHeader(lFormulations)
             End Using
         End Function
 
