@@ -18,7 +18,7 @@ Public Class WebApiApplication
         FilterConfig.RegisterGlobalFilters(GlobalFilters.Filters)
         RouteConfig.RegisterRoutes(RouteTable.Routes)
         BundleConfig.RegisterBundles(BundleTable.Bundles)
-        DirectCast(GlobalConfiguration.Configuration.Formatters.JsonFormatter, System.Net.Http.Formatting.BaseJsonMediaTypeFormatter).SerializerSettings = Common.Serialization.JsonSerializerSettings.Settings
+        GlobalConfiguration.Configuration.Formatters.JsonFormatter.SerializerSettings = Common.Serialization.JsonSerializerSettings.Settings
         GlobalConfiguration.Configuration.EnableCors(New System.Web.Http.Cors.EnableCorsAttribute("*", "*", "*")) 'need to allow other domains to connect to our services when using a different front end on localhost'
 
         GlobalConfiguration.Configuration.AddODataQueryFilter(New Http.OData.EnableQueryAttribute With {.AllowedQueryOptions = Http.OData.Query.AllowedQueryOptions.All})
