@@ -16,15 +16,15 @@ Namespace Global.RnDSuiteBackend.Filters
     ''' Authentication filter: it either attaches a principal built from the request or sets a 401
     ''' result.
     ''' </summary>
-    Public Class TokenAuthenticationFilter : Implements System.Web.Http.Filters.IAuthenticationFilter
-        Public ReadOnly Property AllowMultiple As Boolean Implements System.Web.Http.Filters.IAuthenticationFilter.AllowMultiple
+    Public Class TokenAuthenticationFilter : Implements IAuthenticationFilter
+        Public ReadOnly Property AllowMultiple As Boolean Implements IAuthenticationFilter.AllowMultiple
             Get
                 ' Only one instance of this filter may apply to an action.
                 Return False
             End Get
         End Property
 
-        Public Function AuthenticateAsync(context As System.Web.Http.Filters.HttpAuthenticationContext, cancellationToken As System.Threading.CancellationToken) As System.Threading.Tasks.Task Implements System.Web.Http.Filters.IAuthenticationFilter.AuthenticateAsync
+        Public Function AuthenticateAsync(context As HttpAuthenticationContext, cancellationToken As CancellationToken) As Task Implements IAuthenticationFilter.AuthenticateAsync
 
             ' Nothing from CreatePrincipal means the request has no usable credentials.
             Dim principal = AuthUtils.CreatePrincipal(AuthUtils.GetAuthParameter(context.Request))
@@ -41,10 +41,10 @@ Namespace Global.RnDSuiteBackend.Filters
 
         End Function
 
-        Public Function ChallengeAsync(context As System.Web.Http.Filters.HttpAuthenticationChallengeContext, cancellationToken As System.Threading.CancellationToken) As System.Threading.Tasks.Task Implements System.Web.Http.Filters.IAuthenticationFilter.ChallengeAsync
+        Public Function ChallengeAsync(context As HttpAuthenticationChallengeContext, cancellationToken As CancellationToken) As Task Implements IAuthenticationFilter.ChallengeAsync
             ' Web API calls this for every response, success included, so every result gets
             ' wrapped.
-            context.Result = New RnD.Security.Filters.ResultWithChallenge(context.Result)
+            context.Result = New ResultWithChallenge(context.Result)
             Return Task.FromResult(0)
         End Function
     End Class
