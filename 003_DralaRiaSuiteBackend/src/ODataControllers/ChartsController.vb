@@ -27,7 +27,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
     <ActionExceptionMessage("Chart save changes failed! ")>
     <ValidationResponseFilter>
     <HttpPost()>
-    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
       ' A missing body is answered with 200 and an empty change set rather than an error.
       If aChangeSet Is Nothing Then
         Return Me.ControllerContext.Request.CreateResponse(Of ChangeSetEntry())(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)

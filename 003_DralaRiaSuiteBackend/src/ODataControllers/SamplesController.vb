@@ -76,7 +76,7 @@ Public Class SamplesController
     <HttpPost()>
     <ValidationResponseFilter()>
     <ActionExceptionMessage("Samples save changes failed!")>
-    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         ' A missing change set is answered with 200 and an empty array rather than an error.
         If aChangeSet Is Nothing Then
             Return ControllerContext.Request.CreateResponse(Net.HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
