@@ -39,8 +39,7 @@ Namespace Global.RnDSuiteBackend.ODataControllers
                 ' Each request is caught on its own, so a failing request returns Success = False
                 ' with the exception and the remaining requests still run.
                 Try
-                    Dim result As IQueryable(Of PlateFullDTO)
-                    result = CreateUnitOfWork(EventManagerType.None).Plates.GetChildPlates(listRequest.RequestId, listRequest.LayoutFields)
+                    Dim result As IQueryable(Of PlateFullDTO) = CreateUnitOfWork(EventManagerType.None).Plates.GetChildPlates(listRequest.RequestId, listRequest.LayoutFields)
                     response.Add(New ChildObjectResponseDTO(Of PlateFullDTO) With {.Id = listRequest.Id, .Result = result, .Success = True})
                 Catch ex As Exception
                     response.Add(New ChildObjectResponseDTO(Of PlateFullDTO) With {.Id = listRequest.Id, .Success = False, .Exception = ex})
