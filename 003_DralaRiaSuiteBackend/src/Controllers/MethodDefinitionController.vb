@@ -35,7 +35,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
             ' The list is sorted before the two fixed entries are inserted, so the sort never
             ' moves them.
-            Dim lResult As List(Of MethodDefinitionIODTO) = (From mt In CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeMethodDefinitions.GetHeaders(aParameterDefinitionId, aParameterDefinitionVersion.Value)
+            Dim lResult As List(Of MethodDefinitionIODTO) = (From mt In CreateUnitOfWork(EventManagerType.None).SampleTypeMethodDefinitions.GetHeaders(aParameterDefinitionId, aParameterDefinitionVersion.Value)
                                                              Select New MethodDefinitionIODTO With {.ID = mt.ID, .ShortDescription = mt.ShortDescription}).OrderBy(Function(mt) mt.ShortDescription).ToList
             ' "<Current>" (ID -1) and "<Any>" (ID -2) always sit at positions 0 and 1, above the
             ' sorted headers. Clients that match on these IDs rely on them staying negative.
@@ -55,7 +55,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         Public Function CreateNewVersion(ByVal id As Decimal?, ByVal version As Decimal?) As MethodDefinitionFullDTO
             ' The version is created and saved on the same unit of work. Without SaveChanges, the
             ' returned version would not be persisted.
-            Dim lFactory As IEventAwareObjectFactory = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
+            Dim lFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
             Dim lResult = lFactory.MethodDefinition.CreateNewVersion(id, version)
             lFactory.SaveChanges(Nothing, True)
             Return lResult
@@ -63,7 +63,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <ActionExceptionMessage("GetEditableVersion")>
         Public Function GetEditableVersion(ByVal id As Decimal?) As MethodDefinitionFullDTO
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinition.GetEditableVersion(id)
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinition.GetEditableVersion(id)
         End Function
 
         ''' <summary>
@@ -76,7 +76,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         Public Function GetMethodDefinitionsFull(ByVal aParameterDefinitionId As Decimal, ByVal aParameterDefinitionVersion As Decimal) As IEnumerable(Of MethodDefinitionFullDTO)
             ' ToList runs the query while this unit of work is in use. AsQueryable then only wraps
             ' the result held in memory.
-            Return (From mt In CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeMethodDefinitions.GetAll(aParameterDefinitionId, aParameterDefinitionVersion)).ToList.AsQueryable
+            Return (From mt In CreateUnitOfWork(EventManagerType.None).SampleTypeMethodDefinitions.GetAll(aParameterDefinitionId, aParameterDefinitionVersion)).ToList.AsQueryable
         End Function
 
         ''' <summary>
@@ -87,7 +87,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' <returns>List of MixedMethods BusinessObjects</returns>
         <ActionExceptionMessage("GetMethodDefinitions")>
         Public Function GetMethodDefinitions(ByVal aParameterDefinitionId As Decimal, ByVal aParameterDefinitionVersion As Decimal) As IEnumerable(Of MixedMethodDTO)
-            Return (From mt In CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeMethodDefinitions.GetAssignableMethodDefinitions(aParameterDefinitionId, aParameterDefinitionVersion)).ToList.AsQueryable
+            Return (From mt In CreateUnitOfWork(EventManagerType.None).SampleTypeMethodDefinitions.GetAssignableMethodDefinitions(aParameterDefinitionId, aParameterDefinitionVersion)).ToList.AsQueryable
         End Function
 
         ''' <summary>
@@ -96,7 +96,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' <returns>SampleTypeMethodDefinition BusinessObject</returns>
         <ActionExceptionMessage("GetSampleTypeMethodDefinition")>
         Public Function GetSampleTypeMethodDefinition(ByVal aSampleTypeId As Decimal, ByVal aSampleTypeVersion As Decimal) As IEnumerable(Of MethodDefinitionHeaderDTO)
-            Return (From mt In CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeMethodDefinitions.GetSampleTypeMethodDefinition(aSampleTypeId, aSampleTypeVersion)).ToList.AsQueryable
+            Return (From mt In CreateUnitOfWork(EventManagerType.None).SampleTypeMethodDefinitions.GetSampleTypeMethodDefinition(aSampleTypeId, aSampleTypeVersion)).ToList.AsQueryable
         End Function
 
         ''' <summary>
@@ -105,17 +105,17 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' <returns>New MethodDefinitionFullDTO</returns>
         <ActionExceptionMessage("GetEmptyMethodDefinition")>
         Public Function GetEmpty() As MethodDefinitionFullDTO
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinition.CreateMethodDefinition
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinition.CreateMethodDefinition
         End Function
 
         <ActionExceptionMessage("GetMethodDefinitionHeader")>
         Public Function GetMethodDefinitionHeader(ByVal aMethodDefinitionId As String, ByVal aMethodDefinitionVersion As String) As MethodDefinitionHeaderDTO
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeMethodDefinition.GetHeader(aMethodDefinitionId, aMethodDefinitionVersion)
+            Return CreateUnitOfWork(EventManagerType.None).SampleTypeMethodDefinition.GetHeader(aMethodDefinitionId, aMethodDefinitionVersion)
         End Function
 
         <ActionExceptionMessage("GetFullMethodDefinition")>
         Public Function GetFull(ByVal id As Decimal, ByVal version As Decimal) As MethodDefinitionFullDTO
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinition.GetFull(id, version)
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinition.GetFull(id, version)
         End Function
 
         ''' <summary>
@@ -128,11 +128,11 @@ Namespace Global.RnDSuiteBackend.Controllers
                 ' MethodDefinitionFullDTO. The cast holds only while the options leave the element
                 ' type unchanged. A projection such as $select yields a different type, and the
                 ' cast then throws.
-                Return CType(aOqo.ApplyTo(CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetMethodDefinitionHeaderAttribute()), IQueryable(Of MethodDefinitionFullDTO)).ToList
+                Return CType(aOqo.ApplyTo(CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetMethodDefinitionHeaderAttribute()), IQueryable(Of MethodDefinitionFullDTO)).ToList
             Else
                 ' Without attributes, the business layer receives the query options and applies
                 ' them itself.
-                Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetAllHeaders(aOqo).ToList
+                Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetAllHeaders(aOqo).ToList
             End If
         End Function
 
@@ -141,11 +141,11 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' </summary>
         <ActionExceptionMessage("GetActiveMethodDefinitionsHeader")>
         Public Function GetActiveHeaders(ByVal aOqo As ODataQueryOptions(Of MethodDefinitionFullDTO)) As List(Of MethodDefinitionFullDTO)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetActiveHeaders(aOqo).ToList
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetActiveHeaders(aOqo).ToList
         End Function
 
         Public Function GetMethodMethodCells(ByVal aMethodId As Decimal, ByVal aVersion As Decimal) As List(Of MethodCellInformationDTO)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetMethodCells(aMethodId, aVersion)
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetMethodCells(aMethodId, aVersion)
         End Function
 
         ''' <summary>
@@ -153,15 +153,15 @@ Namespace Global.RnDSuiteBackend.Controllers
         ''' </summary>
         <ActionExceptionMessage("GetFilteredHeaders has failed! ")>
         Public Function GetFilteredHeaders(<FromUri()> ByVal aChangeSet As List(Of Decimal?)) As List(Of MethodDefinitionFullDTO)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetFilteredHeaders(aChangeSet)
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetFilteredHeaders(aChangeSet)
         End Function
 
         Public Function GetMethodCells() As List(Of MethodCellInformationDTO)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetMethodCells()
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetMethodCells()
         End Function
 
         Public Function GetMethodCellsShortDesc() As List(Of String)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodDefinitions.GetMethodCellsShortDesc()
+            Return CreateUnitOfWork(EventManagerType.None).MethodDefinitions.GetMethodCellsShortDesc()
         End Function
 
         ''' <summary>
@@ -205,7 +205,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 lOriginalEntity = JsonConvert.DeserializeObject(Of MethodDefinitionFullDTO)(lChange.OriginalEntity.ToString, RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
                 ' Each entry gets its own unit of work and is saved on its own. If a later entry
                 ' throws, the entries before it stay saved and no response array is returned.
-                Using lFactory As IEventAwareObjectFactory = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None)
+                Using lFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
                     lFactory.MethodDefinition.UpdateMethodDefinition(lEntity, lOriginalEntity)
                     lFactory.SaveChanges(Nothing, True)
                     ' The response carries the entity that was passed to the update. The original
@@ -222,7 +222,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <HttpPost, ActionExceptionMessage("GetAssignableComponents has failed! ")>
         Public Function GetAssignableComponents(<FromBody()> ByVal aChangeSet As EquipmentTypeIdsDTO) As List(Of ComponentDTO)
-            Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).MethodCell.GetAssignableComponents(aChangeSet)
+            Return CreateUnitOfWork(EventManagerType.None).MethodCell.GetAssignableComponents(aChangeSet)
         End Function
 
     End Class
