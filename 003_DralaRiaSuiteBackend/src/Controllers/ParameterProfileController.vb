@@ -68,8 +68,7 @@ Namespace Global.RnDSuiteBackend.Controllers
       If AreAttributesNeeded() Then
         ' The cast holds only while the query options keep the element type as
         ' ParameterProfileFullDTO. A $select or $expand would change it.
-        Dim lResult = CType(aOqo.ApplyTo(CreateUnitOfWork.ParameterProfiles.GetHeadersAttributes), IQueryable(Of ParameterProfileFullDTO)).ToList()
-        Return lResult
+        Return CType(aOqo.ApplyTo(CreateUnitOfWork.ParameterProfiles.GetHeadersAttributes), IQueryable(Of ParameterProfileFullDTO)).ToList()
       Else
         Return CreateUnitOfWork.ParameterProfiles.GetHeaders(aOqo).ToList()
       End If
@@ -178,25 +177,25 @@ Namespace Global.RnDSuiteBackend.Controllers
     <ActionExceptionMessage("SubmitParameterProfile")>
     Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
       ' A missing body makes ToList throw ArgumentNullException before anything is saved.
-      Dim lContextList = aChangeSet.ToList()
+      Dim lChangeSetList = aChangeSet.ToList()
       ' Each entry gets its own unit of work and its own SaveChanges. If a later entry throws, the
       ' earlier entries are already saved. An empty change set returns 200 with an empty array.
-      For Each lContext In lContextList
+      For Each lChangeSetEntry In lChangeSetList
         ' The changed entity is read with the validating settings, and the original with the
         ' non-validating ones.
-        Dim lChangedParameterProfile = JsonConvert.DeserializeObject(Of ParameterProfileFullDTO)(lContext.Entity.ToString(), JsonSerializerSettings.Settings)
-        Dim lOriginalParameterProfile = JsonConvert.DeserializeObject(Of ParameterProfileFullDTO)(lContext.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
+        Dim lChangedParameterProfile = JsonConvert.DeserializeObject(Of ParameterProfileFullDTO)(lChangeSetEntry.Entity.ToString(), JsonSerializerSettings.Settings)
+        Dim lOriginalParameterProfile = JsonConvert.DeserializeObject(Of ParameterProfileFullDTO)(lChangeSetEntry.OriginalEntity.ToString(), JsonSerializerSettings.SettingsWithoutValidation)
         Using Scope = CreateUnitOfWork()
           Scope.ParameterProfiles.UpdateParameterProfile(lChangedParameterProfile, lOriginalParameterProfile)
           Scope.SaveChanges()
           ' The response carries the DTO as it stands after the update and save. OriginalEntity is
           ' cleared so only that state is sent back.
-          lContext.Entity = lChangedParameterProfile
-          lContext.OriginalEntity = Nothing
+          lChangeSetEntry.Entity = lChangedParameterProfile
+          lChangeSetEntry.OriginalEntity = Nothing
         End Using
-      Next lContext
+      Next lChangeSetEntry
 
-      Return Request.CreateResponse(HttpStatusCode.OK, lContextList.ToArray())
+      Return Request.CreateResponse(HttpStatusCode.OK, lChangeSetList.ToArray())
     End Function
 
 #End Region
