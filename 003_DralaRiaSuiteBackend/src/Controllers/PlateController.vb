@@ -21,21 +21,18 @@ Partial Public Class PlateController
 
     <ActionExceptionMessage("GetPlate")>
     Public Function GetPlateInfoDetailsLazy(ByVal id As Decimal) As PlateFullDTO
-        Dim lActionResult As PlateFullDTO = CreateUnitOfWork(EventManagerType.Execution).Plate.GetInfoDetailsLazy(id)
-        Return lActionResult
+        Return CreateUnitOfWork(EventManagerType.Execution).Plate.GetInfoDetailsLazy(id)
     End Function
 
     <ActionExceptionMessage("GetPlate")>
     Public Function GetPlateInfoCards(ByVal id As Decimal) As IQueryable(Of InfoCardFullDTO)
         ' This is not wrapped in Using. The IQueryable is enumerated after this method returns,
         ' and that needs the unit of work still open.
-        Dim lActionResult As IQueryable(Of InfoCardFullDTO) = CreateUnitOfWork(EventManagerType.Execution).PlateInfoCards.GetLazy(id)
-        Return lActionResult
+        Return CreateUnitOfWork(EventManagerType.Execution).PlateInfoCards.GetLazy(id)
     End Function
     <ActionExceptionMessage("GetPlate")>
     Public Function GetPlate(ByVal id As Decimal) As PlateFullDTO
-        Dim lActionResult As PlateFullDTO = CreateUnitOfWork(EventManagerType.Execution).Plate.GetFull(id)
-        Return lActionResult
+        Return CreateUnitOfWork(EventManagerType.Execution).Plate.GetFull(id)
     End Function
 
     <HttpGet>
@@ -109,23 +106,20 @@ Partial Public Class PlateController
     Public Function GetPlateInfoFieldsLazy(ByVal id As Decimal, ByVal infoCard As Decimal, ByVal infoCardNodeNumber As Decimal) As IQueryable(Of InfoFieldFullDTO)
         ' Left undisposed for the same reason as in GetPlateInfoCards, because the query runs
         ' after the method returns.
-        Dim lActionResult As IQueryable(Of InfoFieldFullDTO) = CreateUnitOfWork(EventManagerType.Execution).PlateInfoFields.GetLazy(id, infoCard, infoCardNodeNumber)
-        Return lActionResult
+        Return CreateUnitOfWork(EventManagerType.Execution).PlateInfoFields.GetLazy(id, infoCard, infoCardNodeNumber)
     End Function
 
     <ActionExceptionMessage("GetPlateDetailsHeader")>
     Public Function GetPlateDetailsHeader(ByVal id As Decimal) As RnDSuiteMatrixHeaderDTO
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lActionResult As RnDSuiteMatrixHeaderDTO = lUnitOfWork.Plate.GetPlateDetailsHeaders(id)
-            GetPlateDetailsHeader = lActionResult
+            GetPlateDetailsHeader = lUnitOfWork.Plate.GetPlateDetailsHeaders(id)
         End Using
     End Function
 
     <ActionExceptionMessage("GetPlateDetailsData")>
     Public Function GetPlateDetailsData(ByVal id As Decimal, ByVal wellLyId As Decimal) As PlateDetailsDataDTO
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lActionResult As PlateDetailsDataDTO = lUnitOfWork.Plate.GetPlateDetailsData(id, wellLyId)
-            GetPlateDetailsData = lActionResult
+            GetPlateDetailsData = lUnitOfWork.Plate.GetPlateDetailsData(id, wellLyId)
         End Using
     End Function
 
@@ -264,8 +258,7 @@ Partial Public Class PlateController
     <ActionExceptionMessage("GetPlatesForSampleAssignment")>
     Public Function GetPlatesForSampleAssignment(<FromUri> aObjectType As String, <FromBody> sampleIdSets As List(Of SampleKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lResult As PlatesPlateTypes = lUnitOfWork.PlateAssignProcedures.GetPlatesForSampleAssignment(aObjectType, sampleIdSets)
-            Return lResult
+            Return lUnitOfWork.PlateAssignProcedures.GetPlatesForSampleAssignment(aObjectType, sampleIdSets)
         End Using
     End Function
 
@@ -274,8 +267,7 @@ Partial Public Class PlateController
     <ActionExceptionMessage("GetPlatesForMethodAssignment")>
     Public Function GetPlatesForMethodAssignment(<FromBody> methodIdSets As List(Of MethodKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lResult As PlatesPlateTypes = lUnitOfWork.PlateAssignProcedures.GetPlatesForMethodAssignment(methodIdSets)
-            Return lResult
+            Return lUnitOfWork.PlateAssignProcedures.GetPlatesForMethodAssignment(methodIdSets)
         End Using
     End Function
 
@@ -284,8 +276,7 @@ Partial Public Class PlateController
     <ActionExceptionMessage("GetRequestsForPlateAssignment")>
     Public Function GetRequestsForPlateAssignment(<FromBody> plateIdSets As List(Of PlateKeys)) As RequestsAndRequestTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lResult As RequestsAndRequestTypes = lUnitOfWork.PlateAssignProcedures.GetRequestsForPlateAssignment(plateIdSets)
-            Return lResult
+            Return lUnitOfWork.PlateAssignProcedures.GetRequestsForPlateAssignment(plateIdSets)
         End Using
     End Function
 
@@ -294,8 +285,7 @@ Partial Public Class PlateController
     <ActionExceptionMessage("GetPlatesForRequestAssignment")>
     Public Function GetPlatesForRequestAssignment(<FromBody> requestIdSets As List(Of RequestKeys)) As PlatesPlateTypes
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lResult As PlatesPlateTypes = lUnitOfWork.PlateAssignProcedures.GetPlatesForRequestAssignment(requestIdSets)
-            Return lResult
+            Return lUnitOfWork.PlateAssignProcedures.GetPlatesForRequestAssignment(requestIdSets)
         End Using
     End Function
 
@@ -304,8 +294,7 @@ Partial Public Class PlateController
     <ActionExceptionMessage("GetSamplesForPlateAssignment")>
     Public Function GetSamplesForPlateAssignment(<FromUri> aPlateId As Decimal, <FromUri> aRowNumber As Decimal, <FromUri> aColumnNumber As Decimal) As SamplesToAssign
         Using lUnitOfWork As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Execution)
-            Dim lResult As SamplesToAssign = lUnitOfWork.PlateAssignProcedures.GetSamplesForPlateAssignment(aPlateId, aRowNumber, aColumnNumber)
-            Return lResult
+            Return lUnitOfWork.PlateAssignProcedures.GetSamplesForPlateAssignment(aPlateId, aRowNumber, aColumnNumber)
         End Using
     End Function
 
