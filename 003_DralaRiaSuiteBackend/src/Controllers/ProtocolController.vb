@@ -65,9 +65,9 @@ Public Class ProtocolController
         For Each entry In aChangeSet.ToList()
             Dim Protocol As ProtocolFullDTO = JsonConvert.DeserializeObject(Of ProtocolFullDTO)(entry.Entity.ToString(), Common.Serialization.JsonSerializerSettings.Settings)
             Dim original As ProtocolFullDTO = JsonConvert.DeserializeObject(Of ProtocolFullDTO)(entry.OriginalEntity.ToString(), Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
-            Using changeSet = CreateUnitOfWork()
-                changeSet.Protocol.UpdateProtocol(Protocol, original)
-                changeSet.SaveChanges()
+            Using unitOfWork = CreateUnitOfWork()
+                unitOfWork.Protocol.UpdateProtocol(Protocol, original)
+                unitOfWork.SaveChanges()
                 entry.Entity = Protocol
                 entry.OriginalEntity = Nothing
             End Using
