@@ -78,7 +78,7 @@ Public Class PriceController
     <HttpPost>
     <ActionExceptionMessage("SubmitPrice")>
     Public Function Submit(<FromBody> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
-        Dim lChangeSetList As New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)(aChangeSet)
+        Dim lChangeSetList As New List(Of ChangeSetEntry)(aChangeSet)
         Dim lPriceFullInstance As PriceFullDTO
         Dim lPriceFullOriginalInstance As PriceFullDTO
 

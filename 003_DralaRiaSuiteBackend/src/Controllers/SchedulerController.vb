@@ -45,7 +45,7 @@ Public Class SchedulerController
     <HttpPost>
     <ActionExceptionMessage("SubmitScheduler")>
     Public Function Submit(<FromBody> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
-        Dim lChangeSetList As New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)(aChangeSet)
+        Dim lChangeSetList As New List(Of ChangeSetEntry)(aChangeSet)
 
         ' An empty change set returns an empty array at once, without opening a unit of work.
         If lChangeSetList.Count = 0 Then
