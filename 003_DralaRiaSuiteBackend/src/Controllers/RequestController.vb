@@ -279,16 +279,16 @@ Namespace Global.RnDSuiteBackend.Controllers
 
         <HttpPost>
         <Filters.ActionExceptionMessage("SubmitRequest")>
-        Public Function Submit(<FromBody> ByVal aChangeSet As IEnumerable(Of Microsoft.Web.Http.Data.ChangeSetEntry)) As HttpResponseMessage
+        Public Function Submit(<FromBody> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 
             Dim lChangeSet = aChangeSet.ToList
             ' An empty change set returns OK with an empty array and opens no unit of work.
             If lChangeSet.Count = 0 Then
                 'empty changeset no need to do something
-                Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of Microsoft.Web.Http.Data.ChangeSetEntry)().ToArray)
+                Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, New List(Of ChangeSetEntry)().ToArray)
             End If
 
-            Using aObjectFactory = CreateUnitOfWork()
+            Using lObjectFactory = CreateUnitOfWork()
                 For Each lChangeSetEntry In lChangeSet
                     ' Original and updated copies are parsed separately from the same Entity JSON.
                     ' UpdateRequest then changes only the updated copy, so GetUpdatedProperties
@@ -299,10 +299,10 @@ Namespace Global.RnDSuiteBackend.Controllers
                     ' The client's prior state comes from OriginalEntity and is parsed without
                     ' validation. The two Entity copies use the validating settings.
                     Dim lOldRequest = JsonConvert.DeserializeObject(Of RequestFullDTO)(lChangeSetEntry.OriginalEntity.ToString(), RnD.Common.Serialization.JsonSerializerSettings.SettingsWithoutValidation)
-                    aObjectFactory.Request.CheckRequiredComments(lDeserializedUpdatedRequest, lDeserializedUpdatedRequest.ID)
+                    lObjectFactory.Request.CheckRequiredComments(lDeserializedUpdatedRequest, lDeserializedUpdatedRequest.ID)
 
-                    aObjectFactory.Request.UpdateRequest(lDeserializedUpdatedRequest, lOldRequest)
-                    lDeserializedUpdatedRequest.TransactionId = aObjectFactory.FactorySession.TransactionId
+                    lObjectFactory.Request.UpdateRequest(lDeserializedUpdatedRequest, lOldRequest)
+                    lDeserializedUpdatedRequest.TransactionId = lObjectFactory.FactorySession.TransactionId
 
                     lChangeSetEntry.Entity = ResponseHelper.GetUpdatedProperties(lDeserializedOriginalRequest, lDeserializedUpdatedRequest)
                     ' OriginalEntity is cleared so the response entry carries only the changed
@@ -313,7 +313,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
                 ' All entries share one unit of work and are saved once after the loop. If any
                 ' entry throws, SaveChanges is not reached for any of them.
-                aObjectFactory.SaveChanges()
+                lObjectFactory.SaveChanges()
             End Using
 
             Return ControllerContext.Request.CreateResponse(HttpStatusCode.OK, lChangeSet.ToArray())
