@@ -18,7 +18,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
 		<ActionExceptionMessage("GetRegulationHeaders")>
 		<EnableQuery(MaxNodeCount:=450)>
-		Public Function [GetHeaders]() As IQueryable(Of RegulationDTO)
+		Public Function GetHeaders() As IQueryable(Of RegulationDTO)
 			Using uo As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
 				' ToList materializes the headers before the unit of work is disposed. Any OData
 				' filtering then runs in memory.
@@ -27,13 +27,13 @@ Namespace Global.RnDSuiteBackend.Controllers
 		End Function
 
 		<ActionExceptionMessage("GetFullRegulation")>
-		Public Function [GetFull](id As Decimal) As RegulationDTO
+		Public Function GetFull(id As Decimal) As RegulationDTO
 			Return CreateUnitOfWork(EventManagerType.None).Interspec.Regulation.GetFull(id)
 		End Function
 
 		<HttpPost()>
 		<ActionExceptionMessage("RegulationUpdate")>
-		Public Function [Submit](<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
+		Public Function Submit(<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 			Dim updatedRegulationDTO As RegulationDTO
 			Dim originalRegulationDTO As RegulationDTO
 
@@ -57,7 +57,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 		End Function
 
 		<ActionExceptionMessage("CreateRegulation")>
-		Public Function [GetEmpty]() As RegulationDTO
+		Public Function GetEmpty() As RegulationDTO
 			Using uo As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
 				Return uo.Interspec.Regulation.CreateRegulation()
 			End Using
