@@ -274,7 +274,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                     Throw New BusinessException("This reanalysis operation requires a comment which was not provided.")
                 End If
 
-                Dim lResultParameterGroup = factory.SampleParameterMethods.ReanalyseMethod(aMethod)
+                Dim lResultMethod = factory.SampleParameterMethods.ReanalyseMethod(aMethod)
 
                 ' The generated text is used only when Comment is Nothing. A blank or whitespace
                 ' comment that passed the check above is saved as it is.
@@ -284,9 +284,9 @@ Namespace Global.RnDSuiteBackend.Controllers
 
                 ' Read after SaveChanges, unlike the create and assign actions, which read it
                 ' before saving.
-                lResultParameterGroup.TransactionId = factory.FactorySession.TransactionId
+                lResultMethod.TransactionId = factory.FactorySession.TransactionId
 
-                Return lResultParameterGroup
+                Return lResultMethod
             End Using
         End Function
 
