@@ -90,7 +90,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Try
                 Return CreateUnitOfWork(EventManagerType.None).SampleTypes.GetHeaders(filterList, SortBy, Skip, Take, Nothing, Nothing)
             Catch ex As Exception
-                Log.[Error]($"Cannot retrieve the list of Sample Types!", ex)
+                Log.Error($"Cannot retrieve the list of Sample Types!", ex)
                 ' Any failure reaches the client as a 500 with the exception message as its body.
                 Throw New HttpResponseException(Request.CreateResponse(HttpStatusCode.InternalServerError, ex.Message))
             End Try
@@ -106,7 +106,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Dim filter As TaskFilterDTO = New TaskFilterDTO()
                 filter.Logic = dict("filter.logic")
                 filter.Field = dict("filter.filters[0].field")
-                filter.[Operator] = dict("filter.filters[0].operator")
+                filter.Operator = dict("filter.filters[0].operator")
                 filter.Value = dict("filter.filters[0].value")
                 filter.ColumnType = "RndvSt"
                 filter.ColumnID = "DESCRIPTION"
