@@ -22,9 +22,7 @@ Public Class ParameterGroupController
     Public Function GetParameterDefinitions(aSampleId As Decimal, aParameterGroup As Decimal, aParameterGroupNode As Decimal) As IEnumerable(Of MixedParameterDTO)
 
         ' Materialised before returning, so the query runs within this call.
-        Dim lQuery As List(Of MixedParameterDTO) = CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aSampleId, aParameterGroup, aParameterGroupNode).ToList()
-
-        Return lQuery.AsQueryable
+        Return CreateUnitOfWork(RnD.Common.Enums.EventManagerType.None).SampleTypeParameterDefinitions.GetAssignableParameterDefinitions(aSampleId, aParameterGroup, aParameterGroupNode).ToList().AsQueryable
 
     End Function
 
