@@ -24,7 +24,7 @@ Public Class ActionBarController
     <ActionExceptionMessage("CustomActionBarButtons")>
     Public Function ExecuteActionBarCustomFunction(aCustomFunctionShortDescription As String, <FromBody()> aSelectedDTOs As List(Of Object)) As Object
         'Convert to IBaseDTO: A simple cast might not work
-        Dim aSelectedIBaseDTOs = aSelectedDTOs.Select(Function(aSelectedDtO) GetDeserializedInstance(aSelectedDtO)).ToList()
+        Dim aSelectedIBaseDTOs = aSelectedDTOs.Select(Function(aSelectedDTO) GetDeserializedInstance(aSelectedDTO)).ToList()
         Dim aCustomFunctionResult As Object
         Dim aTransactionId As Long
         Using aFactory = CreateUnitOfWork
@@ -39,10 +39,10 @@ Public Class ActionBarController
 
     End Function
 
-    Private Function GetDeserializedInstance(aSelectedDtO As Object) As IBaseDTO
+    Private Function GetDeserializedInstance(aSelectedDTO As Object) As IBaseDTO
         ' Each element is passed through as its JSON text. BaseDTOConverter is needed because
         ' IBaseDTO is an interface and cannot be created directly. Null elements stay Nothing.
-        Return If(aSelectedDtO Is Nothing, Nothing, JsonConvert.DeserializeObject(Of IBaseDTO)(aSelectedDtO.ToString, New RnDSuiteBackend.JsonConverters.BaseDTOConverter()))
+        Return If(aSelectedDTO Is Nothing, Nothing, JsonConvert.DeserializeObject(Of IBaseDTO)(aSelectedDTO.ToString, New RnDSuiteBackend.JsonConverters.BaseDTOConverter()))
     End Function
 #End Region
 
