@@ -304,25 +304,25 @@ Namespace Global.RnDSuiteBackend.Controllers
         <ActionExceptionMessage("GetParameterProfileAttributes failed! ")>
         Public Function GetSampleTypeParameterProfileAttributes(aSampleTypeId As Decimal, aVersion As Decimal, aParameterProfileId As Decimal, aParameterProfileVersion As Decimal, aContext As Decimal, aContextKey1 As String, aContextKey2 As String, aContextKey3 As String, aContextKey4 As String, aContextKey5 As String, aSeq As Decimal) As List(Of AttributeDTO)
             Using lEventAwareObjectFactory As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.None)
-                Dim contex_info As New SampleTypeParameterProfileFullDTO
-                contex_info.ST = aSampleTypeId
-                contex_info.Version = aVersion
-                contex_info.PP = aParameterProfileId
-                contex_info.PP_Version = aParameterProfileVersion
-                contex_info.Context = aContext
+                Dim lContextInfo As New SampleTypeParameterProfileFullDTO
+                lContextInfo.ST = aSampleTypeId
+                lContextInfo.Version = aVersion
+                lContextInfo.PP = aParameterProfileId
+                lContextInfo.PP_Version = aParameterProfileVersion
+                lContextInfo.Context = aContext
                 ' A null or empty context key becomes a single space before the lookup. For
                 ' example, aContextKey1 = "" is sent as " ". GetParameterProfileAttributes passes
                 ' its keys through unchanged.
-                contex_info.ContextKey1 = If(String.IsNullOrEmpty(aContextKey1), " ", aContextKey1)
-                contex_info.ContextKey2 = If(String.IsNullOrEmpty(aContextKey2), " ", aContextKey2)
-                contex_info.ContextKey3 = If(String.IsNullOrEmpty(aContextKey3), " ", aContextKey3)
-                contex_info.ContextKey4 = If(String.IsNullOrEmpty(aContextKey4), " ", aContextKey4)
-                contex_info.ContextKey5 = If(String.IsNullOrEmpty(aContextKey5), " ", aContextKey5)
-                contex_info.Sequence = aSeq
+                lContextInfo.ContextKey1 = If(String.IsNullOrEmpty(aContextKey1), " ", aContextKey1)
+                lContextInfo.ContextKey2 = If(String.IsNullOrEmpty(aContextKey2), " ", aContextKey2)
+                lContextInfo.ContextKey3 = If(String.IsNullOrEmpty(aContextKey3), " ", aContextKey3)
+                lContextInfo.ContextKey4 = If(String.IsNullOrEmpty(aContextKey4), " ", aContextKey4)
+                lContextInfo.ContextKey5 = If(String.IsNullOrEmpty(aContextKey5), " ", aContextKey5)
+                lContextInfo.Sequence = aSeq
                 ' The result is assigned to the function name instead of returned. ToList runs
                 ' inside the Using, so the list is complete before the factory is disposed at End
                 ' Using.
-                GetSampleTypeParameterProfileAttributes = lEventAwareObjectFactory.SampleTypeParameterProfileAttributes.GetHeaders(contex_info).ToList()
+                GetSampleTypeParameterProfileAttributes = lEventAwareObjectFactory.SampleTypeParameterProfileAttributes.GetHeaders(lContextInfo).ToList()
             End Using
         End Function
         ''' <summary>
