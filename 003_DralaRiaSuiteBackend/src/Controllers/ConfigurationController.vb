@@ -152,13 +152,13 @@ Namespace Global.RnDSuiteBackend.Controllers
             ' Keeps only settings whose key starts with LABEL_SPEC. Replace below removes every
             ' occurrence of that text, not just the prefix. For example, "LABEL_SPEC2" becomes
             ' "2".
-            Dim result As List(Of KeyValuePair(Of String, String)) = CreateUnitOfWork(EventManagerType.None).User.Settings.Where(Function(i) i.Key.StartsWith("LABEL_SPEC")).ToList()
-            Dim res2 As List(Of KeyValuePair(Of String, String)) = New List(Of KeyValuePair(Of String, String))
-            For Each item As KeyValuePair(Of String, String) In result
+            Dim lLabelSettings As List(Of KeyValuePair(Of String, String)) = CreateUnitOfWork(EventManagerType.None).User.Settings.Where(Function(i) i.Key.StartsWith("LABEL_SPEC")).ToList()
+            Dim lSpecSetLevels As List(Of KeyValuePair(Of String, String)) = New List(Of KeyValuePair(Of String, String))
+            For Each item As KeyValuePair(Of String, String) In lLabelSettings
                 Dim modifieditem As KeyValuePair(Of String, String) = New KeyValuePair(Of String, String)(item.Key.Replace("LABEL_SPEC", ""), item.Value)
-                res2.Add(modifieditem)
+                lSpecSetLevels.Add(modifieditem)
             Next
-            Return res2
+            Return lSpecSetLevels
         End Function
 #Region " Language "
         <HttpPost>
