@@ -79,7 +79,7 @@ Namespace Global.RnDSuiteBackend.Controllers
         Async Function PostFileFromCO() As Task(Of ContactImageDTO)
             ' Each multipart part is passed to CreateNewContactImage, but only the result for the
             ' last part is returned. With no parts, this empty object is returned.
-            Dim UploadedFiles As New ContactImageDTO
+            Dim lContactImage As New ContactImageDTO
 
             'Check whether the request contains multipart/form-data.
             If Not Request.Content.IsMimeMultipartContent() Then
@@ -99,7 +99,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                     Dim buffer As Byte() = Await file.ReadAsByteArrayAsync()
 
                     Using uow = CreateUnitOfWorkWithoutHttpContext(Database, EventManagerType.None)
-                        UploadedFiles = uow.ContactImage.CreateNewContactImage(fileName, buffer, contentType)
+                        lContactImage = uow.ContactImage.CreateNewContactImage(fileName, buffer, contentType)
                     End Using
 
                 Next
@@ -111,7 +111,7 @@ Namespace Global.RnDSuiteBackend.Controllers
                         })
             End Try
 
-            Return UploadedFiles
+            Return lContactImage
         End Function
 
     End Class
