@@ -95,7 +95,7 @@ Public Class ComponentFunctionController
   ''' Returns a new component function from CreateFunction. SaveChanges is not called here.
   ''' </summary>
   <ActionExceptionMessage("CreateComponentFunction")>
-  Public Function [GetEmpty]() As ComponentFunctionDTO
+  Public Function GetEmpty() As ComponentFunctionDTO
 
     Using lUnit As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Unknown)
         Return lUnit.Interspec.Function.CreateFunction()
