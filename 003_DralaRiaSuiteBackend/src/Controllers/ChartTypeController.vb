@@ -63,8 +63,7 @@ Public Class ChartTypeController
         ' they go to the business layer. ApplyTo returns a non-generic IQueryable, so the result
         ' is cast back to ChartTypeFullDTO.
         If AreAttributesNeeded() Then
-            Dim result = CType(aOqo.ApplyTo(CreateUnitOfWork.ChartTypes.GetHeadersAttributes), IQueryable(Of ChartTypeFullDTO)).ToList()
-            Return result
+            Return CType(aOqo.ApplyTo(CreateUnitOfWork.ChartTypes.GetHeadersAttributes), IQueryable(Of ChartTypeFullDTO)).ToList()
         Else
             Return CreateUnitOfWork.ChartTypes.GetHeaders(aOqo).ToList()
         End If
@@ -84,7 +83,7 @@ Public Class ChartTypeController
 
     <HttpPost()>
     <ActionExceptionMessage("SubmitChartType")>
-    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         Dim lChangeSetList As List(Of ChangeSetEntry) = aChangeSet.ToList()
         Dim lDeserializedItem As ChartTypeFullDTO
         Dim lDeserializedOriginal As ChartTypeFullDTO
