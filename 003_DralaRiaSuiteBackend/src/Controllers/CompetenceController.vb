@@ -84,7 +84,7 @@ Public Class CompetenceController
     ''' <returns>the updated version of the Competence</returns>
     <HttpPost()>
     <ActionExceptionMessage("SubmitCompetence")>
-    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         Dim lChangeSetList As List(Of ChangeSetEntry) = aChangeSet.ToList()
         Dim lDeserializedItem As CompetenceFullDTO
         Dim lDeserializedOriginal As CompetenceFullDTO

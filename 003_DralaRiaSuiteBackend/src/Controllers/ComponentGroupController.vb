@@ -43,7 +43,7 @@ Public Class ComponentGroupController
 
     <HttpPost>
     <ActionExceptionMessage("ComponentGroupUpdate")>
-    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> ByVal aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         ' Each entry is saved in its own unit of work, so entries before a failing one stay saved.
         ' Entity and OriginalEntity must both be present, because a missing one fails on ToString.
         Dim ChangeSet = aChangeSet.ToList()

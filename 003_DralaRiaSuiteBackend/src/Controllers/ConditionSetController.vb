@@ -45,7 +45,7 @@ Public Class ConditionSetController
     ''' <returns>the updated version of the ConditionSet</returns>
     <HttpPost()>
     <ActionExceptionMessage("SubmitConditionSet")>
-    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As System.Net.Http.HttpResponseMessage
+    Public Function Submit(<FromBody()> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
         Dim lChangeSetList As List(Of ChangeSetEntry) = aChangeSet.ToList()
         Dim lDeserializedItem As ConditionSetFullDTO
         Dim lDeserializedOriginal As ConditionSetFullDTO
