@@ -221,7 +221,7 @@ Public Class BaseController
                                         Optional aIsGsmSession As Boolean = False) As IEventAwareObjectFactory
         ' Database and browser id come from the caller and the language choices stay undefined.
         ' The Client-TimeZone header is still required.
-        Return BaseHelper.CreateUnitOfWork(aDatabase, aEventManagerType, aBrowserGuid, Enums.NullableBool.Undefined, Nothing, Nothing, TimeZoneId, aIsGsmSession, Nothing)
+        Return BaseHelper.CreateUnitOfWork(aDatabase, aEventManagerType, aBrowserGuid, NullableBool.Undefined, Nothing, Nothing, TimeZoneId, aIsGsmSession, Nothing)
     End Function
 
     Protected Function CreateUnitOfWorkWithoutHttpContext(aDatabase As String, aDatabaseAccessMode As DatabaseAccessMode, Optional aEventManagerType As EventManagerType = EventManagerType.EntityManager, Optional aBrowserGuid As Guid = Nothing) As IEventAwareObjectFactory
