@@ -456,8 +456,8 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     Public Function GetAssignedDocument(id As Decimal, version As Decimal) As DocumentDTO
-      Dim uwo = CreateUnitOfWork()
-      Return uwo.Document.GetAssignedDocument(id, version)
+      Dim uow = CreateUnitOfWork()
+      Return uow.Document.GetAssignedDocument(id, version)
     End Function
 
     Public Function GetPhantomDocumentVersion(id As Decimal) As Decimal
