@@ -142,8 +142,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     Public Function Count(<FromUri> ByVal filter() As TaskFilterDTO, <FromUri> ByVal scannedElements() As Decimal, <FromUri> ByVal expression As String) As Integer
       Dim uow = CreateUnitOfWork()
       Dim filters As List(Of TaskFilterDTO) = filter.ToList
-      Dim lCount As Integer = uow.Document.GetCount(filters, OrderBy, scannedElements, expression)
-      Return lCount
+      Return uow.Document.GetCount(filters, OrderBy, scannedElements, expression)
     End Function
 
     <ActionExceptionMessage("GetDocumentHeaders")>
@@ -678,8 +677,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Else
 
               If content.Headers.ContentDisposition.Name.TrimStart(""""c).TrimEnd(""""c) = "documentAssignType" Then
-                Dim lResult = Await content.ReadAsStringAsync()
-                lAssignTypeString = lResult
+                lAssignTypeString = Await content.ReadAsStringAsync()
 
                 If lAssignTypeString = DocumentAssignType.Table.GetDescription() Then
                   lAssignType = DocumentAssignType.Table
@@ -752,8 +750,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Else
 
               If content.Headers.ContentDisposition.Name.TrimStart(""""c).TrimEnd(""""c) = "documentAssignType" Then
-                Dim lResult = Await content.ReadAsStringAsync()
-                lAssignTypeString = lResult
+                lAssignTypeString = Await content.ReadAsStringAsync()
 
                 If lAssignTypeString = DocumentAssignType.Table.GetDescription() Then
                   lAssignType = DocumentAssignType.Table
