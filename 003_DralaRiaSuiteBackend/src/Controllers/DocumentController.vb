@@ -100,7 +100,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
     <ActionExceptionMessage("GetFileList")>
     Public Function GetFileList() As List(Of Document)
-      Dim strDocFolderPath = System.Configuration.ConfigurationManager.AppSettings.Get("DocumentsFolder")
+      Dim strDocFolderPath = ConfigurationManager.AppSettings.Get("DocumentsFolder")
       If strDocFolderPath Is Nothing Then
         Return Nothing
       End If
@@ -395,13 +395,13 @@ Namespace Global.RnDSuiteBackend.Controllers
         Dim lHeader As DocumentDTO = uow.Document.GetHeader(id, aVersion)
 
         If Not String.Equals(Utilities.SHA1Crypter.ComputeSHA1Hash(lHeader.Url), lHeader.DataHash) Then
-          Throw New RnD.Common.Exceptions.BusinessException(String.Format("Unable to open Document. Document '{0}' has been modified since it was last assigned.", lHeader.ShortDescription))
+          Throw New BusinessException(String.Format("Unable to open Document. Document '{0}' has been modified since it was last assigned.", lHeader.ShortDescription))
         End If
 
 
         Dim fileStream As New FileStream(lHeader.Url, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim rsp As New HttpResponseMessage(HttpStatusCode.OK)
-        Dim lMimeType = uow.Document.GetMimeType(lHeader.FileTypeId, System.IO.Path.GetExtension(fileStream.Name).Replace(".", ""))
+        Dim lMimeType = uow.Document.GetMimeType(lHeader.FileTypeId, Path.GetExtension(fileStream.Name).Replace(".", ""))
 
         If Not aWithoutData Then
           rsp.Content = New StreamContent(fileStream)
@@ -520,16 +520,16 @@ Namespace Global.RnDSuiteBackend.Controllers
                 uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
               End Using
 
-              Dim lDocumentFolderPath = System.Configuration.ConfigurationManager.AppSettings.Get("DocumentsFolder")
+              Dim lDocumentFolderPath = ConfigurationManager.AppSettings.Get("DocumentsFolder")
 
               If lDocumentFolderPath Is Nothing OrElse Not Directory.Exists(lDocumentFolderPath) Then
                 Throw New Exception(String.Format("The path '{0}' configured for documents in the web.config file does not exist!", lDocumentFolderPath))
               End If
 
-              Dim lDocumentFullPath As String = System.IO.Path.Combine(lDocumentFolderPath, fileName)
+              Dim lDocumentFullPath As String = Path.Combine(lDocumentFolderPath, fileName)
 
-              Dim lFolderFullPath As String = System.IO.Path.GetFullPath(lDocumentFolderPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
-              If Not System.IO.Path.GetFullPath(lDocumentFullPath).StartsWith(lFolderFullPath, StringComparison.OrdinalIgnoreCase) Then
+              Dim lFolderFullPath As String = Path.GetFullPath(lDocumentFolderPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+              If Not Path.GetFullPath(lDocumentFullPath).StartsWith(lFolderFullPath, StringComparison.OrdinalIgnoreCase) Then
                 Throw New Exception(String.Format("The file name '{0}' is not valid!", fileName))
               End If
 
