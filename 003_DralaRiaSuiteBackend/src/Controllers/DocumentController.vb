@@ -505,19 +505,19 @@ Namespace Global.RnDSuiteBackend.Controllers
             If content.Headers.ContentDisposition.FileName IsNot Nothing Then
               Dim fileName As String = content.Headers.ContentDisposition.FileName.Replace("""", String.Empty)
               Dim lExtension = Path.GetExtension(fileName).Replace(".", String.Empty)
-              Dim fileSize As Decimal = 0
+              Dim lDocumentTypeId As Decimal = 0
 
-              Decimal.TryParse(lProperty, fileSize)
+              Decimal.TryParse(lProperty, lDocumentTypeId)
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
-                lMaxFileSize = uow.Document.VerifyExtension(fileSize, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentTypeId, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
               End Using
 
               Dim lDocumentFolderPath = ConfigurationManager.AppSettings.Get("DocumentsFolder")
@@ -597,12 +597,12 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
 
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
 
-              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
               lNewDocument = uow.Document.CreateNewDocument(lFileName, fileContents, mimeType, Nothing, Nothing)
               uow.SaveChanges()
@@ -655,21 +655,21 @@ Namespace Global.RnDSuiteBackend.Controllers
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
               Dim lDocumentType As DocumentTypeDTO
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
                 lDocumentType = uow.Document.GetDocumentTypeByDescription(DocumentType.SOP.GetDescription())
                 If lDocumentType Is Nothing Then
                   Throw New Exception("The 'SOP' Document Type is not defined in the system!")
                 End If
 
-                lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
-                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lMaxFileSize)
+                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lFileTypeId)
                 uow.SaveChanges()
 
               End Using
@@ -728,21 +728,21 @@ Namespace Global.RnDSuiteBackend.Controllers
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
               Dim lDocumentType As DocumentTypeDTO
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
                 lDocumentType = uow.Document.GetDocumentTypeByDescription(DocumentType.Competence.GetDescription())
                 If lDocumentType Is Nothing Then
                   Throw New Exception("The Document Type is not defined in the system!")
                 End If
 
-                lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
-                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lMaxFileSize)
+                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lFileTypeId)
                 uow.SaveChanges()
 
               End Using
@@ -804,11 +804,11 @@ Namespace Global.RnDSuiteBackend.Controllers
               If lDocumentType Is Nothing Then
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
-              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
               lNewDocument = uow.Document.CreateNewDocument(lFileName, fileContents, mimeType, Nothing, Nothing)
               uow.SaveChanges(Nothing, True)
@@ -862,12 +862,12 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
 
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
 
-              Dim lFileType = uow.Document.GetFileType(lMaxFileSize)
+              Dim lFileType = uow.Document.GetFileType(lFileTypeId)
               If content.Headers.ContentLength > lFileType.MaximumFileSize * 1024 Then
                 Throw New Exception(String.Format("The size of the file exceeds the maximum allowed size for File type '{0}'", lFileType.Description))
               End If
