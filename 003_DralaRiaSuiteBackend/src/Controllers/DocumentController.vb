@@ -100,7 +100,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 
     <ActionExceptionMessage("GetFileList")>
     Public Function GetFileList() As List(Of Document)
-      Dim strDocFolderPath = System.Configuration.ConfigurationManager.AppSettings.Get("DocumentsFolder")
+      Dim strDocFolderPath = ConfigurationManager.AppSettings.Get("DocumentsFolder")
       If strDocFolderPath Is Nothing Then
         Return Nothing
       End If
@@ -142,8 +142,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     Public Function Count(<FromUri> ByVal filter() As TaskFilterDTO, <FromUri> ByVal scannedElements() As Decimal, <FromUri> ByVal expression As String) As Integer
       Dim uow = CreateUnitOfWork()
       Dim filters As List(Of TaskFilterDTO) = filter.ToList
-      Dim lCount As Integer = uow.Document.GetCount(filters, OrderBy, scannedElements, expression)
-      Return lCount
+      Return uow.Document.GetCount(filters, OrderBy, scannedElements, expression)
     End Function
 
     <ActionExceptionMessage("GetDocumentHeaders")>
@@ -396,13 +395,13 @@ Namespace Global.RnDSuiteBackend.Controllers
         Dim lHeader As DocumentDTO = uow.Document.GetHeader(id, aVersion)
 
         If Not String.Equals(Utilities.SHA1Crypter.ComputeSHA1Hash(lHeader.Url), lHeader.DataHash) Then
-          Throw New RnD.Common.Exceptions.BusinessException(String.Format("Unable to open Document. Document '{0}' has been modified since it was last assigned.", lHeader.ShortDescription))
+          Throw New BusinessException(String.Format("Unable to open Document. Document '{0}' has been modified since it was last assigned.", lHeader.ShortDescription))
         End If
 
 
         Dim fileStream As New FileStream(lHeader.Url, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim rsp As New HttpResponseMessage(HttpStatusCode.OK)
-        Dim lMimeType = uow.Document.GetMimeType(lHeader.FileTypeId, System.IO.Path.GetExtension(fileStream.Name).Replace(".", ""))
+        Dim lMimeType = uow.Document.GetMimeType(lHeader.FileTypeId, Path.GetExtension(fileStream.Name).Replace(".", ""))
 
         If Not aWithoutData Then
           rsp.Content = New StreamContent(fileStream)
@@ -456,8 +455,8 @@ Namespace Global.RnDSuiteBackend.Controllers
     End Function
 
     Public Function GetAssignedDocument(id As Decimal, version As Decimal) As DocumentDTO
-      Dim uwo = CreateUnitOfWork()
-      Return uwo.Document.GetAssignedDocument(id, version)
+      Dim uow = CreateUnitOfWork()
+      Return uow.Document.GetAssignedDocument(id, version)
     End Function
 
     Public Function GetPhantomDocumentVersion(id As Decimal) As Decimal
@@ -506,31 +505,31 @@ Namespace Global.RnDSuiteBackend.Controllers
             If content.Headers.ContentDisposition.FileName IsNot Nothing Then
               Dim fileName As String = content.Headers.ContentDisposition.FileName.Replace("""", String.Empty)
               Dim lExtension = Path.GetExtension(fileName).Replace(".", String.Empty)
-              Dim fileSize As Decimal = 0
+              Dim lDocumentTypeId As Decimal = 0
 
-              Decimal.TryParse(lProperty, fileSize)
+              Decimal.TryParse(lProperty, lDocumentTypeId)
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
-                lMaxFileSize = uow.Document.VerifyExtension(fileSize, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentTypeId, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
               End Using
 
-              Dim lDocumentFolderPath = System.Configuration.ConfigurationManager.AppSettings.Get("DocumentsFolder")
+              Dim lDocumentFolderPath = ConfigurationManager.AppSettings.Get("DocumentsFolder")
 
               If lDocumentFolderPath Is Nothing OrElse Not Directory.Exists(lDocumentFolderPath) Then
                 Throw New Exception(String.Format("The path '{0}' configured for documents in the web.config file does not exist!", lDocumentFolderPath))
               End If
 
-              Dim lDocumentFullPath As String = System.IO.Path.Combine(lDocumentFolderPath, fileName)
+              Dim lDocumentFullPath As String = Path.Combine(lDocumentFolderPath, fileName)
 
-              Dim lFolderFullPath As String = System.IO.Path.GetFullPath(lDocumentFolderPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
-              If Not System.IO.Path.GetFullPath(lDocumentFullPath).StartsWith(lFolderFullPath, StringComparison.OrdinalIgnoreCase) Then
+              Dim lFolderFullPath As String = Path.GetFullPath(lDocumentFolderPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+              If Not Path.GetFullPath(lDocumentFullPath).StartsWith(lFolderFullPath, StringComparison.OrdinalIgnoreCase) Then
                 Throw New Exception(String.Format("The file name '{0}' is not valid!", fileName))
               End If
 
@@ -598,12 +597,12 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
 
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
 
-              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
               lNewDocument = uow.Document.CreateNewDocument(lFileName, fileContents, mimeType, Nothing, Nothing)
               uow.SaveChanges()
@@ -656,21 +655,21 @@ Namespace Global.RnDSuiteBackend.Controllers
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
               Dim lDocumentType As DocumentTypeDTO
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
                 lDocumentType = uow.Document.GetDocumentTypeByDescription(DocumentType.SOP.GetDescription())
                 If lDocumentType Is Nothing Then
                   Throw New Exception("The 'SOP' Document Type is not defined in the system!")
                 End If
 
-                lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
-                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lMaxFileSize)
+                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lFileTypeId)
                 uow.SaveChanges()
 
               End Using
@@ -678,8 +677,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Else
 
               If content.Headers.ContentDisposition.Name.TrimStart(""""c).TrimEnd(""""c) = "documentAssignType" Then
-                Dim lResult = Await content.ReadAsStringAsync()
-                lAssignTypeString = lResult
+                lAssignTypeString = Await content.ReadAsStringAsync()
 
                 If lAssignTypeString = DocumentAssignType.Table.GetDescription() Then
                   lAssignType = DocumentAssignType.Table
@@ -730,21 +728,21 @@ Namespace Global.RnDSuiteBackend.Controllers
 
               Dim uow = CreateUnitOfWorkWithoutHttpContext(Database)
               Dim lDocumentType As DocumentTypeDTO
-              Dim lMaxFileSize As Decimal
+              Dim lFileTypeId As Decimal
               Using uow
                 lDocumentType = uow.Document.GetDocumentTypeByDescription(DocumentType.Competence.GetDescription())
                 If lDocumentType Is Nothing Then
                   Throw New Exception("The Document Type is not defined in the system!")
                 End If
 
-                lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-                If lMaxFileSize = 0 Then
+                lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+                If lFileTypeId = 0 Then
                   Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
                 End If
 
-                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+                uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
-                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lMaxFileSize)
+                lNewDocument = uow.Document.CreateNewDocument(fileName, fileContents, mimeType, lDocumentType.ID, lFileTypeId)
                 uow.SaveChanges()
 
               End Using
@@ -752,8 +750,7 @@ Namespace Global.RnDSuiteBackend.Controllers
             Else
 
               If content.Headers.ContentDisposition.Name.TrimStart(""""c).TrimEnd(""""c) = "documentAssignType" Then
-                Dim lResult = Await content.ReadAsStringAsync()
-                lAssignTypeString = lResult
+                lAssignTypeString = Await content.ReadAsStringAsync()
 
                 If lAssignTypeString = DocumentAssignType.Table.GetDescription() Then
                   lAssignType = DocumentAssignType.Table
@@ -807,11 +804,11 @@ Namespace Global.RnDSuiteBackend.Controllers
               If lDocumentType Is Nothing Then
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
-              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lMaxFileSize)
+              uow.Document.VerifyExtensionSize(content.Headers.ContentLength, lFileTypeId)
 
               lNewDocument = uow.Document.CreateNewDocument(lFileName, fileContents, mimeType, Nothing, Nothing)
               uow.SaveChanges(Nothing, True)
@@ -865,12 +862,12 @@ Namespace Global.RnDSuiteBackend.Controllers
                 Throw New Exception("The 'GeneralDocs' Document Type is not defined in the system!")
               End If
 
-              Dim lMaxFileSize = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
-              If lMaxFileSize = 0 Then
+              Dim lFileTypeId = uow.Document.VerifyExtension(lDocumentType.ID, lExtension)
+              If lFileTypeId = 0 Then
                 Throw New Exception(String.Format("Extension '{0}' is not supported for the selected Document Type!", lExtension))
               End If
 
-              Dim lFileType = uow.Document.GetFileType(lMaxFileSize)
+              Dim lFileType = uow.Document.GetFileType(lFileTypeId)
               If content.Headers.ContentLength > lFileType.MaximumFileSize * 1024 Then
                 Throw New Exception(String.Format("The size of the file exceeds the maximum allowed size for File type '{0}'", lFileType.Description))
               End If
