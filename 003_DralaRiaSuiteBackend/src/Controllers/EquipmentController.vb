@@ -38,7 +38,7 @@ Public Class EquipmentController
     ''' <see cref="EquipmentFullDTO">full Equipment DTO</see>
     ''' </returns>
     <ActionExceptionMessage("GetFullEquipment")>
-    Public Function [GetFull](id As Decimal, version As Decimal) As EquipmentFullDTO
+    Public Function GetFull(id As Decimal, version As Decimal) As EquipmentFullDTO
         Return CreateUnitOfWork(EventManagerType.Unknown).Equipment.GetFull(id, version)
     End Function
 
@@ -65,7 +65,7 @@ Public Class EquipmentController
     ''' <see cref="EquipmentFullDTO">equipment full DTO</see>
     ''' </returns>
     <ActionExceptionMessage("CreateEquipment")>
-    Public Function [GetEmpty]() As EquipmentFullDTO
+    Public Function GetEmpty() As EquipmentFullDTO
         ' Returns a new equipment from CreateEquipment. SaveChanges is not called here.
         Using lUnit As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Unknown)
             Return lUnit.Equipment.CreateEquipment()

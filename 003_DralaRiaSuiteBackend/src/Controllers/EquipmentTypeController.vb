@@ -66,7 +66,7 @@ Public Class EquipmentTypeController
     ''' </summary>
     ''' <returns>Serialized representation of an empty EquipmentTypeFullDTO</returns>
     <ActionExceptionMessage("CreateEquipmentType")> _
-    Public Function [GetEmpty]() As EquipmentTypeFullDTO
+    Public Function GetEmpty() As EquipmentTypeFullDTO
         ' Returns a new equipment type from CreateEquipmentType. SaveChanges is not called here.
         Using lUnit As IEventAwareObjectFactory = CreateUnitOfWork(EventManagerType.Unknown)
             Return lUnit.EquipmentType.CreateEquipmentType()

@@ -27,7 +27,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 	''' Lists the info cards of sample id.
 	''' </summary>
 	<ActionExceptionMessage("GetSampleInfoCards")>
-		Public Function [GetSampleInfoCards](id As Decimal) As IQueryable(Of InfoCardFullDTO)
+		Public Function GetSampleInfoCards(id As Decimal) As IQueryable(Of InfoCardFullDTO)
 			Using uo As IEventAwareObjectFactory = Me.CreateUnitOfWork(EventManagerType.None)
 				Return uo.SampleInfoCards.GetAll(id)
 			End Using
@@ -194,7 +194,7 @@ Namespace Global.RnDSuiteBackend.Controllers
 		<HttpPost()>
 		<ValidationResponseFilter()>
 		<ActionExceptionMessage("SubmitInfoCard")>
-		Public Function [Submit](<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
+		Public Function Submit(<FromBody> aChangeSet As IEnumerable(Of ChangeSetEntry)) As HttpResponseMessage
 			Dim changeSet As List(Of ChangeSetEntry)
 			Dim sampleDto As InfoCardFullDTO
 			Dim originalDTO As InfoCardFullDTO
