@@ -28,7 +28,7 @@ Namespace Global.RnDSuiteBackend.Controllers
     Private oElmntRoot As Xml.XmlElement
 
     Private mFolderRoot As FolderJson
-    Private Sub CreateRootNode1()
+    Private Sub CreateFolderRootNode()
       Dim strPath As String = "E:\Selrelia\breezePOC\packages\AutoMapper.2.2.0"
       mFolderRoot = New FolderJson With {.Path = strPath, .Text = "RootFolder", .hasChildren = True}
       LoopNodes(mFolderRoot, strPath)
